@@ -511,7 +511,7 @@ salir:
          If Connected = False Then Return NEO_EXIT(NEO_RESULT.ERROR_NOT_CONNECTED)
 
          ' During an emergency, volume changes are refused unless EnableAllActionsInEMG is set.
-         If get_EmergencyStatusActive(0) And Not EnableAllActionsInEMG Then Return NEO_EXIT(NEO_RESULT.ERROR_FORBIDDEN_OPERATION_IN_EMG_STATE)
+         If EmergencyStatusActive(0) And Not EnableAllActionsInEMG Then Return NEO_EXIT(NEO_RESULT.ERROR_FORBIDDEN_OPERATION_IN_EMG_STATE)
       End If
       Dim zoneGain As Integer
       Dim ngain As Int32

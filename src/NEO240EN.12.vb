@@ -530,6 +530,14 @@ ERR_FUNCTION:
     End Function
 
 
+    Private Function foSetZmExtraInfoInitRequest() As Collection
+        On Error Resume Next
+        Dim cmdPck As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_ZM_EXTRA_INFO_INIT, 2, Nothing)
+        add_Set_Command_NEO240EN(cmdPck, 0)
+        cmdPck = Nothing
+        Return NEO_EXIT(NEO_RESULT.OK)
+    End Function
+
     Private Function foSetRemoteMaintenance(ByVal enable As Boolean) As Collection
         On Error Resume Next
 

@@ -737,6 +737,19 @@ exit_with_failure:
         Return foUdpFileStartRead(filename, 1, filepath, localfilename, FILE_INTERNAL_OP_CODE.NONE)
     End Function
 
+    ''' <summary>
+    ''' Elapsed handler of the write transfer timer. Until the device accepts the transfer each
+    ''' tick resends the start frame, and th.retries counts those resends.
+    ''' </summary>
+    Private Sub foUdpFileStartWriteTimeOutEvent(sender As Object, e As System.Timers.ElapsedEventArgs)
+        If th.sending And Not th.transferAccepted Then th.retries += 1
+        OnTimedEvent_tmrUDPFile()
+    End Sub
+
+    Private Sub foUdpFileStartWriteAudioFileTimeOutEvent(sender As Object, e As System.Timers.ElapsedEventArgs)
+        foUdpFileStartWriteTimeOutEvent(sender, e)
+    End Sub
+
     Private Function foUdpFileAbortTransfers() As Collection
         ' Only sets the flag that the timer handler acts on; it returns OK before the transfer has
         ' actually stopped.

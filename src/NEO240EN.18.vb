@@ -702,6 +702,17 @@ Partial Public Class NEO240EN : Implements IDisposable
         DIS
     End Enum
 
+    Public Enum ACSI_DEVICE_TYPES As Byte
+        HMI_PLUS = 1
+    End Enum
+
+    ''' <summary>
+    ''' The 4-bit line status of an EOL supervisor; 0 is OK.
+    ''' </summary>
+    Public Enum EOL_STATUS_CODES As Byte
+        OK = 0
+    End Enum
+
     Public Enum UDP_TRANSFER_DENIED_REASONS As Byte
         SYS_BUSY = 0
         FILE_DOESNT_EXIST
@@ -810,6 +821,26 @@ Partial Public Class NEO240EN : Implements IDisposable
 #End Region
 
 #Region "COMM"
+
+    Private Enum AUDIO_SAMPLE_RATES As Integer
+        _24KHz = 24000
+    End Enum
+
+    ''' <summary>
+    ''' A new queue entry starts WAITING.
+    ''' </summary>
+    Private Enum AUDIO_RECORD_TX_STATUS As Byte
+        WAITING = 0
+        SENDING
+        ABORTED
+    End Enum
+
+    Private Structure sAUDIO_RECORD_TX_INFO
+        Dim uid As UInt32
+        Dim status As AUDIO_RECORD_TX_STATUS
+        Dim auxFilePath As String
+        Dim auxFileSize As ULong
+    End Structure
 
     ''' <summary>
     ''' Copying this structure copies the counters, but the arrays, the timer and the mutex stay

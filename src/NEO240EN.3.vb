@@ -18,9 +18,6 @@ Partial Public Class NEO240EN
     Private list_Set_Command_NEO240EN As Collection
     Private NEO240EN_DATA_VERSION_SYNC_ENABLE As Boolean()
     Private NEO240EN_AUDIO_RECORD_SUBSCRIPTION_TIMEOUT As DateTime
-    <NonSerialized()> Private NEO240EN_LAST_SET_COMMAND_SENT As DateTime
-
-    <NonSerialized()> Private NEO240EN_ENABLE_PARAM_UPDATER As Boolean
 #End Region
 
 #Region "NEO240EN general protected information"
@@ -120,19 +117,19 @@ param_updating:
 
         ' Each tick requests at most one section, checked in this priority order. Device info
         ' comes first because the later conditions read etxFwVer, master and extension from it.
-        If Not Me.get_CheckParamIsOnDate(NEO_DATA_VERSIONS.NEO_DEVICE_INFO) Then
+        If Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.NEO_DEVICE_INFO) Then
             Me.foGetNeoDeviceInfo()
             indice_proceso = 1
-        ElseIf Not Me.get_CheckParamIsOnDate(NEO_DATA_VERSIONS.SYSTEM_FLAGS) And Me.neo.deviceInfo.etxFwVer >= 118 Then
+        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.SYSTEM_FLAGS) And Me.neo.deviceInfo.etxFwVer >= 118 Then
             Me.foGetSystemFlags()
             indice_proceso = 1
-        ElseIf Not Me.get_CheckParamIsOnDate(NEO_DATA_VERSIONS.FLEXNET) And Me.neo.deviceInfo.etxFwVer >= 121 Then
+        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.FLEXNET) And Me.neo.deviceInfo.etxFwVer >= 121 Then
             indice_proceso = 1
             Me.foGetFlexnetConfiguration(0)
-        ElseIf Not Me.get_CheckParamIsOnDate(NEO_DATA_VERSIONS.EXTENSION_ZM) And Me.neo.deviceInfo.etxFwVer >= 121 And Me.neo.deviceInfo.extension Then
+        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.EXTENSION_ZM) And Me.neo.deviceInfo.etxFwVer >= 121 And Me.neo.deviceInfo.extension Then
             indice_proceso = 1
             Me.foGetExtensionZoneManager()
-        ElseIf Not Me.get_CheckParamIsOnDate(NEO_DATA_VERSIONS.ZM_SOURCES) And Me.neo.deviceInfo.master Then
+        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.ZM_SOURCES) And Me.neo.deviceInfo.master Then
             If Me.neo.zm.sources Is Nothing Then
                 Me.foGetSourcesStatus(1)
             ElseIf Me.neo.zm.sources.Length = 0 Then
@@ -152,7 +149,7 @@ param_updating:
                 If indice_proceso = 0 Then Me.foGetSourcesStatus(1)
             End If
             indice_proceso = 1
-        ElseIf Not Me.get_CheckParamIsOnDate(NEO_DATA_VERSIONS.ZM_OUTPUTS) And Me.neo.deviceInfo.master Then
+        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.ZM_OUTPUTS) And Me.neo.deviceInfo.master Then
             If Me.neo.zm.outputs Is Nothing Then
                 Me.foGetOutputsStatus(1)
             ElseIf Me.neo.zm.outputs.Length = 0 Then
@@ -169,10 +166,10 @@ param_updating:
                 If indice_proceso = 0 Then Me.foGetOutputsStatus(1)
             End If
             indice_proceso = 1
-        ElseIf Not Me.get_CheckParamIsOnDate(NEO_DATA_VERSIONS.SOURCES_CN) And Me.neo.deviceInfo.etxFwVer >= 120 And Me.neo.deviceInfo.master Then
+        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.SOURCES_CN) And Me.neo.deviceInfo.etxFwVer >= 120 And Me.neo.deviceInfo.master Then
             indice_proceso = 1
             Me.foGetSourcesCNStatus()
-        ElseIf Not Me.get_CheckParamIsOnDate(NEO_DATA_VERSIONS.ZM_ZONES) And Me.neo.deviceInfo.master Then
+        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.ZM_ZONES) And Me.neo.deviceInfo.master Then
             If Me.neo.zm.zones Is Nothing Then
                 Me.foGetZonesStatus(1)
             ElseIf Me.neo.zm.zones.Length = 0 Then
@@ -189,7 +186,7 @@ param_updating:
                 If indice_proceso = 0 Then Me.foGetZonesStatus(1)
             End If
             indice_proceso = 1
-        ElseIf Not Me.get_CheckParamIsOnDate(NEO_DATA_VERSIONS.ZM_EXTRA_INFO) And Me.neo.deviceInfo.etxFwVer >= 120 And Me.neo.deviceInfo.master Then
+        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.ZM_EXTRA_INFO) And Me.neo.deviceInfo.etxFwVer >= 120 And Me.neo.deviceInfo.master Then
             indice_proceso = 1
             ' Reads are limited to one every 5 seconds and only start when no UDP file transfer
             ' runs in either direction. The tick counts as busy even when no read is started.
@@ -202,15 +199,15 @@ param_updating:
             End If
 
 
-        ElseIf Not Me.get_CheckParamIsOnDate(NEO_DATA_VERSIONS.SOURCES_BROADCAST) And Me.neo.deviceInfo.etxFwVer >= 120 And Me.neo.deviceInfo.master Then
+        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.SOURCES_BROADCAST) And Me.neo.deviceInfo.etxFwVer >= 120 And Me.neo.deviceInfo.master Then
             indice_proceso = 1
             Me.foGetSourcesBroadcast()
 
-        ElseIf Not Me.get_CheckParamIsOnDate(NEO_DATA_VERSIONS.OUTPUTS_FOR_SIME) And Me.neo.deviceInfo.master Then
+        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.OUTPUTS_FOR_SIME) And Me.neo.deviceInfo.master Then
             indice_proceso = 1
             Me.foGetOutputsStatus(1)
 
-        ElseIf Not Me.get_CheckParamIsOnDate(NEO_DATA_VERSIONS.ETX_COMM) And Me.neo.deviceInfo.etxFwVer >= 124 Then
+        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.ETX_COMM) And Me.neo.deviceInfo.etxFwVer >= 124 Then
             indice_proceso = 1
             Me.foGetETXCommConfig()
 
@@ -222,7 +219,7 @@ param_updating:
                 If indice_proceso > 0 Then
                     Exit For
                 Else
-                    If Not Me.get_CheckParamIsOnDate(param) Then
+                    If Not Me.CheckParamIsOnDate(param) Then
                         If param <> 27 Then
                             indice_proceso += 1
                             If param < 8 Then
@@ -432,7 +429,7 @@ salir:
             If Me.vumeters_read_mode_local Then nro_modulo = 20002 Else nro_modulo = 20044
             ' Under Sime, meters are skipped while set commands are queued or data is not fully
             ' synced. When read, they always use 20044.
-            If ConnectedFromSime And (Me.list_Set_Command_NEO240EN.Count > 0 Or Not Me.data_Version_Is_On_DateF(NEO_DATA_VERSIONS.ALL)) Then GoTo fin
+            If ConnectedFromSime And (Me.list_Set_Command_NEO240EN.Count > 0 Or Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.ALL)) Then GoTo fin
             If ConnectedFromSime Then nro_modulo = 20044
         End With
         comando = convert_Command_To_NEO240EN_Protocol(nro_modulo, 1, Nothing)

@@ -25,7 +25,7 @@ Partial Public Class NEO240EN
 
         If id = 0 Then
             neo.zm.sources = Nothing
-            NEO240EN_DATA_VERSION_IN_DLL(DATA_VER.SOURCES_STATUS) = version
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ZM_SOURCES) = version
             processingInProgress = False
             Exit Sub
         End If
@@ -111,7 +111,7 @@ Partial Public Class NEO240EN
         Next
 
         If ok Then
-            NEO240EN_DATA_VERSION_IN_DLL(DATA_VER.SOURCES_STATUS) = version
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ZM_SOURCES) = version
         Else
             Me.foGetSourcesStatus(prms)
         End If
@@ -140,7 +140,7 @@ Partial Public Class NEO240EN
 
         If items = 0 Then
             neo.zm.sources_cn = Nothing
-            NEO240EN_DATA_VERSION_IN_DLL(DATA_VER.SOURCES_CN_STATUS) = version
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.SOURCES_CN) = version
             processingInProgress = False
             Exit Sub
         End If
@@ -253,7 +253,7 @@ Partial Public Class NEO240EN
         Next
 
         If ok Then
-            NEO240EN_DATA_VERSION_IN_DLL(DATA_VER.SOURCES_CN_STATUS) = version
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.SOURCES_CN) = version
             Me.UpdateCobranetSourcesMapping()
         Else
             Me.foGetSourcesCNStatus()
@@ -290,7 +290,7 @@ exception_handler:
 
         If numOfOuts = 0 Then
             neo.zm.outputs = Nothing
-            NEO240EN_DATA_VERSION_IN_DLL(DATA_VER.OUTPUTS_STATUS) = version
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ZM_OUTPUTS) = version
             processingInProgress = False
             Exit Sub
         End If
@@ -393,7 +393,7 @@ exception_handler:
         Next
 
         If ok Then
-            NEO240EN_DATA_VERSION_IN_DLL(DATA_VER.OUTPUTS_STATUS) = version
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ZM_OUTPUTS) = version
             ' Update output zone relative volumes
             Me.refreshOutputZonesRelativeVolumes(False)
         Else
@@ -446,7 +446,7 @@ exception_handler:
             End If
         Next
 
-        If ok Then NEO240EN_DATA_VERSION_IN_DLL(DATA_VER.SIME_OUTPUTS_INFO) = version
+        If ok Then NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.OUTPUTS_FOR_SIME) = version
 
 exception_handler:
         processingInProgress = False

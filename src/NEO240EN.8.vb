@@ -33,16 +33,16 @@ Partial Public Class NEO240EN
 
         ' The frame is applied only while the stored buttons version equals the device's.
         ' Otherwise it is ignored.
-        If NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.BUTTONS_DATA_VERSION) <> NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.BUTTONS_DATA_VERSION) Then Exit Sub
+        If NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ACSI_BUTTONS) <> NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ACSI_BUTTONS) Then Exit Sub
 
         ' With no device table there is nothing to fill, so the version is taken as in sync.
         If neo.acsi.devices Is Nothing Then
-            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.BUTTONS_DATA_VERSION) = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.BUTTONS_DATA_VERSION)
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ACSI_BUTTONS) = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ACSI_BUTTONS)
             Exit Sub
         End If
 
         If neo.acsi.devices.Length <= 0 Then
-            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.BUTTONS_DATA_VERSION) = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.BUTTONS_DATA_VERSION)
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ACSI_BUTTONS) = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ACSI_BUTTONS)
             Exit Sub
         End If
 
@@ -120,7 +120,7 @@ Partial Public Class NEO240EN
         ' The first installed device still behind the device version is requested, one per frame.
         ' The stored version moves only once every installed device has caught up.
         For Each dev As sNEO240EN_ACSI_DEVICES_TABLE_INFO In neo.acsi.devices
-            If dev.installed And dev.btnDataVersion <> NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.BUTTONS_DATA_VERSION) Then
+            If dev.installed And dev.btnDataVersion <> NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ACSI_BUTTONS) Then
                 stOk = False
                 foGetAcsiButtonConfig(dev.addr)
                 Exit For
@@ -129,7 +129,7 @@ Partial Public Class NEO240EN
 
         If stOk Then
             'Versión de timbres recibida correctamente
-            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.BUTTONS_DATA_VERSION) = dataVer
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ACSI_BUTTONS) = dataVer
         End If
 
     End Sub
@@ -270,7 +270,7 @@ Partial Public Class NEO240EN
 
 
         ' The version is stored before the emergency event, so handlers already see it updated.
-        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.FLAGS_DATA_VERSION) = dataVer
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.SYSTEM_FLAGS) = dataVer
 
         If isFlags <> neo.systemStatus.EMG_Active Then
             RaiseEvent evEMGStatusChanged(myIpToText(neo.ethConfig.ip), neo.systemStatus.EMG_Active)
@@ -336,7 +336,7 @@ Partial Public Class NEO240EN
         ' The fifth VA byte is consumed so the layout stays aligned, but its value is discarded.
         neo.serialPorts.VA.workingInVccMode = False : udr += 1 'No se usa para VA.workingInVccMode pero para no romper se deja.
 
-        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.SERIAL_PORTS_DATA_VERSION) = dataVer
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.SERIAL_PORTS) = dataVer
 
     End Sub
 #End Region
@@ -420,7 +420,7 @@ Partial Public Class NEO240EN
             Next
 
         End If
-        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.VCC_DEVICES_DATA_VERSION) = dataVer
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.VCC_DEVICES) = dataVer
 TheEnd:
         descriptions = Nothing
         zones = Nothing
@@ -575,7 +575,7 @@ TheEnd:
 
         If Int32.TryParse(tmpZoneName, tmpItemsCount) = False Then GoTo Err
         '   Level 2
-        If tmpFileVer <> 1 Or ((tmpAudioAndZoneVer <> NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ZM_ITEM_NAMES)) And tmpAudioAndZoneVer <> 0) And neo.deviceInfo.etxFwVer < 124 Then
+        If tmpFileVer <> 1 Or ((tmpAudioAndZoneVer <> NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ZM_EXTRA_INFO)) And tmpAudioAndZoneVer <> 0) And neo.deviceInfo.etxFwVer < 124 Then
             '       El archivo no fue creado por esta versión, o el SIME y la NEO tienen distinta versión de Audio.
             foSetZmExtraInfoInitRequest()
             GoTo Err
@@ -917,7 +917,7 @@ WhereZoneManagerIsFound:
             foImportZoneManagerExtraInfo(ZMExtraInfoControl.fileName) '   Call the SM in NEO
         Else
             ' Names matched, so the version is taken as in sync.
-            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ZM_ITEM_NAMES) = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ZM_ITEM_NAMES)
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ZM_EXTRA_INFO) = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ZM_EXTRA_INFO)
         End If
         Exit Sub
 Err:
@@ -935,7 +935,7 @@ Err:
         End If
 
         ' -1 can never equal the Byte device version, so the names are fetched again.
-        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ZM_ITEM_NAMES) = -1
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ZM_EXTRA_INFO) = -1
 
     End Sub
 
@@ -979,7 +979,7 @@ Err:
 
         neo.zm.cnBroadcast.disabledSources = currentSources
 
-        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.CNS_BROADCAST) = dataVer
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.SOURCES_BROADCAST) = dataVer
 
     End Sub
 
@@ -992,5 +992,175 @@ Err:
 
 #Region "KILL CONNECTION"
 #End Region
+
+    ''' <summary>
+    ''' Installed events reply (20022), the answer to foGetInstalledEvents(startIndex). Same shape
+    ''' as the trigger, condition and action replies. After the 8-byte header: data version (1),
+    ''' event count (1), then records up to the end of the packet:
+    ''' position (1, one-based: E05 is 5 and goes to eInstalled(4)),
+    ''' flags (1, firmware 107 and later only: bit 6 = VA event; bit 5 = installed, as in the
+    ''' siblings, not stored), data length (1), name length (1), description length (1), then the
+    ''' event data, name and description, which are skipped.
+    ''' Only what the library reads is kept: eCount, the array length, id, vaEvent
+    ''' (fCheckValidTriggerCode, fCheckValidTriggersInCondition) and dataVer (fAskMissingEventsInfo).
+    ''' When every event carries the reply's version, slot INSTALLED_EVENTS is marked in sync.
+    ''' Otherwise the first stale position is requested again.
+    ''' </summary>
+    Private Sub procesa_Installed_Events_Response(ByRef command() As Byte)
+        Dim current As Integer = NEO240EN_COMMAND_HEADER_SIZE
+        Dim dataVer As Int16
+        Dim pos As Byte
+        Dim i As Integer
+
+        If Not packetHasBytes(command, current, 2) Then Exit Sub
+        dataVer = command(current)
+        current += 1
+        neo.events.eCount = command(current)
+        current += 1
+
+        If neo.events.eCount = 0 Then
+            neo.events.eInstalled = Nothing
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.INSTALLED_EVENTS) = dataVer
+            Exit Sub
+        End If
+
+        ReDim Preserve neo.events.eInstalled(neo.events.eCount - 1)
+        Dim flagsLen As Integer = If(neo.deviceInfo.etxFwVer >= 107, 1, 0)
+
+        Do While current < command.Length
+            pos = command(current)
+            If pos < 1 Or pos > neo.events.eInstalled.Length Then Exit Sub
+            current += 1
+            If Not packetHasBytes(command, current, flagsLen + 3) Then Exit Sub
+
+            Dim isVA As Boolean = False
+            If flagsLen > 0 Then
+                isVA = (command(current) And BIT_6) <> 0
+                current += 1
+            End If
+            ' data + name + description lengths: the record body is skipped.
+            Dim bodyLen As Integer = CInt(command(current)) + command(current + 1) + command(current + 2)
+            current += 3
+            If Not packetHasBytes(command, current, bodyLen) Then Exit Sub
+            current += bodyLen
+
+            neo.events.eInstalled(pos - 1).id = pos
+            neo.events.eInstalled(pos - 1).vaEvent = isVA
+            neo.events.eInstalled(pos - 1).dataVer = dataVer
+        Loop
+
+        For i = 1 To neo.events.eInstalled.Length
+            If neo.events.eInstalled(i - 1).dataVer <> dataVer Then
+                foGetInstalledEvents(CByte(i))
+                Exit Sub
+            End If
+        Next
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.INSTALLED_EVENTS) = dataVer
+    End Sub
+
+    ''' <summary>
+    ''' Installed presets reply (20025), the answer to foGetInstalledPresets(startIndex). After the
+    ''' 8-byte header: data version (1), preset count (1), then records up to the end of the
+    ''' packet: position (1, zero-based, the numbering startIndex uses: the param updater asks
+    ''' foGetInstalledPresets(0) and foGetInstalledPresets(arrayIndex)), date (6: year - 2000,
+    ''' month, day, hour, minute, second, as foSetTime sends it), name length (1), description
+    ''' length (1), name, description. Date, name and description are skipped.
+    ''' Only what the library reads is kept: the array length, id and dataVer (param updater,
+    ''' compared with slot INSTALLED_PRESETS). When every preset carries the reply's version the
+    ''' slot is marked in sync; otherwise the first stale position is requested again.
+    ''' </summary>
+    Private Sub procesa_Installed_Presets_Response(ByRef command() As Byte)
+        Dim current As Integer = NEO240EN_COMMAND_HEADER_SIZE
+        Dim dataVer As Int16
+        Dim count As Byte
+        Dim pos As Byte
+        Dim i As Integer
+
+        If Not packetHasBytes(command, current, 2) Then Exit Sub
+        dataVer = command(current)
+        current += 1
+        count = command(current)
+        current += 1
+
+        If count = 0 Then
+            neo.presets = Nothing
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.INSTALLED_PRESETS) = dataVer
+            Exit Sub
+        End If
+
+        ReDim Preserve neo.presets(count - 1)
+
+        Do While current < command.Length
+            pos = command(current)
+            If pos >= neo.presets.Length Then Exit Sub
+            current += 1
+            If Not packetHasBytes(command, current, 8) Then Exit Sub
+            ' date (6) + name length + description length: the record body is skipped.
+            Dim bodyLen As Integer = 6 + 2 + CInt(command(current + 6)) + command(current + 7)
+            If Not packetHasBytes(command, current, bodyLen) Then Exit Sub
+            current += bodyLen
+
+            neo.presets(pos).id = pos
+            neo.presets(pos).dataVer = dataVer
+        Loop
+
+        For i = 0 To neo.presets.Length - 1
+            If neo.presets(i).dataVer <> dataVer Then
+                foGetInstalledPresets(CByte(i))
+                Exit Sub
+            End If
+        Next
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.INSTALLED_PRESETS) = dataVer
+    End Sub
+
+    ''' <summary>
+    ''' RS-485 self-test result (20049). No data version: this record has no slot in
+    ''' NEO_DATA_VERSIONS. After the 8-byte header one byte of flags: bit 0 = test error,
+    ''' bit 1 = VA to PA error, bit 2 = PA to VA error. lastExecution is the time the reply
+    ''' arrived. Fills serial_selftest_result, which nothing in the library reads yet.
+    ''' </summary>
+    Private Sub procesa_Serial_Self_Test_Result(ByRef command() As Byte)
+        Dim udr As Integer = NEO240EN_COMMAND_HEADER_SIZE
+        If Not packetHasBytes(command, udr, 1) Then Exit Sub
+
+        Dim flags As Byte = command(udr)
+        serial_selftest_result.test_error = (flags And BIT_0) <> 0
+        serial_selftest_result.VA_to_PA_error = (flags And BIT_1) <> 0
+        serial_selftest_result.PA_to_VA_error = (flags And BIT_2) <> 0
+        serial_selftest_result.lastExecution = DateTime.Now
+    End Sub
+
+    ''' <summary>
+    ''' Player status reply (20055). No data version: this record has no slot in
+    ''' NEO_DATA_VERSIONS. After the 8-byte header: slot count (1), then 6 bytes per slot, slot 1
+    ''' first (playerSlots(0)): status (1, PLAYER_SLOT_STATUS, 0 = idle), remaining repetitions
+    ''' (1), message id (1, signed), message length as minutes (1) and seconds (1) like the audio
+    ''' record info reply, id of the event that started the message (1).
+    ''' neo.playerSlots is replaced only when the whole reply is present.
+    ''' </summary>
+    Private Sub procesa_Player_Status(ByRef command() As Byte)
+        Dim udr As Integer = NEO240EN_COMMAND_HEADER_SIZE
+        Dim count As Byte
+        Dim i As Integer
+
+        If Not packetHasBytes(command, udr, 1) Then Exit Sub
+        count = command(udr)
+        udr += 1
+        If count = 0 Then
+            neo.playerSlots = Nothing
+            Exit Sub
+        End If
+        If Not packetHasBytes(command, udr, CInt(count) * 6) Then Exit Sub
+
+        Dim slots(count - 1) As stNEO240EN_PLAYER_SLOT
+        For i = 0 To count - 1
+            slots(i).status = command(udr) : udr += 1
+            slots(i).remainigRep = command(udr) : udr += 1
+            slots(i).msgId = myCSByte(command(udr)) : udr += 1
+            slots(i).msgLen = New TimeSpan(0, command(udr), command(udr + 1)) : udr += 2
+            slots(i).activeEventId = command(udr) : udr += 1
+        Next
+        neo.playerSlots = slots
+    End Sub
 
 End Class

@@ -9,8 +9,6 @@ Partial Class NEO240EN
     Private Semaforo_Lista_Get_NEO240EN As Semaphore
     Dim sckBroadcast As Tools.UDPBroadcast
     Dim list_Get_Command_NEO240EN As Collection
-    <NonSerialized()> Dim NEO240EN_LAST_SET_COMMAND_SENT As Date
-    <NonSerialized()> Dim NEO240EN_ENABLE_PARAM_UPDATER As Boolean
 
 #Region " Manejo de Lista de Comandos "
     Private Sub procesa_ETX_Comm_Read_Registers_v1(ByRef command() As Byte)
@@ -499,7 +497,7 @@ ex1:
             If neo_off.zm.outputs Is Nothing Then Return
             For outCounter = 0 To neo_off.zm.outputs.Length - 1
                 With neo_off.zm.outputs(outCounter)
-                    If (.zone = 0) Or (Not get_CheckParamIsOnDate(NEO_DATA_VERSIONS.ZM_ZONES)) Then      'Local channel.
+                    If (.zone = 0) Or (Not CheckParamIsOnDate(NEO_DATA_VERSIONS.ZM_ZONES)) Then      'Local channel.
                         u = CSByte(0)
                     ElseIf neo_off.zm.zones Is Nothing Then
                         u = CSByte(0)
@@ -518,7 +516,7 @@ ex1:
             If neo.zm.outputs Is Nothing Then Return
             For outCounter = 0 To neo.zm.outputs.Length - 1
                 With neo.zm.outputs(outCounter)
-                    If (.zone = 0) Or (Not get_CheckParamIsOnDate(NEO_DATA_VERSIONS.ZM_ZONES)) Then      'Local channel.
+                    If (.zone = 0) Or (Not CheckParamIsOnDate(NEO_DATA_VERSIONS.ZM_ZONES)) Then      'Local channel.
                         u = CSByte(0)
                     ElseIf neo.zm.zones Is Nothing Then
                         u = CSByte(0)

@@ -22,8 +22,6 @@ Partial Public Class NEO240EN
     Private NEO240EN_AUDIO_RECORD_ON_DATE As Boolean = False
     Private neo_device_date_time_received As Boolean = False
     Private vumeters_read_mode_local As Boolean = False
-    Private NEO240EN_LAST_SET_COMMAND_SENT As Date = Date.Now
-    Private NEO240EN_ENABLE_PARAM_UPDATER As Boolean = False
     Private last_Get_Command_Retries As Byte = 0
 
     Private dllPath As String = System.AppDomain.CurrentDomain.BaseDirectory
@@ -38,7 +36,7 @@ Partial Public Class NEO240EN
     Private NEO240EN_Broadcast_Mode As Boolean = False
     Private _disposed As Boolean = False
     Private enableTimeAutoUpdate As Boolean = True
-    Private errorsVector As List(Of sErrorsVector) = Nothing
+    Private errorsVector As Boolean() = Nothing
 
 #Region "EMERGENCY MODE CONTROL"
     Private EnableAllActionsInEMG As Boolean = False
@@ -53,9 +51,6 @@ Partial Public Class NEO240EN
     Private FlexImportResultOK As Boolean = False
 #End Region
 
-#Region "FLEX LINK MONITOR READBACK"
-    Private FlexLinkMonitorReadbackMutex As Mutex = New Mutex()
-#End Region
 
     Private myPid As Integer = 0
 
@@ -457,6 +452,64 @@ Partial Public Class NEO240EN
 #End Region
 
 #Region "NEO: GENERAL"
+
+    ''' <summary>
+    ''' Opens the connection to the device at ip and UDP port: creates the sockets, the command
+    ''' lists and their semaphores, the version tables and the timers, and starts the sending
+    ''' thread and the ping. Connected turns True on the first ping tick.
+    ''' </summary>
+    Public Function pOpen(ByVal ip As String, ByVal port As Integer) As Collection
+        NEO_IP = ip
+        NEO_Port = port
+        NEO240EN_ONLINE = True
+
+        Semaforo_Lista_Set_NEO240EN = New Semaphore(1, 1)
+        Semaforo_Lista_Get_NEO240EN = New Semaphore(1, 1)
+        list_Set_Command_NEO240EN = New Collection
+        list_Get_Command_NEO240EN = New Collection
+
+        ReDim NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.TOTAL_COUNT - 1)
+        ReDim NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.TOTAL_COUNT - 1)
+        ReDim NEO240EN_DATA_VERSION_SYNC_ENABLE(NEO_DATA_VERSIONS.TOTAL_COUNT - 1)
+        For i As Integer = 0 To NEO240EN_DATA_VERSION_IN_DLL.Length - 1
+            NEO240EN_DATA_VERSION_IN_DLL(i) = -1
+        Next
+        For Each group As NEO_DATA_VERSIONS In {NEO_DATA_VERSIONS.NEO_DEVICE_INFO, NEO_DATA_VERSIONS.SYSTEM_FLAGS, NEO_DATA_VERSIONS.ZM_ZONES,
+                                                NEO_DATA_VERSIONS.ZM_SOURCES, NEO_DATA_VERSIONS.ZM_OUTPUTS, NEO_DATA_VERSIONS.SOURCES_CN,
+                                                NEO_DATA_VERSIONS.ZM_EXTRA_INFO}
+            SetParameterSyncEnable(group, True)
+        Next
+
+        With vumetros
+            ReDim .inCh(7) : ReDim .sense(7) : ReDim .outCh(7) : ReDim .adc_adau(7) : ReDim .adc_uC(7)
+            ReDim .dc_on(1) : ReDim .vBat(1) : ReDim .ac_F(1) : ReDim .ac_V(1) : ReDim .ac_I(1) : ReDim .ac_P(1)
+        End With
+        ReDim supervisionData.amp(1)
+        ReDim supervisionData.ch(7)
+        th.fileMutex = New Mutex()
+        ZMExtraInfoControl.semaphore = New Semaphore(1, 1)
+        ZMExtraInfoControl.fileName = Path.Combine(workingPath, ZM_EXTRA_INFO_IMPORT_FILENAME)
+
+        sckUnicast = New Tools.UDP(ip, port)
+        AddHandler sckUnicast.DataArrival, AddressOf sckUnicast_DataArrival
+        sckBroadcast = New Tools.UDPBroadcast(ip, port)
+        AddHandler sckBroadcast.DataArrival, AddressOf sckBroadcast_DataArrival
+
+        ' 500 ms between pings, as OnTimedEvent_tmrPingUnicast counts its ticks.
+        tmrPingUnicast = New System.Timers.Timer(500)
+        AddHandler tmrPingUnicast.Elapsed, AddressOf OnTimedEvent_tmrPingUnicast
+        ' The first ping tick starts the updater; startVumetersRead starts the vumeters.
+        tmrParamUpdater = New System.Timers.Timer(TIMER_PERIOD_NORMAL)
+        AddHandler tmrParamUpdater.Elapsed, AddressOf OnTimedEvent_tmrParamUpdater
+        tmrVumetersRead = New System.Timers.Timer(VUM_READ_PERIOD)
+        AddHandler tmrVumetersRead.Elapsed, AddressOf OnTimedEvent_tmrVumetersRead
+
+        Hebra = New Thread(AddressOf Main)
+        Hebra.IsBackground = True
+        Hebra.Start()
+        tmrPingUnicast.Start()
+        Return NEO_EXIT(NEO_RESULT.OK)
+    End Function
 
     ''' <summary>
     ''' Same as calling Dispose.

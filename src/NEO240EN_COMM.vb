@@ -647,6 +647,29 @@ Partial Public Class NEO240EN
     ''' write. Without it, sends the end-of-transfer command for filename. Any runtime error returns
     ''' UNKNOWN_ERROR.
     ''' </summary>
+    ''' <summary>
+    ''' The firmware image format is not known here: a file passes when it exists and is not over
+    ''' FILE_MAX_LENGHT_BYTES.
+    ''' </summary>
+    Private Function fCheckValidFirmwareFile(ByVal filename As String) As Boolean
+        Return IO.File.Exists(filename) AndAlso New IO.FileInfo(filename).Length <= FILE_MAX_LENGHT_BYTES
+    End Function
+
+    ''' <summary>
+    ''' The model is not read from the image, so every file is of UNKNOWN model.
+    ''' </summary>
+    Private Function fGetNeoModelFromFirmwareFile(ByVal filename As String) As NEO_DEVICE_MODELS
+        Return NEO_DEVICE_MODELS.UNKNOWN
+    End Function
+
+    Private Function fCheckValidFrontalFW(ByVal filename As String) As Boolean
+        Return fCheckValidFirmwareFile(filename)
+    End Function
+
+    Private Function fCheckIsBundleFile(ByVal filename As String) As Boolean
+        Return False
+    End Function
+
     Private Function foSetNEOFirmwareUpdate(ByVal filename As String, Optional ByVal sendFile As Boolean = True, Optional ByVal abortIfNotSameModel As Boolean = False) As Collection
 
         On Error GoTo L1
@@ -726,7 +749,7 @@ Partial Public Class NEO240EN
 
             ' Throws if the slot file still exists, which ends in UNKNOWN_ERROR.
             IO.File.Copy(filename, destFilepath)
-            Return foUdpFileStartWrite(destFilepath, FILE_OP_CODE.FIRMWARE)
+            Return foUdpFileStartWrite(destFilepath, SD_CARDS.ETX, True)
 
         Else
 

@@ -196,7 +196,7 @@ Imports MELDAREL.Tools
     ''' The class is Serializable. NonSerialized fields come back at their defaults after
     ''' deserialization: DateTime.MinValue and False here.
     ''' </summary>
-    <NonSerialized()> Private NEO240EN_LAST_SET_COMMAND_SENT As DateTime
+    <NonSerialized()> Private NEO240EN_LAST_SET_COMMAND_SENT As DateTime = Date.Now
     <NonSerialized()> Private NEO240EN_ENABLE_PARAM_UPDATER As Boolean
 
 
@@ -208,8 +208,6 @@ Imports MELDAREL.Tools
     Private NEO_IP As String
     Private NEO_Port As Integer
 
-
-    <NonSerialized()> Private FlexLinkMonitorReadbackMutex As Threading.Mutex
 
     ''' <summary>
     ''' Like the fields above, these structures return at their default values after
@@ -233,6 +231,31 @@ Imports MELDAREL.Tools
     Private Const UDP_FILE As Integer = 3
     Private Const UDP_FLEXNET As Integer = 4
     Private Const UDP_NOTIFY As Integer = 5
+
+    ''' <summary>
+    ''' Every reply's payload starts at byte 8.
+    ''' </summary>
+    Private Const NEO240EN_COMMAND_HEADER_SIZE As Integer = 8
+
+    Private Const BIT_0 As Integer = 1 << 0
+    Private Const BIT_1 As Integer = 1 << 1
+    Private Const BIT_2 As Integer = 1 << 2
+    Private Const BIT_3 As Integer = 1 << 3
+    Private Const BIT_4 As Integer = 1 << 4
+    Private Const BIT_5 As Integer = 1 << 5
+    Private Const BIT_6 As Integer = 1 << 6
+    Private Const BIT_7 As Integer = 1 << 7
+    Private Const BIT_8 As Integer = 1 << 8
+    Private Const BIT_9 As Integer = 1 << 9
+
+    ''' <summary>
+    ''' ETX firmware versions as etxFwVer holds them: 1.20 is 120.
+    ''' </summary>
+    Private Enum FW_VER As Integer
+        FW_1_20 = 120
+        FW_1_21 = 121
+        FW_1_25 = 125
+    End Enum
 
 #End Region
 
@@ -667,6 +690,19 @@ Imports MELDAREL.Tools
     Private Const NEO240EN_COMMAND_UDP_FILE_ACCEPT_TRANSFER As UInt16 = 40007
     Private Const NEO240EN_COMMAND_UDP_FILE_DENY_TRANSFER As UInt16 = 40008
     Private Const NEO240EN_COMMAND_UDP_FILE_DELETE As UInt16 = 40009
+
+    Private Enum UDP_FILE_OP_CODES As UInt16
+        READ = NEO240EN_COMMAND_UDP_FILE_READ
+        WRITE = NEO240EN_COMMAND_UDP_FILE_WRITE
+        FILE_PACKET = NEO240EN_COMMAND_UDP_FILE_DATA
+        ACK = NEO240EN_COMMAND_UDP_FILE_ACK
+        NACK = NEO240EN_COMMAND_UDP_FILE_NACK
+        ABORT = NEO240EN_COMMAND_UDP_FILE_ABORT
+        DIRECTORY_SCAN = NEO240EN_COMMAND_UDP_FILE_DIRECTORY_SCAN
+        TRANSFER_ACCEPTED = NEO240EN_COMMAND_UDP_FILE_ACCEPT_TRANSFER
+        TRANSFER_DENIED = NEO240EN_COMMAND_UDP_FILE_DENY_TRANSFER
+        DELETE = NEO240EN_COMMAND_UDP_FILE_DELETE
+    End Enum
 
     '//----------
 

@@ -143,6 +143,59 @@ Partial Public Class NEO240EN
 
     End Sub
     ''' <summary>
+    ''' Device info reply (20012). After the 8-byte header: data version (1), model code (1),
+    ''' flags (1: bit 0 master, bit 1 extension), outputs count (1), conductor priority (1),
+    ''' installation version (4, big-endian), IP address (4), then five 16-byte ASCII fields padded
+    ''' with zeros: model, serial, SO version, AP version ("V01.25.01.03": ETX firmware 1.25, front
+    ''' firmware 1.03) and bootloader version. 101 bytes in all.
+    ''' </summary>
+    Private Sub procesa_Neo_Device_Info(ByRef command() As Byte)
+        Dim udr As UInt16 = NEO240EN_COMMAND_HEADER_SIZE
+        Dim previousInstallation As UInt32 = neo.deviceInfo.installationVersion
+
+        If command.Length < NEO240EN_COMMAND_HEADER_SIZE + 13 + 5 * 16 Then Exit Sub
+
+        Dim dataVer As UInt16 = command(udr) : udr += 1
+        With neo.deviceInfo
+            .modelCode = command(udr) : udr += 1
+            .master = (command(udr) And BIT_0) <> 0
+            .extension = (command(udr) And BIT_1) <> 0 : udr += 1
+            .outputsCount = command(udr) : udr += 1
+            .conductorPriority = command(udr) : udr += 1
+            Array.Reverse(command, udr, 4)
+            .installationVersion = BitConverter.ToUInt32(command, udr) : udr += 4
+            neo.ethConfig.ip = New Byte(3) {}
+            Array.Copy(command, udr, neo.ethConfig.ip, 0, 4) : udr += 4
+            .modelo = fCleanNeoModelString(System.Text.Encoding.ASCII.GetString(command, udr, 16)) : udr += 16
+            .serial = fCleanNeoSerialString(System.Text.Encoding.ASCII.GetString(command, udr, 16)) : udr += 16
+            .so_ver = fCleanNeoSOVerString(System.Text.Encoding.ASCII.GetString(command, udr, 16)) : udr += 16
+            .ap_ver = fCleanNeoAPVerString(System.Text.Encoding.ASCII.GetString(command, udr, 16)) : udr += 16
+            .bootloader_ver = fCleanNeoAPVerString(System.Text.Encoding.ASCII.GetString(command, udr, 16)) : udr += 16
+            .etxFwVer = getETXNumericFwVer(.ap_ver)
+            .frontFwVer = getFrontNumericFwVer(.ap_ver)
+        End With
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.NEO_DEVICE_INFO) = dataVer
+
+        If previousInstallation <> neo.deviceInfo.installationVersion Then
+            RaiseEvent evInstallationVersionChanged(myIpToText(neo.ethConfig.ip), neo.deviceInfo.installationVersion)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Device time reply (20041), in the layout that foSetTime sends: year - 2000, month, day,
+    ''' hour, minute, second, one byte each after the 8-byte header.
+    ''' </summary>
+    Private Sub procesa_Device_Time(ByRef command() As Byte)
+        Dim udr As Integer = NEO240EN_COMMAND_HEADER_SIZE
+        If command.Length < udr + 6 Then Exit Sub
+        Try
+            neo_device_date_time = New DateTime(2000 + command(udr), command(udr + 1), command(udr + 2), command(udr + 3), command(udr + 4), command(udr + 5))
+            neo_device_date_time_received = True
+        Catch ex As ArgumentOutOfRangeException
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Needs 8 + 2 amps × 16 + 8 channels × 24 = 232 bytes for the fixed part.
     ''' amp_supervisor_new_data is raised only after every field has been written.
     ''' </summary>

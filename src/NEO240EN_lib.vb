@@ -22,7 +22,7 @@ Partial Public Class NEO240EN
     <NonSerialized()>
     Private FlexLinkMonitorReadback() As sNEO240EN_FLEXNET_LINK_MONITOR_NODE
     <NonSerialized()>
-    Private FlexLinkMonitorReadbackMutex As Mutex
+    Private FlexLinkMonitorReadbackMutex As Mutex = New Mutex()
 
 #End Region
 
@@ -687,5 +687,25 @@ Err_Proc:
         NEO240EN_DATA_VERSION_IN_DLL(43) = templateID
     End Sub
 #End Region
+
+    ''' <summary>
+    ''' The configuration the jobs work on: the device's (neo) when Online, else the offline one.
+    ''' </summary>
+    Private Function foGetWorkingNeoObject() As sNEO240EN_NEO_CONFIG
+        If Online Then Return neo
+        Return neo_off
+    End Function
+
+    ''' <summary>
+    ''' Deletes the file if present and never throws. True when the file is gone.
+    ''' </summary>
+    Private Shared Function TryDeleteFile(ByVal path As String) As Boolean
+        Try
+            If IO.File.Exists(path) Then IO.File.Delete(path)
+            Return Not IO.File.Exists(path)
+        Catch
+            Return False
+        End Try
+    End Function
 
 End Class

@@ -489,6 +489,10 @@ Partial Public Class NEO240EN
         th.fileMutex = New Mutex()
         ZMExtraInfoControl.semaphore = New Semaphore(1, 1)
         ZMExtraInfoControl.fileName = Path.Combine(workingPath, ZM_EXTRA_INFO_IMPORT_FILENAME)
+        With ZMExtraInfoControl
+            .removedSources = {} : .removedOutputs = {} : .removedZones = {}
+            .newSourcesInfoId = {} : .newSourcesInfoName = {} : .newSourcesInfoDesc = {}
+        End With
 
         sckUnicast = New Tools.UDP(ip, port)
         AddHandler sckUnicast.DataArrival, AddressOf sckUnicast_DataArrival

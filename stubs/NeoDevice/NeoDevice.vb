@@ -53,6 +53,11 @@ Public Class NeoDevice
     Public Emergency As Boolean
     Public AcsiMode As Boolean
     Public PingCount As Integer
+    Public AmpTemperature As Single = 41.5F
+    Public LoadOhms As Single = 100
+
+    Private ReadOnly supervision As Timer
+    Private lastPeer As IPEndPoint
 
     Private ReadOnly socket As UdpClient
     Private clockOffset As TimeSpan
@@ -83,6 +88,18 @@ Public Class NeoDevice
         socket = New UdpClient(New IPEndPoint(IPAddress.Loopback, port))
         Dim t As New Thread(AddressOf ReceiveLoop) With {.IsBackground = True}
         t.Start()
+        supervision = New Timer(AddressOf SendSupervision, Nothing, 1000, 1000)
+    End Sub
+
+    ''' <summary>
+    ''' Changes the system or zone states (emergency, ACSI mode, zone faults and disarms) and moves
+    ''' the versions of the groups that report them.
+    ''' </summary>
+    Public Sub Change(apply As Action)
+        SyncLock Me
+            apply()
+            Bump(SYSTEM_FLAGS) : Bump(ZM_ZONES) : Bump(ZM_OUTPUTS)
+        End SyncLock
     End Sub
 
     Public ReadOnly Property Port As Integer
@@ -102,6 +119,7 @@ Public Class NeoDevice
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        supervision.Dispose()
         socket.Close()
     End Sub
 
@@ -151,6 +169,7 @@ Public Class NeoDevice
     Private Sub Handle(cmd As Integer, rw As Byte, p As Byte(), peer As IPEndPoint)
         Select Case rw
             Case 1
+                lastPeer = peer
                 Dim reply As Byte() = GetReply(cmd, p)
                 If reply IsNot Nothing Then Send(peer, cmd, 1, reply)
             Case 2
@@ -178,6 +197,50 @@ Public Class NeoDevice
     Private Function ZoneFlags(z As Zone) As Integer
         Return If(z.Mute, 1, 0) Or If(z.Fault, 16, 0) Or If(Emergency, 32, 0) Or If(z.Disarmed, 4096, 0)
     End Function
+
+    Private Shared Sub PutFloat(b As List(Of Byte), v As Single)
+        b.AddRange(BitConverter.GetBytes(v).Reverse())
+    End Sub
+
+    ''' <summary>Meter level: -100 when muted, else the gain.</summary>
+    Private Shared Function Level(gain As SByte, muted As Boolean) As SByte
+        Return If(muted, CSByte(-100), gain)
+    End Function
+
+    Private Function OutputLevel(o As Output) As SByte
+        Return Level(o.Gain, o.Mute Or Zones(o.Zone - 1).Mute)
+    End Function
+
+    ''' <summary>
+    ''' Amplifier supervision (20026), sent on its own every second to the driver that asked
+    ''' last: 2 amplifiers (temperature, ready A, ready B, overload), then for each output its
+    ''' voltage on a 100 V line at its level, current, load, DSP and amplifier level and gain,
+    ''' the same again as means, and status flags (1: fault) with accuracy.
+    ''' </summary>
+    Private Sub SendSupervision(state As Object)
+        SyncLock Me
+            If lastPeer Is Nothing Then Return
+            Dim b As New List(Of Byte)
+            For a As Integer = 0 To 1
+                PutFloat(b, AmpTemperature) : PutFloat(b, 1) : PutFloat(b, 1) : PutFloat(b, 0)
+            Next
+            For pass As Integer = 1 To 2
+                For Each o In Outputs
+                    Dim lvl As SByte = OutputLevel(o)
+                    Dim volts As Single = If(lvl = -100, 0, CSng(100 * 10 ^ (lvl / 20)))
+                    PutFloat(b, volts) : PutFloat(b, volts / LoadOhms) : PutFloat(b, LoadOhms)
+                    PutFloat(b, lvl) : PutFloat(b, lvl) : PutFloat(b, o.Gain)
+                Next
+            Next
+            For Each o In Outputs
+                PutBE(b, If(Zones(o.Zone - 1).Fault, 1, 0)) : PutFloat(b, 1)
+            Next
+            Try
+                Send(lastPeer, 20026, 1, b.ToArray())
+            Catch ex As ObjectDisposedException
+            End Try
+        End SyncLock
+    End Sub
 
     Private Function GetReply(cmd As Integer, p As Byte()) As Byte()
         Dim b As New List(Of Byte)
@@ -226,6 +289,22 @@ Public Class NeoDevice
                     PutBE(b, id) : b.Add(CByte(o.Gain And 255)) : PutBE(b, If(o.Mute, 1, 0)) : PutBE(b, 0) : PutBE(b, o.Zone)
                     b.Add(Zones(o.Zone - 1).Source) : b.Add(0) : b.Add(If(Zones(o.Zone - 1).Fault, CByte(16), CByte(0)))
                     b.Add(0) : b.Add(0) : b.Add(0)
+                Next
+            Case 20002 ' local meters: peak, RMS and peak B of the 8 inputs, then the rest at 0
+                For Each s In Sources
+                    For k As Integer = 1 To 3
+                        PutFloat(b, Level(s.Gain, s.Mute))
+                    Next
+                Next
+                b.AddRange(New Byte(452 - b.Count - 1) {})
+            Case 20044 ' zone manager meters: sources, then outputs
+                PutBE(b, Sources.Count)
+                For Each s In Sources
+                    b.Add(CByte(Level(s.Gain, s.Mute) And 255))
+                Next
+                PutBE(b, Outputs.Count)
+                For Each o In Outputs
+                    b.Add(CByte(OutputLevel(o) And 255))
                 Next
             Case 20041 ' clock: year - 2000, month, day, hour, minute, second
                 Dim t = Clock

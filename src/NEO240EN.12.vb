@@ -69,7 +69,7 @@ Partial Public Class NEO240EN
         End If
 
         ' An id equal to the array length is valid because ids are 1-based.
-        If zoneId > neoTmp.zm.zones.Length Then
+        If zoneId < 1 Or zoneId > neoTmp.zm.zones.Length Then
             Return NEO_EXIT(NEO_RESULT.ERROR_ITEM_DOESNT_EXIST)
         End If
 

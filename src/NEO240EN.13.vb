@@ -722,7 +722,10 @@ claveErr:
         'Ver si ya se actulizo la tabla.
         If NEO240EN_DATA_VERSION_IN_DLL(32) <> NEO240EN_DATA_VERSION_IN_NEO(32) Then Exit Sub
 
-        If neo.acsi.devices Is Nothing Then NEO240EN_DATA_VERSION_IN_DLL(33) = NEO240EN_DATA_VERSION_IN_NEO(33)
+        If neo.acsi.devices Is Nothing Then
+            NEO240EN_DATA_VERSION_IN_DLL(33) = NEO240EN_DATA_VERSION_IN_NEO(33)
+            Exit Sub
+        End If
         If startAddr = 0 Then
             cont = True
             For Each dev As sNEO240EN_ACSI_DEVICES_TABLE_INFO In neo.acsi.devices

@@ -336,6 +336,7 @@ Partial Public Class NEO240EN
             ' A "V" code takes the event number from data byte 0 and the activation type from data
             ' byte 1.
             Case "V"c
+                If trig.data Is Nothing Then Return Nothing
                 If trig.data.Length < 2 Then Return Nothing
 
                 id = trig.id

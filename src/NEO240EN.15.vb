@@ -404,7 +404,7 @@ Partial Public Class NEO240EN
         Dim element_t As UInt16
         Dim sources() As UInt16
         'Get the params
-        mute = BitConverter.ToInt16(act.action, index)
+        mute = BitConverter.ToUInt16(act.action, index)
         ' Only 0x0000 to 0x0FFF is accepted. Any nonzero value in that range means mute on, and
         ' zero means mute off.
         If ((mute And &HF000US) <> &H0US) Then Return Nothing

@@ -255,10 +255,8 @@ Partial Public Class NEO240EN
         If (count < 4) Then Exit Function
 
         'enable=1 ó disable=0 (pos=4, len=2)
-        enabled = CUShort(BitConverter.ToInt16(act.action, ptrb)) : ptrb += 2
-        ' The enable word is read as Int16 first, so a value with the top bit set makes CUShort
-        ' throw OverflowException before this test. Otherwise only the low 12 bits may be set: any
-        ' non-zero value means enabled, zero means disabled.
+        enabled = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
+        ' Only the low 12 bits may be set: any non-zero value means enabled, zero means disabled.
         If (enabled And &HF000) <> 0 Then Exit Function
         Dim evocated As Boolean
         If (enabled > 0) Then evocated = True Else evocated = False
@@ -357,7 +355,7 @@ Partial Public Class NEO240EN
         If (count < 4) Then Exit Function
 
         'enable=1 ó disable=0 (pos=4, len=2)
-        enabled = CUShort(BitConverter.ToInt16(act.action, ptrb)) : ptrb += 2
+        enabled = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
         If (enabled And &HF000) <> 0 Then Exit Function
         Dim alerted As Boolean
         If (enabled > 0) Then alerted = True Else alerted = False
@@ -451,7 +449,7 @@ Partial Public Class NEO240EN
         If (count < 4) Then Exit Function
 
         'enable=1 ó disable=0 (pos=4, len=2)
-        enabled = CUShort(BitConverter.ToInt16(act.action, ptrb)) : ptrb += 2
+        enabled = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
         If (enabled And &HF000) <> 0 Then Exit Function
         Dim set_emg As Boolean
         If (enabled > 0) Then set_emg = True Else set_emg = False
@@ -546,13 +544,13 @@ Partial Public Class NEO240EN
                     If v < 20 Then Exit Function
                 ElseIf (trigCode.Chars(0) = "E"c) Then
                     If neo.events.eInstalled Is Nothing Then Exit Function
-                    If neo.events.eInstalled.Length < v Then Exit Function
+                    If v < 1 Or neo.events.eInstalled.Length < v Then Exit Function
                     ' The event number is one-based: E05 looks at eInstalled(4), which must have
                     ' its vaEvent flag set.
                     If Not neo.events.eInstalled(v - 1).vaEvent Then Exit Function
                 ElseIf (trigCode.Chars(0) = "C"c) Then
                     If neo.events.cInstalled Is Nothing Then Exit Function
-                    If neo.events.cInstalled.Length < v Then Exit Function
+                    If v < 1 Or neo.events.cInstalled.Length < v Then Exit Function
                     If Not fCheckValidTriggersInCondition(neo.events.cInstalled(v - 1).expr, True) Then Exit Function
                 End If
                 Return True
@@ -565,7 +563,7 @@ Partial Public Class NEO240EN
 
     End Function
 
-    Private Function fCheckValidTriggersInCondition(ByVal condition As String, Optional ByVal forVA As Boolean = False) As Boolean
+    Private Function fCheckValidTriggersInCondition(ByVal condition As String, Optional ByVal forVA As Boolean = False, Optional ByVal depth As Integer = 0) As Boolean
 
         fCheckValidTriggersInCondition = False
 
@@ -631,15 +629,17 @@ Partial Public Class NEO240EN
                         'deben estar seleccionados para VA en la configuración del evento.
                     ElseIf chack = "E"c Then
                         If (neo.events.eInstalled Is Nothing) Then Exit Function
-                        If (neo.events.eInstalled.Length < code_val) Then Exit Function
+                        If (code_val < 1 Or neo.events.eInstalled.Length < code_val) Then Exit Function
                         ' code_val is one-based: E03 reads eInstalled(2).
                         If (Not neo.events.eInstalled(code_val - 1).vaEvent) Then Exit Function
                     ElseIf chack = "C"c Then
                         If (neo.events.cInstalled Is Nothing) Then Exit Function
-                        If (neo.events.cInstalled.Length < code_val) Then Exit Function
+                        If (code_val < 1 Or neo.events.cInstalled.Length < code_val) Then Exit Function
                         ' A C code is valid for VA only if every trigger in that condition's own
-                        ' expression is also valid for VA. This is checked by recursion.
-                        If Not fCheckValidTriggersInCondition(neo.events.cInstalled(code_val - 1).expr, True) Then Exit Function
+                        ' expression is also valid for VA. This is checked by recursion; a chain
+                        ' deeper than the installed conditions loops back on itself and fails.
+                        If depth >= neo.events.cInstalled.Length Then Exit Function
+                        If Not fCheckValidTriggersInCondition(neo.events.cInstalled(code_val - 1).expr, True, depth + 1) Then Exit Function
                     End If
                 End If
             Loop
@@ -648,7 +648,7 @@ Partial Public Class NEO240EN
 
     End Function
 
-    Private Function fCheckActionIsForVAOnly(ByVal actId As UShort) As Boolean
+    Private Function fCheckActionIsForVAOnly(ByVal actId As UShort, Optional ByVal depth As Integer = 0) As Boolean
 
         Dim neo As NEO240EN.sNEO240EN_NEO_CONFIG = foGetWorkingNeoObject()
 
@@ -659,12 +659,14 @@ Partial Public Class NEO240EN
 
         'Rango valido
         If (actId < 1) Or (actId > neo.events.aInstalled.Length) Then Exit Function
+        ' A chain of referenced actions deeper than the installed actions loops back on itself.
+        If depth > neo.events.aInstalled.Length Then Exit Function
 
-        Return fCheckActionIsForVAOnly(neo.events.aInstalled(actId - 1).action)
+        Return fCheckActionIsForVAOnly(neo.events.aInstalled(actId - 1).action, depth)
 
     End Function
 
-    Private Function fCheckActionIsForVAOnly(ByVal actExpr As Byte()) As Boolean
+    Private Function fCheckActionIsForVAOnly(ByVal actExpr As Byte(), Optional ByVal depth As Integer = 0) As Boolean
 
         Dim neo As NEO240EN.sNEO240EN_NEO_CONFIG = foGetWorkingNeoObject()
 
@@ -706,7 +708,7 @@ Partial Public Class NEO240EN
                         ' actType is a UShort here, so this calls the overload that looks up
                         ' action number actType, not the byte-array one. The referenced stored
                         ' action is checked in turn.
-                        If fCheckActionIsForVAOnly(actType) Then
+                        If fCheckActionIsForVAOnly(actType, depth + 1) Then
                             Return True
                         End If
                     End If

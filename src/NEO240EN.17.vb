@@ -765,10 +765,9 @@ exit_with_failure:
         On Error GoTo tmrUDPFileEventFailure
         ' System.Timers.Timer raises Elapsed on pool threads, so ticks can overlap. The static
         ' flag drops a tick while the previous one is still running.
-        Static busy As Boolean = False
+        Static busy As Integer
         '-----------------------------------------
-        If busy Then Exit Sub
-        busy = True
+        If Threading.Interlocked.Exchange(busy, 1) = 1 Then Exit Sub
 
         ' An abort request only sets th.aborted; the transfer is torn down here on the next tick.
         If th.aborted Then
@@ -816,7 +815,7 @@ exit_with_failure:
         End If
 ' The success path also falls through to this label, so busy is cleared on every exit.
 tmrUDPFileEventFailure:
-        busy = False
+        busy = 0
     End Sub
 
     Private Function foUdpFileStartRead(ByVal filename As String, ByVal sdId As Byte, Optional ByVal filepath As String = "", Optional ByVal localfilename As String = "", Optional ByVal internalOpCode As FILE_INTERNAL_OP_CODE = FILE_INTERNAL_OP_CODE.NONE) As Collection

@@ -61,7 +61,7 @@ Partial Public Class NEO240EN
                 ' This condition decides how many cn sources the Items header announces. It must
                 ' stay in step with the skip test in the writing loop below, or the checker's
                 ' length test rejects the file.
-                If x.cn_bundle > 0 And x.id < 100 Then sources_cn += 1
+                If x.cn_bundle > 0 And x.id > 0 And x.id < 100 Then sources_cn += 1
             Next
         End If
 

@@ -44,7 +44,7 @@ Partial Public Class NEO240EN
 
         ' Static per instance. A tick that fires while the previous one is still running returns
         ' at once.
-        Static in_processing_param_timer_evento As Boolean = Nothing
+        Static in_processing_param_timer_evento As Integer
         Dim proceso_procesable As Boolean
         Dim indice_proceso As Byte
         Dim topeI As Int32
@@ -53,10 +53,8 @@ Partial Public Class NEO240EN
         indice_proceso = 0
         proceso_procesable = False
 
-        If in_processing_param_timer_evento Then
+        If Interlocked.Exchange(in_processing_param_timer_evento, 1) = 1 Then
             Exit Sub
-        Else
-            in_processing_param_timer_evento = True
         End If
 
         If EnableAllActionsInEMG Then
@@ -380,7 +378,7 @@ param_updating:
                         End If
                     Next
                 End If
-                If indice_proceso = 0 Then NEO240EN_AUDIO_RECORD_ON_DATE = True
+                If indice_proceso = 0 And NEO240EN_AUDIO_RECORD_SUBSCRIPTION_ACTIVE Then NEO240EN_AUDIO_RECORD_ON_DATE = True
             End If
 
         End If
@@ -409,7 +407,7 @@ param_updating:
 salir:
         ' This releases the semaphore if an error struck between WaitOne and Release.
         If proceso_procesable Then ZMExtraInfoControl.semaphore.Release()
-        in_processing_param_timer_evento = False
+        in_processing_param_timer_evento = 0
         Exit Sub
     End Sub
 

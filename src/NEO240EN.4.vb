@@ -47,6 +47,7 @@ Partial Public Class NEO240EN
             idx = idx + 4
         Next
 
+        Array.Reverse(command, idx, 4)
         Me.vumetros.toneDet = BitConverter.ToSingle(command, idx)
         idx = idx + 4
 

@@ -497,6 +497,7 @@ L0:
                     .desc = Nothing
                     NEO240EN_DATA_VERSION_IN_DLL(38) = -1
                 End If
+                If neo.deviceInfo.etxFwVer >= 120 Then ptr = ptr + nameLen + descLen
                 ' Tags the zone as filled from this data version; the completeness check below
                 ' depends on it.
                 .dataVer = dataVer

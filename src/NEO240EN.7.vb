@@ -79,7 +79,10 @@ Partial Public Class NEO240EN
                         Else
                             th.progress = CByte(100.0 * (CDbl(cFrame) / CDbl(nFrames)))
                             foUdpFileSendAck(cFrame)
+                            Err.Clear()
                             th.fs.Write(command, 12, ln)
+                            ' A frame that cannot be written drops the stream, so the transfer ends in an error.
+                            If Err.Number <> 0 Then th.fs.Close() : th.fs = Nothing
                             th.lastReceived = cFrame
                         End If
 
@@ -89,30 +92,40 @@ Partial Public Class NEO240EN
                             th.recieving = False
 
                             th.fileMutex.WaitOne()
+                            ' The file counts as received only when every frame was written and
+                            ' the close and the copy below succeed.
+                            Dim received As Boolean = th.fs IsNot Nothing
+                            Err.Clear()
                             If th.fs IsNot Nothing Then
                                 th.fs.Close()
                             End If
 
                             'movemos el archivo aqui para evitar que algun thread lo abra mientras se escribe
-                            File.Copy(Path.Combine(th.filepath, UDP_FILE_LOCAL_TEMP_FILENAME), Path.Combine(th.filepath, th.localfilename), True)
+                            If received Then File.Copy(Path.Combine(th.filepath, UDP_FILE_LOCAL_TEMP_FILENAME), Path.Combine(th.filepath, th.localfilename), True)
+                            received = received And Err.Number = 0
                             If th.filepath IsNot Nothing Then
                                 TryDeleteFile(Path.Combine(th.filepath, UDP_FILE_LOCAL_TEMP_FILENAME))
                             End If
                             th.fileMutex.ReleaseMutex()
 
                             th.filepath = Nothing
-                            th.filename = Nothing
-                            RaiseEvent received_Log()
+                            If received Then
+                                RaiseEvent received_Log()
 
-                            If th.internalOpCode = FILE_INTERNAL_OP_CODE.NONE Then
-                                RaiseEvent udp_file_transfer_ok()
+                                If th.internalOpCode = FILE_INTERNAL_OP_CODE.NONE Then
+                                    RaiseEvent udp_file_transfer_ok()
+                                End If
+                                If th.internalOpCode = FILE_INTERNAL_OP_CODE.AUDIO_RECORD_TX Then
+                                    RaiseEvent evAudioFileTxSuccess(th.filename)
+                                End If
+                                If th.internalOpCode = FILE_INTERNAL_OP_CODE.READ_ZM_EXTRA_INFO Then
+                                    procesa_ZM_Extra_Info()
+                                End If
+                            Else
+                                If th.internalOpCode = FILE_INTERNAL_OP_CODE.NONE Then RaiseEvent udp_file_transfer_error()
+                                If th.internalOpCode = FILE_INTERNAL_OP_CODE.AUDIO_RECORD_TX Then RaiseEvent evAudioFileTxError(th.filename)
                             End If
-                            If th.internalOpCode = FILE_INTERNAL_OP_CODE.AUDIO_RECORD_TX Then
-                                RaiseEvent evAudioFileTxSuccess(th.filename)
-                            End If
-                            If th.internalOpCode = FILE_INTERNAL_OP_CODE.READ_ZM_EXTRA_INFO Then
-                                procesa_ZM_Extra_Info()
-                            End If
+                            th.filename = Nothing
                         End If
                     ElseIf cFrame <= th.lastReceived Then
                         foUdpFileSendAck(cFrame)

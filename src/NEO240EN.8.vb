@@ -31,9 +31,9 @@ Partial Public Class NEO240EN
         Dim stOk As Boolean = True
         Dim tmp16(1) As Byte
 
-        ' The frame is applied only while the stored buttons version equals the device's.
-        ' Otherwise it is ignored.
-        If NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ACSI_BUTTONS) <> NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ACSI_BUTTONS) Then Exit Sub
+        ' The frame is applied only once the device table is in step with the device's, as
+        ' foGetAcsiButtonConfig requires before asking. Otherwise it is ignored.
+        If NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ACSI_DEVICES) <> NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ACSI_DEVICES) Then Exit Sub
 
         ' With no device table there is nothing to fill, so the version is taken as in sync.
         If neo.acsi.devices Is Nothing Then

@@ -127,7 +127,7 @@ Partial Class NEO240EN
                     NEO240EN_COMANDO.Busy = False
                     NEO240EN_COMANDO.Comando = Nothing
                     NEO240EN_COMANDO.nIntentos = 0
-
+                    NEO240EN_COMANDO.Denied = False
                 End If
             End If
             'el comando anterior NO ha sido reconocido, ignoramos y procedemos a enviar el siguiente
@@ -296,7 +296,7 @@ ex1:
             If found Then Exit For
         Next
         If Not found Then
-            If prio Then
+            If prio And list_Get_Command_NEO240EN.Count > 0 Then
                 list_Get_Command_NEO240EN.Add(command, , 1)
             Else
                 list_Get_Command_NEO240EN.Add(command)

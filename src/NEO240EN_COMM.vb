@@ -438,7 +438,7 @@ Partial Public Class NEO240EN
             wfr = New NAudio.Wave.WaveFileReader(filePath)
 
             'only process PCM file
-            If wfr.WaveFormat.Encoding <> NAudio.Wave.WaveFormatEncoding.Pcm Then Return 0
+            If wfr.WaveFormat.Encoding <> NAudio.Wave.WaveFormatEncoding.Pcm Then Exit Try
 
             ' Equals the data byte count only when block align equals bytes per sample, as in
             ' mono.

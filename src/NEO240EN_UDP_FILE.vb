@@ -146,6 +146,10 @@ Partial Public Class NEO240EN
                 th.timer.Stop()
                 th.timer = Nothing
             End If
+            If th.fs IsNot Nothing Then
+                th.fs.Close()
+                th.fs = Nothing
+            End If
             th.sending = False
             th.recieving = False
             Return NEO_EXIT(NEO_RESULT.UNKNOWN_ERROR)

@@ -22,6 +22,8 @@ Public Class ConnectionTests
             Assert.Equal(device.Zones(1).Gain, cfg.zm.zones(1).gain)
             Assert.Equal(device.Zones(1).Source, cfg.zm.zones(1).source)
             Assert.Equal("Zone #2", cfg.zm.zones(1).name)
+            ' Each zone record carries its name: one reply, read past the names, holds every zone.
+            Assert.Equal({1}, device.ZoneReads.Distinct().ToArray())
             Dim zones As UShort
             Assert.Equal(NEO240EN.NEO_RESULT.OK, State(neo.foGetZonesCount(zones)))
             Assert.Equal(device.Zones.Count, CInt(zones))

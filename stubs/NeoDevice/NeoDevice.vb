@@ -53,6 +53,8 @@ Public Class NeoDevice
     Public Emergency As Boolean
     Public AcsiMode As Boolean
     Public PingCount As Integer
+    ''' <summary>Start ids of the zones status requests received.</summary>
+    Public ReadOnly ZoneReads As New List(Of Integer)
     Public AmpTemperature As Single = 41.5F
     Public LoadOhms As Single = 100
 
@@ -262,13 +264,16 @@ Public Class NeoDevice
                 PutBE(b, flags)
             Case 20054, 20016 ' zones status from the start id
                 b.Add(Versions(ZM_ZONES)) : PutBE(b, Zones.Count)
+                ZoneReads.Add(BE(p, 0))
                 For zoneId As Integer = Math.Max(1, BE(p, 0)) To Zones.Count
                     Dim id As Integer = zoneId, z = Zones(id - 1)
                     PutBE(b, id) : b.Add(CByte(&H9B)) ' VA gain -101: disabled
                     b.Add(CByte(Outputs.FindAll(Function(o) o.Zone = id).Count))
                     b.Add(CByte(z.Gain And 255)) : PutBE(b, ZoneFlags(z))
                     b.Add(z.Source) : b.Add(0) : b.Add(0) : b.Add(If(z.Mute, CByte(0), z.Source)) : b.Add(0)
-                    b.Add(0) : b.Add(0) ' names come from the extra-info file
+                    ' The record carries the zone's name, which the driver takes from the extra-info file.
+                    Dim name As Byte() = Encoding.ASCII.GetBytes("Zone " & id)
+                    b.Add(CByte(name.Length)) : b.Add(0) : b.AddRange(name)
                 Next
             Case 20028 ' sources status from the start id
                 b.Add(Versions(ZM_SOURCES)) : b.Add(CByte(Sources.Count))

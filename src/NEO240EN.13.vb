@@ -36,7 +36,7 @@ Partial Public Class NEO240EN
         If fwFileOrVer.Length < 6 Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
 
         ' The last 4 characters decide whether this is a file name or a version.
-        Dim ext As String = fwFileOrVer.Trim.ToLower.Substring(fwFileOrVer.Length - 4)
+        Dim ext As String = fwFileOrVer.Trim.ToLower.Substring(fwFileOrVer.Trim.Length - 4)
         Dim fname As String = fwFileOrVer
 
         If ext <> ".bin" Then

@@ -554,7 +554,7 @@ Partial Public Class NEO240EN
         Array.Copy(act.action, index, cmd_bin, 0, ((arrLength - 6)))
 
         ' Do the info structure
-        strOpc = My.Resources.StringResources.Enviar & " " & My.Resources.StringResources.ComandoUDP & " " & My.Resources.StringResources.aLaIP & " " & ip_address(0).ToString & ":" & ip_address(1).ToString & ":" & ip_address(2).ToString & ":" & ip_address(3).ToString & ", " & My.Resources.StringResources.Puerto & " " & port.ToString
+        strOpc = My.Resources.StringResources.Enviar & " " & My.Resources.StringResources.ComandoUDP & " " & My.Resources.StringResources.aLaIP & " " & ip_address(0).ToString & "." & ip_address(1).ToString & "." & ip_address(2).ToString & "." & ip_address(3).ToString & ", " & My.Resources.StringResources.Puerto & " " & port.ToString
         ' Is this text or binary?
         If (fCheckValidTextByteArray(cmd_bin)) Then ' Is text       
             is_text_cmd = True

@@ -236,6 +236,7 @@ Partial Public Class NEO240EN
         mem.Close()
         Return NEO_EXIT(NEO_RESULT.OK)
 err:
+        If mem IsNot Nothing Then mem.Close()
         Return NEO_EXIT(NEO_RESULT.UNKNOWN_ERROR)
     End Function
 

@@ -493,7 +493,7 @@ Partial Public Class NEO240EN
     Private Sub procesa_Installed_Triggers_Response(ByRef command As Byte())
         Dim current As UInt16 = 8
         Dim dataVer As Int16
-        Dim pos As Byte
+        Dim pos As Integer
         dataVer = command(current)
         current += 1
         neo.events.tCount = command(current)
@@ -536,6 +536,9 @@ Partial Public Class NEO240EN
                 descLen = command(current)
                 current += 1
 
+                ' The texts are cut to 31 and 63 characters, but the record holds their full
+                ' lengths, and the next field starts after them.
+                Dim nameSize As Byte = nameLen, descSize As Byte = descLen
                 If nameLen > 31 Then
                     nameLen = 31
                 End If
@@ -543,7 +546,7 @@ Partial Public Class NEO240EN
                     descLen = 63
                 End If
 
-                If Not packetHasBytes(command, current, CInt(dataLen) + nameLen + descLen) Then
+                If Not packetHasBytes(command, current, CInt(dataLen) + nameSize + descSize) Then
                     Exit Sub
                 End If
 
@@ -556,10 +559,10 @@ Partial Public Class NEO240EN
                 End If
 
                 neo.events.tInstalled(pos - 1).name = System.Text.Encoding.ASCII.GetString(command, current, nameLen)
-                current += nameLen
+                current += nameSize
 
                 neo.events.tInstalled(pos - 1).desc = System.Text.Encoding.ASCII.GetString(command, current, descLen)
-                current += descLen
+                current += descSize
 
                 neo.events.tInstalled(pos - 1).dataVer = dataVer
             Loop
@@ -584,7 +587,7 @@ Partial Public Class NEO240EN
     Private Sub procesa_Installed_Conditions_Response(ByRef command As Byte())
         Dim current As UInt16 = 8
         Dim dataVer As Int16
-        Dim pos As Byte
+        Dim pos As Integer
         dataVer = command(current)
         current += 1
         neo.events.cCount = command(current)
@@ -671,7 +674,7 @@ Partial Public Class NEO240EN
         On Error Resume Next
         Dim current As UInt16 = 8
         Dim dataVer As Int16
-        Dim pos As Byte
+        Dim pos As Integer
         dataVer = command(current)
         current += 1
         neo.events.aCount = command(current)

@@ -190,7 +190,7 @@ Partial Public Class NEO240EN
 
             ' Only names with a .bin extension (any case) that start with "v" are kept. The rest
             ' are skipped but still consumed.
-            If Path.GetExtension(currentFwFile).ToLower = byteThatCameInFileList And currentFwFile.Trim.ToLower.Substring(0, 1) = "v" Then
+            If Path.GetExtension(currentFwFile).ToLower = byteThatCameInFileList AndAlso currentFwFile.Trim.ToLower.Substring(0, 1) = "v" Then
 
                 neo.acsi.firmwareFiles(counter).fileName = System.Text.Encoding.ASCII.GetString(command, udr, fileLen)
                 ' Version is the name up to its first dot with underscores as dots. "v1_2_3.bin"

@@ -146,6 +146,9 @@ Partial Public Class NEO240EN
                     TryDeleteFile(inputFile)
                     inputFile = BackuFilePath
 
+                Else
+                    ' The copy stays the input, so it is the temporary file deleted at the end.
+                    BackuFilePath = inputFile
                 End If
 
                 wfr = New NAudio.Wave.WaveFileReader(inputFile)
@@ -167,6 +170,7 @@ Partial Public Class NEO240EN
                 wfr.Close()
                 wfr = Nothing
 
+                resampler.Dispose()
                 resampler = Nothing
 
                 If IO.File.Exists(inputFile) Then
@@ -502,11 +506,14 @@ Partial Public Class NEO240EN
     End Function
 
     Private Function foAbortAllAudioFileTx() As Collection
-        If IsNothing(audioTx.queue) Then Return NEO_EXIT(NEO_RESULT.OK)
-        If audioTx.queue.Length <= 0 Then Return NEO_EXIT(NEO_RESULT.OK)
-        Dim ids(audioTx.queue.Length - 1) As UInt32
-        For index As Integer = 0 To audioTx.queue.Length - 1
-            ids(index) = audioTx.queue(index).uid
+        ' The queue is read without the mutex, so the ids are taken from one snapshot of it; a
+        ' resize replaces the array and leaves this one whole.
+        Dim queue() As sAUDIO_RECORD_TX_INFO = audioTx.queue
+        If IsNothing(queue) Then Return NEO_EXIT(NEO_RESULT.OK)
+        If queue.Length <= 0 Then Return NEO_EXIT(NEO_RESULT.OK)
+        Dim ids(queue.Length - 1) As UInt32
+        For index As Integer = 0 To queue.Length - 1
+            ids(index) = queue(index).uid
         Next
         Return foAbortAudioFileTx(ids)
     End Function

@@ -45,7 +45,7 @@ Public Class StatusTests
                       End Sub)
         Assert.True(WaitFor(Function() neo.FailureStatusActive(3) And neo.DisarmStatusActive(4)))
         Assert.False(neo.FailureStatusActive(1))
-        Assert.True(neo.FailureStatusActive(0))
+        Assert.True(WaitFor(Function() neo.FailureStatusActive(0)))
         device.Change(Sub()
                           device.Zones(2).Fault = False
                           device.Zones(3).Disarmed = False

@@ -6,7 +6,6 @@ Imports MELDAREL.Tools
 ''' <remarks></remarks>
 
 <Serializable()> Partial Public Class NEO240EN
-    Implements IDisposable
 
 #Region "  Class Events"
 
@@ -22,11 +21,11 @@ Imports MELDAREL.Tools
     ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
     '' Tipos de dispositivos NEO gestionados
 
-    Public Const DEVICE_NEO_MASTER_TYPE As String = "neomaster"
     ''' <summary>
     ''' Each text type name pairs with the byte code after it, codes 1 to 4. Keep each name and
     ''' code in step when adding a device type.
     ''' </summary>
+    Public Const DEVICE_NEO_MASTER_TYPE As String = "neomaster"
     Public Const DEVICE_NEO_MASTER_TYPE_CODE As Byte = 1
 
     Public Const DEVICE_NEO_EXTENSION_TYPE As String = "neoextension"
@@ -48,7 +47,7 @@ Imports MELDAREL.Tools
     Private Const UDP_FILE_TIMER_PERIOD As Integer = 10     'Tick para el temporizador que checkea la tx/rx de ficheros
     Private Const UDP_FILE_TEMP_FILENAME_BASE As String = "temp.tmp"
     ''' <summary>
-    ''' 1000 is 100 ticks of UDP_FILE_TIMER_PERIOD.
+    ''' Counted down by one on each UDP_FILE_TIMER_PERIOD tick, so 1000 ticks of 10 ms is about 10 s.
     ''' </summary>
     Private Const UDP_FILE_TIMEOUT As Integer = 1000          'Timeout
 
@@ -161,9 +160,6 @@ Imports MELDAREL.Tools
     ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
     '' Definiciones con FLEXNET
     Public Const FLEXNET_MAX_SLAVES As UShort = 127
-    ''' <summary>
-    ''' ZM_MAX_ZONES_COUNT uses the same limit of 1024 as the ECI inputs.
-    ''' </summary>
     Public Const MAX_SYSTEM_ECI_INPUTS As UShort = 1024
 
 #End Region
@@ -210,7 +206,7 @@ Imports MELDAREL.Tools
 
 
     ''' <summary>
-    ''' Like the fields above, these structures return at their default values after
+    ''' Like the fields above, this structure returns at its default value after
     ''' deserialization.
     ''' </summary>
     <NonSerialized()> Private serial_selftest_result As sNEO240EN_SERIAL485_SELFTEST_RESULT
@@ -570,12 +566,12 @@ Imports MELDAREL.Tools
 
     '//----------
 
-    Private Const NEO240EN_COMMAND_GET_PING As UInt16 = 20001
-
     ''' <summary>
     ''' Get command codes continue from PING at 20001 up to 20055 without gaps, and 20000 is not
     ''' used.
     ''' </summary>
+    Private Const NEO240EN_COMMAND_GET_PING As UInt16 = 20001
+
     Private Const NEO240EN_COMMAND_GET_VUMETERS As UInt16 = 20002
 
     Private Const NEO240EN_COMMAND_GET_CHANNEL_VUMETERS As UInt16 = 20003
@@ -677,10 +673,10 @@ Imports MELDAREL.Tools
 
     '//----------
 
-    Private Const NEO240EN_COMMAND_UDP_FILE_READ As UInt16 = 40000
     ''' <summary>
     ''' File transfer codes run from 40000 to 40009, apart from the set and get ranges.
     ''' </summary>
+    Private Const NEO240EN_COMMAND_UDP_FILE_READ As UInt16 = 40000
     Private Const NEO240EN_COMMAND_UDP_FILE_WRITE As UInt16 = 40001
     Private Const NEO240EN_COMMAND_UDP_FILE_DATA As UInt16 = 40002
     Private Const NEO240EN_COMMAND_UDP_FILE_ACK As UInt16 = 40003
@@ -706,10 +702,10 @@ Imports MELDAREL.Tools
 
     '//----------
 
-    Private Const NEO240EN_COMMAND_NOTIFY_FW_UPDATE_SUCCESS As UInt16 = 50001
     ''' <summary>
     ''' Notification codes start at 50001, above every other range.
     ''' </summary>
+    Private Const NEO240EN_COMMAND_NOTIFY_FW_UPDATE_SUCCESS As UInt16 = 50001
     Private Const NEO240EN_COMMAND_NOTIFY_FW_UPDATE_ERROR As UInt16 = 50002
 
 #End Region
@@ -809,11 +805,11 @@ Imports MELDAREL.Tools
 
 #Region "--------------------- CONDITIONS AND TRIGGERS ----------------------------"
     'Event manager parameters
-    Public Const EM_MAX_TRIGGERS As UInt16 = 99
     ''' <summary>
     ''' Triggers, conditions, actions and events each cap at 99, and a single event holds at
     ''' most 16 actions.
     ''' </summary>
+    Public Const EM_MAX_TRIGGERS As UInt16 = 99
     Public Const EM_MAX_CONDITIONS As UInt16 = 99
     Public Const EM_MAX_ACTIONS As UInt16 = 99
     Public Const EM_MAX_EVENTS As UInt16 = 99
@@ -828,22 +824,22 @@ Imports MELDAREL.Tools
     Public Const EM_MAX_DESC_LENGTH As UInt16 = 63
 
     'Condition operators
-    Public Const COND_AND_CHR As Char = "&"c
     ''' <summary>
     ''' These are operator characters for condition expressions, whose length is capped by
     ''' EM_MAX_EXPR_LENGTH (64).
     ''' </summary>
+    Public Const COND_AND_CHR As Char = "&"c
     Public Const COND_OR_CHR As Char = "|"c
     Public Const COND_NOT_CHR As Char = "!"c
     Public Const COND_OPEN_BRACKET_CHR As Char = "("c
     Public Const COND_CLOSE_BRACKET_CHR As Char = ")"c
 
     'Trigger types
-    Public Const TRIGGER_TYPE_GPIO As Char = "G"c
     ''' <summary>
     ''' Every trigger code here must also appear in validTriggersPA, and in validTriggersVA when
     ''' it is allowed in VA mode.
     ''' </summary>
+    Public Const TRIGGER_TYPE_GPIO As Char = "G"c
     Public Const TRIGGER_TYPE_INPUT As Char = "I"c
     Public Const TRIGGER_TYPE_DATE As Char = "D"c
     Public Const TRIGGER_TYPE_TIME As Char = "T"c

@@ -5,7 +5,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
 Imports MELDAREL.Device.Communication
 Imports MELDAREL.GenericEventArgs
 
-Partial Public Class NEO240EN : Implements IDisposable
+Partial Public Class NEO240EN
 
     ''' <summary>
     ''' Both upper bounds are 100. The minimum is 50 for the high level and 10 for the low level.
@@ -858,9 +858,6 @@ Partial Public Class NEO240EN : Implements IDisposable
         Dim failedBytes As ULong
         Dim curSentBytes As ULong
         Dim totalBytes As ULong
-        ''' <summary>
-        ''' As a Byte this counter wraps or overflows past 255.
-        ''' </summary>
         Dim delayTicks As Byte
 
     End Structure

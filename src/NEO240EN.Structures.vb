@@ -2,7 +2,6 @@ Imports System.Net.Sockets
 Imports System.Net
 
 Partial Public Class NEO240EN
-    Implements IDisposable
 
 #Region "Structs"
     ''' <summary>
@@ -740,11 +739,6 @@ Partial Public Class NEO240EN
     End Structure
 #End Region
 
-    ''' <summary>
-    ''' This attribute has no line-continuation underscore, which needs implicit line
-    ''' continuation from Visual Basic 10 onward. The same applies to every attribute written
-    ''' this way in this file.
-    ''' </summary>
     <Serializable()>
     Public Structure sNEO240EN_VCC_DEVICE
         Public addr As Byte
@@ -1241,10 +1235,6 @@ Partial Public Class NEO240EN
 #End Region
 
 #Region "Types"
-    ''' <summary>
-    ''' This structure is Private, so only code inside NEO240EN can use it. Size is a UShort, so
-    ''' it cannot record a value above 65535.
-    ''' </summary>
     Private Structure sNEO240EN_Protocolo
         Public Size As UShort
         Public Command As UShort
@@ -1255,9 +1245,8 @@ Partial Public Class NEO240EN
     End Structure
 
     ''' <summary>
-    ''' This structure is Private to NEO240EN. nIntentos and WaitUntilRetry are Bytes, so
-    ''' incrementing either one past 255 raises OverflowException under the default overflow
-    ''' checking.
+    ''' nIntentos and WaitUntilRetry are Bytes, so incrementing either one past 255 raises
+    ''' OverflowException under the default overflow checking.
     ''' </summary>
     Private Structure sNEO240EN_COMM
         Public timestamp As DateTime

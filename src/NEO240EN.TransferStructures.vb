@@ -6,16 +6,15 @@ Imports System.Threading
 #End Region
 
 Partial Public Class NEO240EN
-    Implements IDisposable
 
 #Region "Structs"
 
+    ''' <summary>
+    ''' This is a value type, so a copy duplicates the fields but shares the same Mutex,
+    ''' FileStream, Timer and arrays. Closing or releasing them through one copy affects
+    ''' every other copy.
+    ''' </summary>
     Private Structure sUDP_FILE_TRANSFER
-        ''' <summary>
-        ''' This is a value type, so a copy duplicates the fields but shares the same Mutex,
-        ''' FileStream, Timer and arrays. Closing or releasing them through one copy affects
-        ''' every other copy.
-        ''' </summary>
         Public fileMutex As Threading.Mutex
 
         'Internal

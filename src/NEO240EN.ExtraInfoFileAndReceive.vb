@@ -11,7 +11,6 @@ Imports System.Globalization
 Imports Timer = System.Timers.Timer
 
 Partial Public Class NEO240EN
-    Implements IDisposable
 
 
     'CONEXION
@@ -37,19 +36,18 @@ Partial Public Class NEO240EN
     ''' </summary>
     Friend Function foEncodeZoneManagerExtraInfo(zm As sT_ZONE_MANAGER, outputFile As String) As Collection
         On Error GoTo err
-        Dim mem As Stream = Nothing
-        Dim r() As Byte = {13, 10} 'eol
-        Dim zoneBuffer(104) As Byte
-        Dim obj As String = Nothing
+        Dim outStream As Stream = Nothing
+        Dim eolBytes() As Byte = {13, 10} 'eol
+        Dim fieldText As String = Nothing
         Dim items, zones, outputs, sources, sources_cn As UShort
-        Dim wr() As Byte = {0}
-        Dim tb() As Byte = {9}
+        Dim zeroByte() As Byte = {0}
+        Dim tabByte() As Byte = {9}
         If outputFile Is Nothing Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
 
         ' File.OpenWrite does not truncate, so an older, longer file would keep stale bytes past
         ' the new end and fail the exact length check in fCheckValidZoneManagerExtraInfo.
         If File.Exists(outputFile) Then File.Delete(outputFile)
-        mem = File.OpenWrite(outputFile)
+        outStream = File.OpenWrite(outputFile)
 
         'obtain items total
         If zm.zones Is Nothing Then zones = 0 Else zones = zm.zones.Length
@@ -66,177 +64,177 @@ Partial Public Class NEO240EN
         End If
 
         'write header
-        obj = "P=" & "0001"
-        mem.Write(Encoding.ASCII.GetBytes(obj), 0, obj.Length)
-        mem.Write(tb, 0, tb.Length)
-        obj = "D=" & "0000"
-        mem.Write(Encoding.ASCII.GetBytes(obj), 0, obj.Length)
-        mem.Write(tb, 0, tb.Length)
+        fieldText = "P=" & "0001"
+        outStream.Write(Encoding.ASCII.GetBytes(fieldText), 0, fieldText.Length)
+        outStream.Write(tabByte, 0, tabByte.Length)
+        fieldText = "D=" & "0000"
+        outStream.Write(Encoding.ASCII.GetBytes(fieldText), 0, fieldText.Length)
+        outStream.Write(tabByte, 0, tabByte.Length)
         items = zones + sources + outputs + sources_cn
         ' D4 keeps the header at 26 bytes only while items stays at or below 9999. The checker
         ' reads exactly four digits.
-        obj = "Items=" & items.ToString("D4")
-        mem.Write(Encoding.ASCII.GetBytes(obj), 0, obj.Length)
-        mem.Write(r, 0, r.Length)
+        fieldText = "Items=" & items.ToString("D4")
+        outStream.Write(Encoding.ASCII.GetBytes(fieldText), 0, fieldText.Length)
+        outStream.Write(eolBytes, 0, eolBytes.Length)
 
         'write objects
         If zm.outputs IsNot Nothing Then
             For Each x In zm.outputs
-                obj = "O" & x.id.ToString("D4")
-                mem.Write(Encoding.ASCII.GetBytes(obj), 0, obj.Length)
-                mem.Write(tb, 0, tb.Length)
+                fieldText = "O" & x.id.ToString("D4")
+                outStream.Write(Encoding.ASCII.GetBytes(fieldText), 0, fieldText.Length)
+                outStream.Write(tabByte, 0, tabByte.Length)
                 '--
                 If x.name Is Nothing Then
-                    obj = String.Empty
+                    fieldText = String.Empty
                 Else
                     If x.name.Length <= 32 Then
-                        obj = x.name
+                        fieldText = x.name
                     Else
-                        obj = x.name.Substring(0, 32)
+                        fieldText = x.name.Substring(0, 32)
                     End If
                 End If
-                mem.Write(Encoding.ASCII.GetBytes(obj), 0, obj.Length)
+                outStream.Write(Encoding.ASCII.GetBytes(fieldText), 0, fieldText.Length)
                 ' Pads the name with zero bytes up to 32. A 10-character name gets 22 padding
-                ' bytes. Encoding.ASCII yields one byte per character, so obj.Length is also the
+                ' bytes. Encoding.ASCII yields one byte per character, so fieldText.Length is also the
                 ' byte count written.
-                For k As Integer = obj.Length To 31
-                    mem.Write(wr, 0, wr.Length)
+                For k As Integer = fieldText.Length To 31
+                    outStream.Write(zeroByte, 0, zeroByte.Length)
                 Next
-                mem.Write(tb, 0, tb.Length)
+                outStream.Write(tabByte, 0, tabByte.Length)
                 '--
                 If x.desc Is Nothing Then
-                    obj = String.Empty
+                    fieldText = String.Empty
                 Else
                     If x.desc.Length <= 64 Then
-                        obj = x.desc
+                        fieldText = x.desc
                     Else
-                        obj = x.desc.Substring(0, 64)
+                        fieldText = x.desc.Substring(0, 64)
                     End If
                 End If
-                mem.Write(Encoding.ASCII.GetBytes(obj), 0, obj.Length)
-                For k As Integer = obj.Length To 63
-                    mem.Write(wr, 0, wr.Length)
+                outStream.Write(Encoding.ASCII.GetBytes(fieldText), 0, fieldText.Length)
+                For k As Integer = fieldText.Length To 63
+                    outStream.Write(zeroByte, 0, zeroByte.Length)
                 Next
-                mem.Write(r, 0, r.Length)
+                outStream.Write(eolBytes, 0, eolBytes.Length)
             Next
         End If
         If zm.zones IsNot Nothing Then
             For Each x In zm.zones
-                obj = "Z" & x.id.ToString("D4")
-                mem.Write(Encoding.ASCII.GetBytes(obj), 0, obj.Length)
-                mem.Write(tb, 0, tb.Length)
+                fieldText = "Z" & x.id.ToString("D4")
+                outStream.Write(Encoding.ASCII.GetBytes(fieldText), 0, fieldText.Length)
+                outStream.Write(tabByte, 0, tabByte.Length)
                 '--
                 If x.name Is Nothing Then
-                    obj = String.Empty
+                    fieldText = String.Empty
                 Else
                     If x.name.Length <= 32 Then
-                        obj = x.name
+                        fieldText = x.name
                     Else
-                        obj = x.name.Substring(0, 32)
+                        fieldText = x.name.Substring(0, 32)
                     End If
                 End If
-                mem.Write(Encoding.ASCII.GetBytes(obj), 0, obj.Length)
-                For k As Integer = obj.Length To 31
-                    mem.Write(wr, 0, wr.Length)
+                outStream.Write(Encoding.ASCII.GetBytes(fieldText), 0, fieldText.Length)
+                For k As Integer = fieldText.Length To 31
+                    outStream.Write(zeroByte, 0, zeroByte.Length)
                 Next
-                mem.Write(tb, 0, tb.Length)
+                outStream.Write(tabByte, 0, tabByte.Length)
                 '--
                 If x.desc Is Nothing Then
-                    obj = String.Empty
+                    fieldText = String.Empty
                 Else
                     If x.desc.Length <= 64 Then
-                        obj = x.desc
+                        fieldText = x.desc
                     Else
-                        obj = x.desc.Substring(0, 64)
+                        fieldText = x.desc.Substring(0, 64)
                     End If
                 End If
-                mem.Write(Encoding.ASCII.GetBytes(obj), 0, obj.Length)
-                For k As Integer = obj.Length To 63
-                    mem.Write(wr, 0, wr.Length)
+                outStream.Write(Encoding.ASCII.GetBytes(fieldText), 0, fieldText.Length)
+                For k As Integer = fieldText.Length To 63
+                    outStream.Write(zeroByte, 0, zeroByte.Length)
                 Next
-                mem.Write(r, 0, r.Length)
+                outStream.Write(eolBytes, 0, eolBytes.Length)
             Next
         End If
         If zm.sources IsNot Nothing Then
             For Each x In zm.sources
-                obj = "S" & x.id.ToString("D4")
-                mem.Write(Encoding.ASCII.GetBytes(obj), 0, obj.Length)
-                mem.Write(tb, 0, tb.Length)
+                fieldText = "S" & x.id.ToString("D4")
+                outStream.Write(Encoding.ASCII.GetBytes(fieldText), 0, fieldText.Length)
+                outStream.Write(tabByte, 0, tabByte.Length)
                 '--
                 If x.name Is Nothing Then
-                    obj = String.Empty
+                    fieldText = String.Empty
                 Else
                     If x.name.Length <= 32 Then
-                        obj = x.name
+                        fieldText = x.name
                     Else
-                        obj = x.name.Substring(0, 32)
+                        fieldText = x.name.Substring(0, 32)
                     End If
                 End If
-                mem.Write(Encoding.ASCII.GetBytes(obj), 0, obj.Length)
-                For k As Integer = obj.Length To 31
-                    mem.Write(wr, 0, wr.Length)
+                outStream.Write(Encoding.ASCII.GetBytes(fieldText), 0, fieldText.Length)
+                For k As Integer = fieldText.Length To 31
+                    outStream.Write(zeroByte, 0, zeroByte.Length)
                 Next
-                mem.Write(tb, 0, tb.Length)
+                outStream.Write(tabByte, 0, tabByte.Length)
                 '--
                 If x.desc Is Nothing Then
-                    obj = String.Empty
+                    fieldText = String.Empty
                 Else
                     If x.desc.Length <= 64 Then
-                        obj = x.desc
+                        fieldText = x.desc
                     Else
-                        obj = x.desc.Substring(0, 64)
+                        fieldText = x.desc.Substring(0, 64)
                     End If
                 End If
-                mem.Write(Encoding.ASCII.GetBytes(obj), 0, obj.Length)
-                For k As Integer = obj.Length To 63
-                    mem.Write(wr, 0, wr.Length)
+                outStream.Write(Encoding.ASCII.GetBytes(fieldText), 0, fieldText.Length)
+                For k As Integer = fieldText.Length To 63
+                    outStream.Write(zeroByte, 0, zeroByte.Length)
                 Next
-                mem.Write(r, 0, r.Length)
+                outStream.Write(eolBytes, 0, eolBytes.Length)
             Next
         End If
         If zm.sources_cn IsNot Nothing Then
             For Each x In zm.sources_cn
                 If x.id = 0 Or x.id >= 100 Or x.cn_bundle = 0 Then Continue For 'Hay veces que no se carga el nombre de la fuente en el file de cn.wse
-                obj = "S" & x.id.ToString("D4")
-                mem.Write(Encoding.ASCII.GetBytes(obj), 0, obj.Length)
-                mem.Write(tb, 0, tb.Length)
+                fieldText = "S" & x.id.ToString("D4")
+                outStream.Write(Encoding.ASCII.GetBytes(fieldText), 0, fieldText.Length)
+                outStream.Write(tabByte, 0, tabByte.Length)
                 '--
                 If x.name Is Nothing Then
-                    obj = String.Empty
+                    fieldText = String.Empty
                 Else
                     If x.name.Length <= 32 Then
-                        obj = x.name
+                        fieldText = x.name
                     Else
-                        obj = x.name.Substring(0, 32)
+                        fieldText = x.name.Substring(0, 32)
                     End If
                 End If
-                mem.Write(Encoding.ASCII.GetBytes(obj), 0, obj.Length)
-                For k As Integer = obj.Length To 31
-                    mem.Write(wr, 0, wr.Length)
+                outStream.Write(Encoding.ASCII.GetBytes(fieldText), 0, fieldText.Length)
+                For k As Integer = fieldText.Length To 31
+                    outStream.Write(zeroByte, 0, zeroByte.Length)
                 Next
-                mem.Write(tb, 0, tb.Length)
+                outStream.Write(tabByte, 0, tabByte.Length)
                 '--
                 If x.desc Is Nothing Then
-                    obj = String.Empty
+                    fieldText = String.Empty
                 Else
                     If x.desc.Length <= 64 Then
-                        obj = x.desc
+                        fieldText = x.desc
                     Else
-                        obj = x.desc.Substring(0, 64)
+                        fieldText = x.desc.Substring(0, 64)
                     End If
                 End If
-                mem.Write(Encoding.ASCII.GetBytes(obj), 0, obj.Length)
-                For k As Integer = obj.Length To 63
-                    mem.Write(wr, 0, wr.Length)
+                outStream.Write(Encoding.ASCII.GetBytes(fieldText), 0, fieldText.Length)
+                For k As Integer = fieldText.Length To 63
+                    outStream.Write(zeroByte, 0, zeroByte.Length)
                 Next
-                mem.Write(r, 0, r.Length)
+                outStream.Write(eolBytes, 0, eolBytes.Length)
             Next
         End If
-        mem.Flush()
-        mem.Close()
+        outStream.Flush()
+        outStream.Close()
         Return NEO_EXIT(NEO_RESULT.OK)
 err:
-        If mem IsNot Nothing Then mem.Close()
+        If outStream IsNot Nothing Then outStream.Close()
         Return NEO_EXIT(NEO_RESULT.UNKNOWN_ERROR)
     End Function
 
@@ -248,16 +246,15 @@ err:
     ''' </summary>
     Friend Function fCheckValidZoneManagerExtraInfo(filename As String) As Boolean
         On Error GoTo err
-        Dim r() As Byte = {13, 10} 'eol
-        Dim tb() As Byte = {9}
-        Dim wr() As Byte = {0}
-        Dim zoneBuffer() As Byte
+        Dim eolBytes() As Byte = {13, 10} 'eol
+        Dim tabByte() As Byte = {9}
+        Dim header() As Byte
         Dim buffer() As Byte
-        Dim type As String
-        Dim mustLEN As Integer
+        Dim recordType As String
+        Dim expectedLength As Integer
         Dim items As Integer
-        Dim total As Integer
-        Dim P As Integer
+        Dim parsedValue As Integer
+        Dim pos As Integer
 
         If File.Exists(filename) = False Then Return False
 
@@ -266,73 +263,73 @@ err:
         items = 0
 
         'header
-        ReDim zoneBuffer(25)
-        P = 0
+        ReDim header(25)
+        pos = 0
         ' A file shorter than 26 bytes makes Array.Copy raise, and the handler returns False.
-        Array.Copy(buffer, 0, zoneBuffer, 0, 26)
-        If Encoding.ASCII.GetString(zoneBuffer, P, 2) <> "P=" Then Return False
-        P += 2
-        If Integer.TryParse(Encoding.ASCII.GetString(zoneBuffer, P, 4), total) = False Then GoTo err
-        P += 4
+        Array.Copy(buffer, 0, header, 0, 26)
+        If Encoding.ASCII.GetString(header, pos, 2) <> "P=" Then Return False
+        pos += 2
+        If Integer.TryParse(Encoding.ASCII.GetString(header, pos, 4), parsedValue) = False Then GoTo err
+        pos += 4
         ' Only format version 1 is accepted. The D field only has to be numeric.
-        If total <> 1 Then Return False
-        If zoneBuffer(P) <> tb(0) Then Return False
-        P += 1
-        If Encoding.ASCII.GetString(zoneBuffer, P, 2) <> "D=" Then GoTo err
-        P += 2
-        If Integer.TryParse(Encoding.ASCII.GetString(zoneBuffer, P, 4), total) = False Then GoTo err
-        P += 4
-        If zoneBuffer(P) <> tb(0) Then Return False
-        P += 1
+        If parsedValue <> 1 Then Return False
+        If header(pos) <> tabByte(0) Then Return False
+        pos += 1
+        If Encoding.ASCII.GetString(header, pos, 2) <> "D=" Then GoTo err
+        pos += 2
+        If Integer.TryParse(Encoding.ASCII.GetString(header, pos, 4), parsedValue) = False Then GoTo err
+        pos += 4
+        If header(pos) <> tabByte(0) Then Return False
+        pos += 1
         '-----
-        If Encoding.ASCII.GetString(zoneBuffer, P, 6) <> "Items=" Then GoTo err
-        P += 6
-        If Integer.TryParse(Encoding.ASCII.GetString(zoneBuffer, P, 4), total) = False Then GoTo err
-        P += 4
-        items = total
-        If zoneBuffer(P) <> r(0) Then Return False
-        P += 1
-        If zoneBuffer(P) <> r(1) Then Return False
-        P += 1
+        If Encoding.ASCII.GetString(header, pos, 6) <> "Items=" Then GoTo err
+        pos += 6
+        If Integer.TryParse(Encoding.ASCII.GetString(header, pos, 4), parsedValue) = False Then GoTo err
+        pos += 4
+        items = parsedValue
+        If header(pos) <> eolBytes(0) Then Return False
+        pos += 1
+        If header(pos) <> eolBytes(1) Then Return False
+        pos += 1
         '-----
-        mustLEN = P + items * 105
-        If buffer.Length <> mustLEN Then Return False
+        expectedLength = pos + items * 105
+        If buffer.Length <> expectedLength Then Return False
 
-        Dim sizeChilds As Integer
-        Dim sizeDevices As Integer
-        Dim sizeOutputs As Integer
+        Dim sourceRecords As Integer
+        Dim zoneRecords As Integer
+        Dim outputRecords As Integer
 
-        sizeChilds = 0
-        sizeDevices = 0
-        sizeOutputs = 0
+        sourceRecords = 0
+        zoneRecords = 0
+        outputRecords = 0
 
         ' Only the type letter, the four id digits and the tab after them are checked. Name and
         ' description bytes are not inspected.
-        For x As Integer = P To buffer.Length - 1 Step 105
-            type = Encoding.ASCII.GetString(buffer, x, 1)
-            If Integer.TryParse(Encoding.ASCII.GetString(buffer, x + 1, 4), total) = False Then GoTo err
-            P += 4
-            Select Case type
+        For x As Integer = pos To buffer.Length - 1 Step 105
+            recordType = Encoding.ASCII.GetString(buffer, x, 1)
+            If Integer.TryParse(Encoding.ASCII.GetString(buffer, x + 1, 4), parsedValue) = False Then GoTo err
+            pos += 4
+            Select Case recordType
                 Case "S"
-                    sizeChilds += 1
+                    sourceRecords += 1
                 Case "O"
-                    sizeOutputs += 1
+                    outputRecords += 1
                 Case "Z"
-                    sizeDevices += 1
+                    zoneRecords += 1
                 Case Else
                     GoTo err
             End Select
-            If buffer(x + 5) <> tb(0) Then GoTo err
+            If buffer(x + 5) <> tabByte(0) Then GoTo err
         Next
 
-        If (sizeOutputs + sizeChilds + sizeDevices) <> items Then Return False
+        If (outputRecords + sourceRecords + zoneRecords) <> items Then Return False
         buffer = Nothing
-        zoneBuffer = Nothing
+        header = Nothing
         Return True
 
 err:
         buffer = Nothing
-        zoneBuffer = Nothing
+        header = Nothing
         Return False
     End Function
 
@@ -469,7 +466,7 @@ err:
         ReDim data(bytesTotal - 1)
         sckUnicast.GetData(data)
 
-        If data.Length < 8 Then
+        If data.Length < NEO240EN_COMMAND_HEADER_SIZE Then
             data = Nothing
             busy = False
             Exit Sub
@@ -483,7 +480,7 @@ err:
             Exit Sub
         End If
 
-        If data(4) <> 1 And data(4) <> 2 And data(4) <> 3 And data(4) <> 5 Then
+        If data(4) <> UDP_GET And data(4) <> UDP_SET And data(4) <> UDP_FILE And data(4) <> UDP_NOTIFY Then
             data = Nothing
             busy = False
             Exit Sub
@@ -497,10 +494,10 @@ err:
 
         ' Only frames with a payload reset the ping counter. A bare 8-byte frame does not count as
         ' a reply that keeps the link up.
-        If data.Length > 8 Then NEO240EN_PING_RETRIES = 0
+        If data.Length > NEO240EN_COMMAND_HEADER_SIZE Then NEO240EN_PING_RETRIES = 0
 
         Select Case data(4)
-            Case 2 'Comando Set Parm
+            Case UDP_SET 'Comando Set Parm
                 If NEO240EN_COMANDO.Busy And (NEO240EN_COMANDO.Comando IsNot Nothing) Then
                     ' Bytes 2 and 3 carry the command id. A set reply is only accepted when it
                     ' matches the command still pending.
@@ -526,16 +523,16 @@ err:
                     Exit Sub
                 End If
                 clear_NEO240EN_SET_COMMAND()
-            Case 1 'Comando Get Parm
+            Case UDP_GET 'Comando Get Parm
                 cmd = data(2) * 256
                 cmd += data(3)
                 ' 20001 and 20046 are the ping commands sent by the ping timer. Their replies
                 ' leave the pending get command untouched.
-                If cmd <> 20001 And cmd <> 20046 Then clear_NEO240EN_GET_COMMAND(cmd)
+                If cmd <> NEO240EN_COMMAND_GET_PING And cmd <> NEO240EN_COMMAND_GET_PING_FROM_SIME Then clear_NEO240EN_GET_COMMAND(cmd)
                 procesa_NEO240EN_Command(data)
-            Case 3
+            Case UDP_FILE
                 procesa_UDP_File_Command(data)
-            Case 5
+            Case UDP_NOTIFY
                 procesa_Notify_Command(data)
         End Select
         data = Nothing
@@ -552,20 +549,20 @@ err:
 
     Private Sub OnTimedEvent_tmrPingUnicast(Sender As Object, e As System.Timers.ElapsedEventArgs)
         On Error Resume Next
-        Dim con As Integer
+        Dim slot As Integer
         Static busy As Boolean = False
         Static nTimesToSync As Integer = 1
-        Dim VAR_PING_RETRIES As UShort
-        Dim VAR_PING_CMD As UShort
+        Dim maxPingRetries As UShort
+        Dim pingCmd As UShort
         If busy = True Then Exit Sub
         busy = True
 
         If ConnectedFromSime Then
-            VAR_PING_RETRIES = 10
-            VAR_PING_CMD = 20046
+            maxPingRetries = MAX_PING_RETRIES_FROM_SIME
+            pingCmd = NEO240EN_COMMAND_GET_PING_FROM_SIME
         Else
-            VAR_PING_RETRIES = 100
-            VAR_PING_CMD = 20001
+            maxPingRetries = MAX_PING_RETRIES
+            pingCmd = NEO240EN_COMMAND_GET_PING
         End If
         If enableTimeAutoUpdate Then
             If Connected = False Then
@@ -583,7 +580,7 @@ err:
 
         ' The counter grows by one per tick and is reset only by payload replies. The link is
         ' declared lost after 10 missed ticks for Sime and 100 otherwise.
-        If NEO240EN_PING_RETRIES < VAR_PING_RETRIES Then 'max de cambios ping consecutivos sin respuesta
+        If NEO240EN_PING_RETRIES < maxPingRetries Then 'max de cambios ping consecutivos sin respuesta
             If NEO240EN_CONECTADO = False Then
                 NEO240EN_CONECTADO = True
                 tmrParamUpdater.Start()
@@ -595,15 +592,15 @@ err:
                 NEO240EN_DATA_ON_DATE = False
                 ' Resetting the versions to -1 and 0 makes every parameter stale, so all of them
                 ' are requested again after the next reconnection.
-                For con = 0 To NEO240EN_DATA_VERSION_IN_DLL.Length - 1
-                    NEO240EN_DATA_VERSION_IN_DLL(con) = -1
-                    NEO240EN_DATA_VERSION_IN_NEO(con) = 0
+                For slot = 0 To NEO240EN_DATA_VERSION_IN_DLL.Length - 1
+                    NEO240EN_DATA_VERSION_IN_DLL(slot) = -1
+                    NEO240EN_DATA_VERSION_IN_NEO(slot) = 0
                 Next
             End If
         End If
 
         ' The ping command differs by connection type: 20046 for Sime, 20001 otherwise.
-        Dim data() As Byte = convert_Command_To_NEO240EN_Protocol(VAR_PING_CMD, 1, Nothing) 'Preguntamos por un parámetro, dependiendo del modelo de NEO a detectar
+        Dim data() As Byte = convert_Command_To_NEO240EN_Protocol(pingCmd, UDP_GET, Nothing) 'Preguntamos por un parámetro, dependiendo del modelo de NEO a detectar
         sckUnicast.SendData(data)
         data = Nothing
         NEO240EN_PING_RETRIES += 1

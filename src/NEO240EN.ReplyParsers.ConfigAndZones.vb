@@ -1,7 +1,6 @@
 Imports System.Text
 
 Partial Public Class NEO240EN
-    Implements IDisposable
 
     Private NEO240EN_LOG As Collection
 
@@ -11,7 +10,7 @@ Partial Public Class NEO240EN
         ' trailing bytes. On return ptr has moved 114 bytes. A shorter buffer leaves
         ' everything unchanged, ptr included.
         If ptr < 0 Or command.Length - ptr < 114 Then Exit Sub
-        NEO240EN_DATA_VERSION_IN_DLL(16) = command(ptr)
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ADAU_OTHERS) = command(ptr)
         ptr += 1
         Dim idx As Byte
         For idx = 0 To 7
@@ -86,11 +85,11 @@ Partial Public Class NEO240EN
     End Sub
 
     Private Sub procesa_Cobranet_Config(ByRef command As Byte())
-        Dim ptr As Short = 8
+        Dim ptr As Short = NEO240EN_COMMAND_HEADER_SIZE
         ' The minimum is 129 bytes: 8 header bytes, 1 version byte, then 8 input and 4 output
         ' slots of 10 bytes each (a 2-byte bundle plus 8 submap bytes).
         If command.Length < ptr + 1 + 8 * 10 + 4 * 10 Then Exit Sub
-        NEO240EN_DATA_VERSION_IN_DLL(17) = command(ptr)
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.COBRANET_CONFIG) = command(ptr)
         ptr += 1
         Dim slot As Byte
         For slot = 0 To 7
@@ -186,7 +185,7 @@ Partial Public Class NEO240EN
         Else
             NEO240EN_LOG.Clear()
         End If
-        text = New String("")
+        text = String.Empty
         For idx = 1 To total
             ' The last byte of every part is dropped when joining, so a 9-byte part adds 8
             ' characters.
@@ -215,7 +214,7 @@ Partial Public Class NEO240EN
         Dim bits As UShort = BitConverter.ToUInt16(command, 9)
         mask = 1
         For pin As Byte = 0 To neo.ioPins.gpio.Length - 1
-            neo.ioPins.gpio(pin).currValue = Convert.ToBoolean((bits And mask) > 0)
+            neo.ioPins.gpio(pin).currValue = (bits And mask) > 0
             ' After 16 shifts the mask is 0, so any pin past the sixteenth reads False.
             mask <<= 1
         Next
@@ -223,8 +222,8 @@ Partial Public Class NEO240EN
 
     Private Sub procesa_GPC_Info(ByRef command As Byte())
         ' There is no up-front length check. A buffer too short for the first 14 bytes raises
-        ' an error and ends at L0 with slot 19 set to -1.
-        On Error GoTo L0
+        ' an error and ends at err with slot 19 set to -1.
+        On Error GoTo err
         Dim buf As Byte()
         Dim dataVer As Short
         Dim eciMask As UShort, eciFltMask As UShort, bit16 As UShort
@@ -236,7 +235,7 @@ Partial Public Class NEO240EN
         ' Fixed fields from byte 8: version, direction mask, value mask, relay byte. Each
         ' optional block after them is read only when the firmware is new enough and enough
         ' bytes remain; otherwise defaults are used.
-        Dim ptr As UShort = 8
+        Dim ptr As UShort = NEO240EN_COMMAND_HEADER_SIZE
         dataVer = command(ptr)
         ptr += 1
         Array.Reverse(command, ptr, 2)
@@ -262,8 +261,8 @@ Partial Public Class NEO240EN
         For b = 0 To neo.ioPins.gpio.Length - 1
             bit16 = 1 << b
             ' A clear direction bit means output.
-            neo.ioPins.gpio(b).dirOutput = Convert.ToBoolean((bit16 And dirMask) = 0)
-            neo.ioPins.gpio(b).currValue = Convert.ToBoolean((bit16 And valMask) > 0)
+            neo.ioPins.gpio(b).dirOutput = ((bit16 And dirMask) = 0)
+            neo.ioPins.gpio(b).currValue = (bit16 And valMask) > 0
         Next
         For b = 0 To 7
             bit8 = 1 << b
@@ -273,12 +272,12 @@ Partial Public Class NEO240EN
         neo.eci.zonalFltEnable = New Boolean(7) {}
         For b = 0 To 7
             bit16 = 1 << b
-            neo.eci.zonalEnable(b) = Convert.ToBoolean((bit16 And eciMask) > 0)
-            neo.eci.zonalFltEnable(b) = Convert.ToBoolean((bit16 And eciFltMask) > 0)
+            neo.eci.zonalEnable(b) = (bit16 And eciMask) > 0
+            neo.eci.zonalFltEnable(b) = (bit16 And eciFltMask) > 0
         Next
         ' Bit 8 of each ECI mask is the general flag, and bits 0 to 7 are the eight zones.
-        neo.eci.generalEnable = Convert.ToBoolean((256 And eciMask) > 0)
-        neo.eci.generalFltEnable = Convert.ToBoolean((256 And eciFltMask) > 0)
+        neo.eci.generalEnable = (BIT_8 And eciMask) > 0
+        neo.eci.generalFltEnable = (BIT_8 And eciFltMask) > 0
         ' Grows the array to eight entries and keeps the existing ones.
         If neo.ioPins.ov Is Nothing Then
             neo.ioPins.ov = New stOVERRIDE_PIN_STATUS(7) {}
@@ -315,8 +314,8 @@ Partial Public Class NEO240EN
         If neo.deviceInfo.etxFwVer >= 117 And ptr + 1 <= command.Length Then
             pwr = command(ptr)
             ptr += 1
-            neo.power24V_active = (pwr And 1) <> 0
-            neo.power24V_ok = (pwr And 2) <> 0
+            neo.power24V_active = (pwr And BIT_0) <> 0
+            neo.power24V_ok = (pwr And BIT_1) <> 0
         Else
             neo.power24V_active = False
             neo.power24V_ok = False
@@ -328,7 +327,7 @@ Partial Public Class NEO240EN
         Else
             neo.eci.generalEciEntryPoint = 1
         End If
-        If neo.deviceInfo.etxFwVer >= 125 And ptr + 7 <= command.Length Then
+        If neo.deviceInfo.etxFwVer >= FW_VER.FW_1_25 And ptr + 7 <= command.Length Then
             ' One entry per output. Each of the seven bytes that follow is a mask with bit b
             ' for output b.
             neo.isl = New stNEO240EN_ISL_CHANNEL(neo.deviceInfo.outputsCount - 1) {}
@@ -361,14 +360,14 @@ Partial Public Class NEO240EN
             neo.isl = New stNEO240EN_ISL_CHANNEL(-1) {}
         End If
         ' Written only on success. After an error the slot holds -1.
-        NEO240EN_DATA_VERSION_IN_DLL(19) = dataVer
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.GPC) = dataVer
         Exit Sub
-L0:
-        NEO240EN_DATA_VERSION_IN_DLL(19) = -1
+err:
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.GPC) = -1
     End Sub
 
     Private Sub procesa_Zones_Status(ByRef command As Byte())
-        On Error GoTo L1
+        On Error GoTo err
         Dim dataVer As UShort
         Dim descLen As Byte
         Dim flags As UShort, zoneId As UShort
@@ -389,7 +388,7 @@ L0:
         End If
         If command.Length < 11 Then Exit Sub
         busy = True
-        ptr = 8
+        ptr = NEO240EN_COMMAND_HEADER_SIZE
         dataVer = command(ptr)
         ptr += 1
         Array.Reverse(command, ptr, 2)
@@ -401,7 +400,7 @@ L0:
         ' A zero count sets the zone list to Nothing and still records the data version.
         If zonesCount = 0 Then
             neo.zm.zones = Nothing
-            NEO240EN_DATA_VERSION_IN_DLL(20) = dataVer
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ZM_ZONES) = dataVer
             busy = False
             Exit Sub
         End If
@@ -427,7 +426,7 @@ L0:
             End If
             With neo.zm.zones(zoneId - 1)
                 .id = zoneId
-                If neo.deviceInfo.etxFwVer < 125 Then
+                If neo.deviceInfo.etxFwVer < FW_VER.FW_1_25 Then
                     Array.Reverse(command, ptr, 2)
                     .size = BitConverter.ToUInt16(command, ptr)
                     ptr += 2
@@ -437,11 +436,11 @@ L0:
                     .gainVA = myCSByte(command(ptr))
                     ptr += 1
                     ' -101 marks the VA gain as disabled, and the gain is then stored as 0.
-                    .gainVAenabled = Not (.gainVA = -101)
+                    .gainVAenabled = Not (.gainVA = ZM_VA_VOLUME_DISABLED)
                     If Not .gainVAenabled Then
                         .gainVA = 0
                     End If
-                    .size = Convert.ToUInt16(command(ptr))
+                    .size = command(ptr)
                     ptr += 1
                 End If
                 .gain = myCSByte(command(ptr))
@@ -450,11 +449,11 @@ L0:
                 flags = BitConverter.ToUInt16(command, ptr)
                 ptr += 2
                 ' Flag bits: 0 mute, 4 fault, 5 emergency, 12 disarmed, 13 PTT routed.
-                .mute = (flags And 1) <> 0
-                .fltActive = (flags And 16) <> 0
-                .emgActive = (flags And 32) <> 0
-                .disarmed = (flags And 4096) <> 0
-                .pttRouted = (flags And 8192) <> 0
+                .mute = (flags And ZM_COMMON_FLAGS.MUTE) <> 0
+                .fltActive = (flags And ZM_COMMON_FLAGS.FLT_ACTIVE) <> 0
+                .emgActive = (flags And ZM_COMMON_FLAGS.EMG_ACTIVE) <> 0
+                .disarmed = (flags And ZM_ZONE_FLAGS.DIS_ACTIVE) <> 0
+                .pttRouted = (flags And ZM_ZONE_FLAGS.PTT_ROUTED) <> 0
                 .source = command(ptr)
                 ptr += 1
                 .eventId = command(ptr)
@@ -464,7 +463,7 @@ L0:
                 .effectiveSource = command(ptr)
                 ptr += 1
                 ptr += 1
-                If neo.deviceInfo.etxFwVer < 125 Then
+                If neo.deviceInfo.etxFwVer < FW_VER.FW_1_25 Then
                     .gainVA = .gain
                 End If
                 nameLen = command(ptr)
@@ -479,7 +478,7 @@ L0:
                 ' From firmware 120, names and descriptions are not read here. They are kept
                 ' unless the array was resized, in which case they are cleared and slot 38 is
                 ' set to -1.
-                If neo.deviceInfo.etxFwVer < 120 Then
+                If neo.deviceInfo.etxFwVer < FW_VER.FW_1_20 Then
                     If nameLen > 0 Then
                         .name = Encoding.ASCII.GetString(command, ptr, nameLen)
                     Else
@@ -495,9 +494,9 @@ L0:
                 ElseIf resized Then
                     .name = Nothing
                     .desc = Nothing
-                    NEO240EN_DATA_VERSION_IN_DLL(38) = -1
+                    NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ZM_EXTRA_INFO) = -1
                 End If
-                If neo.deviceInfo.etxFwVer >= 120 Then ptr = ptr + nameLen + descLen
+                If neo.deviceInfo.etxFwVer >= FW_VER.FW_1_20 Then ptr = ptr + nameLen + descLen
                 ' Tags the zone as filled from this data version; the completeness check below
                 ' depends on it.
                 .dataVer = dataVer
@@ -513,21 +512,21 @@ L0:
             End If
         Next
         If allUpdated Then
-            NEO240EN_DATA_VERSION_IN_DLL(20) = dataVer
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ZM_ZONES) = dataVer
             refreshOutputZonesRelativeVolumes(False)
         Else
             foGetZonesStatus(zoneId)
         End If
         busy = False
         Exit Sub
-L1:
+err:
         ' On error busy is cleared, but slot 20 is left unchanged.
         busy = False
     End Sub
 
     Private Sub procesa_Zones_Status_OldVersion(ByRef command As Byte())
         If command.Length < 9 Then Exit Sub
-        NEO240EN_DATA_VERSION_IN_DLL(20) = command(8)
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ZM_ZONES) = command(NEO240EN_COMMAND_HEADER_SIZE)
         Dim z As Integer
         ' Records are 6 bytes after a 9-byte header. A 33-byte reply gives 4 zones, and a
         ' trailing partial record is ignored.

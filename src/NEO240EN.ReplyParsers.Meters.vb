@@ -6,7 +6,6 @@ Imports System.IO.Ports
 Imports MELDAREL.NeoNET
 
 Partial Public Class NEO240EN
-    Implements IDisposable
     Private vumetros As sNEO240EN_VUMETERS
 
     Private Sub procesa_Vumetros_Full(ByRef command As Byte())
@@ -18,7 +17,7 @@ Partial Public Class NEO240EN
         ' Meter data starts after an 8-byte header. The fixed blocks (8x3 input, 8x3 sense, tone,
         ' 8x6 output, 8+8 converter floats) end at offset 460, and optional blocks follow by
         ' firmware version.
-        Dim idx As Int16 = 8
+        Dim idx As Int16 = NEO240EN_COMMAND_HEADER_SIZE
 
         For channel_lookup = 0 To 7
             ' Each 4-byte field arrives most significant byte first and is reversed in place
@@ -122,7 +121,7 @@ Partial Public Class NEO240EN
         End If
 
         'AC
-        If Me.neo.deviceInfo.etxFwVer >= 120 And (idx + (2 * 9)) <= command.Length Then
+        If Me.neo.deviceInfo.etxFwVer >= FW_VER.FW_1_20 And (idx + (2 * 9)) <= command.Length Then
             ' Nine big-endian UInt16 values, 18 bytes, need firmware 120.
             Array.Reverse(command, idx, 2)
             Me.vumetros.ac_V(0) = BitConverter.ToUInt16(command, idx)
@@ -164,7 +163,7 @@ Partial Public Class NEO240EN
             Me.vumetros.ac_P(1) = 0
         End If
         'VUMETROS SLOW
-        If (Me.neo.deviceInfo.etxFwVer >= 125) And (idx + (16 * 4)) <= command.Length Then
+        If (Me.neo.deviceInfo.etxFwVer >= FW_VER.FW_1_25) And (idx + (16 * 4)) <= command.Length Then
             ' Two floats per output channel, 64 bytes, need firmware 125.
             For channel_lookup = 0 To 7
                 Array.Reverse(command, idx, 4)
@@ -192,7 +191,7 @@ Partial Public Class NEO240EN
     ''' </summary>
     Private Sub procesa_Vumetros_Canal(ByRef command As Byte())
         '15 01 00 B9136E19806F7CAE 33AC39A3F6BC4FA4 F14EC29D4194D154
-        Dim flag_isOutput As Byte
+        Dim meterBank As Byte
         Dim channel As Byte
         Dim idx As Int16
         Dim flagInvert4Bytes As Int16
@@ -210,20 +209,20 @@ Partial Public Class NEO240EN
             Array.Reverse(command, idx, 4)
         Next
         '/////////////////////////////////
-        idx = 8
-        flag_isOutput = command(idx) : idx += 1
+        idx = NEO240EN_COMMAND_HEADER_SIZE
+        meterBank = command(idx) : idx += 1
         channel = command(idx) : idx += 1
         '/////////////////////////////////
-        If flag_isOutput = 1 Then
+        If meterBank = 1 Then
             ' A bank value of 1 selects the input meters and any other value the outputs. Inputs
             ' need 12 bytes after the header, outputs 24. An out-of-range channel or a short
             ' buffer leaves every meter unchanged.
-            If channel >= Me.vumetros.inCh.Length Or (CInt(idx) + 12) > command.Length Then Exit Sub
+            If channel >= Me.vumetros.inCh.Length Or (idx + 12) > command.Length Then Exit Sub
             Me.vumetros.inCh(channel).peakA = BitConverter.ToSingle(command, idx) : idx += 4
             Me.vumetros.inCh(channel).rmsA = BitConverter.ToSingle(command, idx) : idx += 4
             Me.vumetros.inCh(channel).peakB = BitConverter.ToSingle(command, idx) : idx += 4
         Else
-            If channel >= Me.vumetros.outCh.Length Or (CInt(idx) + 24) > command.Length Then Exit Sub
+            If channel >= Me.vumetros.outCh.Length Or (idx + 24) > command.Length Then Exit Sub
             Me.vumetros.outCh(channel).peakA = BitConverter.ToSingle(command, idx) : idx += 4
             Me.vumetros.outCh(channel).rmsA = BitConverter.ToSingle(command, idx) : idx += 4
             ' The Single is rounded to Integer on assignment, so only values above 0.5 set
@@ -262,7 +261,7 @@ Partial Public Class NEO240EN
         For idx = flagInvert4Bytes To command.Length - 4 Step 4 'se invierten todos los bytes que sean de 4 en delante
             Array.Reverse(command, idx, 4)
         Next
-        idx = 8
+        idx = NEO240EN_COMMAND_HEADER_SIZE
 
         channel_lookup = command(idx) : idx += 1
         ' An out-of-range channel leaves all sense readings unchanged, though the buffer has
@@ -284,14 +283,14 @@ Partial Public Class NEO240EN
         Dim i As Byte
         Dim idx As Int16
 
-        flagInvert4Bytes = 8
+        flagInvert4Bytes = NEO240EN_COMMAND_HEADER_SIZE
         ' Sixteen floats from offset 8, eight adc_adau then eight adc_uC, need at least 72 bytes.
         If command.Length < flagInvert4Bytes + (16 * 4) Then Exit Sub
         For idx = flagInvert4Bytes To command.Length - 4 Step 4 'se invierten todos los bytes que sean de 4 en delante
             Array.Reverse(command, idx, 4)
         Next
 
-        idx = 8
+        idx = NEO240EN_COMMAND_HEADER_SIZE
 
         For i = 0 To 7
             Me.vumetros.adc_adau(i) = BitConverter.ToSingle(command, idx) : idx += 4
@@ -316,7 +315,7 @@ Partial Public Class NEO240EN
         Dim sime_zone_id As UInt16
         Dim sime_zone_idx As Integer
 
-        idx = 8
+        idx = NEO240EN_COMMAND_HEADER_SIZE
 
         ' At least four bytes must follow the header, enough for both count words when the first
         ' block is empty.
@@ -392,9 +391,9 @@ Partial Public Class NEO240EN
             ' An input entry is exactly 123 bytes after the header: 8 for version, mute, gain,
             ' volume and EQ switch, then 7 bands of 14, then 9 for AVC and 8 for clip. Its version
             ' byte goes to index channel.
-            If channel >= Me.neo.adau.inProc.Length Or channel >= NEO240EN_DATA_VERSION_IN_DLL.Length Or (CInt(ptr) + 123) > command.Length Then Exit Sub
+            If channel >= Me.neo.adau.inProc.Length Or channel >= NEO240EN_DATA_VERSION_IN_DLL.Length Or (ptr + 123) > command.Length Then Exit Sub
             '/////////////////////////
-            NEO240EN_DATA_VERSION_IN_DLL(0 + channel) = command(ptr) : ptr += 1
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ADAU_INPUT_CH_1 + channel) = command(ptr) : ptr += 1
             '/////////////////////////
             Me.neo.adau.inProc(channel).mute = BitConverter.ToBoolean(command, ptr) : ptr += 1
             Array.Reverse(command, ptr, 4)
@@ -411,9 +410,9 @@ Partial Public Class NEO240EN
                 Array.Reverse(command, ptr, 2)
                 Me.neo.adau.inProc(channel).eq_bar(i).boost = BitConverter.ToInt16(command, ptr) : ptr += 2
                 Array.Reverse(command, ptr, 4)
-                Me.neo.adau.inProc(channel).eq_bar(i).Q_Slope = BitConverter.ToSingle(command, ptr) : ptr += 2 * 2
+                Me.neo.adau.inProc(channel).eq_bar(i).Q_Slope = BitConverter.ToSingle(command, ptr) : ptr += 4
             Next
-            If Me.neo.deviceInfo.etxFwVer < 120 Then
+            If Me.neo.deviceInfo.etxFwVer < FW_VER.FW_1_20 Then
                 Me.neo.adau.inProc(channel).avc.enable = BitConverter.ToBoolean(command, ptr) : ptr += 1
                 Array.Reverse(command, ptr, 4)
                 Me.neo.adau.inProc(channel).avc.decayRate = BitConverter.ToSingle(command, ptr) : ptr += 4
@@ -441,8 +440,8 @@ Partial Public Class NEO240EN
             ' 21 loudness, 9 limiter, 14 filter, 5 tone generator, 3 tone mix, 8 clip and 1 noise
             ' mute. Its version byte goes to index 8 + channel, so the array needs more than
             ' channel + 8 elements.
-            If channel >= Me.neo.adau.outProc.Length Or (CInt(channel) + 8) >= NEO240EN_DATA_VERSION_IN_DLL.Length Or (CInt(ptr) + 163) > command.Length Then Exit Sub
-            NEO240EN_DATA_VERSION_IN_DLL(8 + channel) = command(ptr) : ptr += 1
+            If channel >= Me.neo.adau.outProc.Length Or (channel + 8) >= NEO240EN_DATA_VERSION_IN_DLL.Length Or (ptr + 163) > command.Length Then Exit Sub
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ADAU_OUTPUT_CH_1 + channel) = command(ptr) : ptr += 1
             '/////////////////////////
             Me.neo.adau.outProc(channel).mute = BitConverter.ToBoolean(command, ptr) : ptr += 1
             Me.neo.adau.outProc(channel).vol = myCSByte(command(ptr)) : ptr += 1
@@ -457,7 +456,7 @@ Partial Public Class NEO240EN
                 Array.Reverse(command, ptr, 2)
                 Me.neo.adau.outProc(channel).eq_bar(i).boost = BitConverter.ToInt16(command, ptr) : ptr += 2
                 Array.Reverse(command, ptr, 4)
-                Me.neo.adau.outProc(channel).eq_bar(i).Q_Slope = BitConverter.ToSingle(command, ptr) : ptr += 2 * 2
+                Me.neo.adau.outProc(channel).eq_bar(i).Q_Slope = BitConverter.ToSingle(command, ptr) : ptr += 4
             Next
             Me.neo.adau.outProc(channel).loudness.enable = BitConverter.ToBoolean(command, ptr) : ptr += 1
             Array.Reverse(command, ptr, 4)
@@ -512,7 +511,7 @@ Partial Public Class NEO240EN
             End If
             ' The slow limiter needs firmware 125 and 9 more bytes; otherwise it mirrors the main
             ' limiter settings.
-            If ptr + 9 <= command.Length And Me.neo.deviceInfo.etxFwVer >= 125 Then
+            If ptr + 9 <= command.Length And Me.neo.deviceInfo.etxFwVer >= FW_VER.FW_1_25 Then
                 Me.neo.adau.outProc(channel).slowLimiter.enable = BitConverter.ToBoolean(command, ptr) : ptr += 1
                 Array.Reverse(command, ptr, 2)
                 Me.neo.adau.outProc(channel).slowLimiter.rms_tc = BitConverter.ToInt16(command, ptr) : ptr += 2

@@ -7,7 +7,6 @@ Imports NAudio.Dmo
 Imports System.IO
 
 Partial Public Class NEO240EN
-    Implements IDisposable
 
 #Region " INTERNAL EVENTS"
 
@@ -47,7 +46,7 @@ Partial Public Class NEO240EN
         Static in_processing_param_timer_evento As Integer
         Dim proceso_procesable As Boolean
         Dim indice_proceso As Byte
-        Dim topeI As Int32
+        Dim presetIdx As Int32
         Dim adau_channel_number As Byte
 
         indice_proceso = 0
@@ -121,10 +120,10 @@ param_updating:
         ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.SYSTEM_FLAGS) And Me.neo.deviceInfo.etxFwVer >= 118 Then
             Me.foGetSystemFlags()
             indice_proceso = 1
-        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.FLEXNET) And Me.neo.deviceInfo.etxFwVer >= 121 Then
+        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.FLEXNET) And Me.neo.deviceInfo.etxFwVer >= FW_VER.FW_1_21 Then
             indice_proceso = 1
             Me.foGetFlexnetConfiguration(0)
-        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.EXTENSION_ZM) And Me.neo.deviceInfo.etxFwVer >= 121 And Me.neo.deviceInfo.extension Then
+        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.EXTENSION_ZM) And Me.neo.deviceInfo.etxFwVer >= FW_VER.FW_1_21 And Me.neo.deviceInfo.extension Then
             indice_proceso = 1
             Me.foGetExtensionZoneManager()
         ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.ZM_SOURCES) And Me.neo.deviceInfo.master Then
@@ -138,7 +137,7 @@ param_updating:
                 ' from version slot 30 is fetched. If all match, source 1 is requested anyway, and
                 ' the tick always counts as busy.
                 For idx As UInt16 = 1 To Me.neo.zm.sources.Length
-                    If Me.neo.zm.sources(idx - 1).dataVer <> NEO240EN_DATA_VERSION_IN_NEO(30) Then
+                    If Me.neo.zm.sources(idx - 1).dataVer <> NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ZM_SOURCES) Then
                         Me.foGetSourcesStatus(idx)
                         indice_proceso += 1
                         Exit For
@@ -155,7 +154,7 @@ param_updating:
             Else
                 indice_proceso = 0
                 For idx As UInt16 = 1 To Me.neo.zm.outputs.Length
-                    If Me.neo.zm.outputs(idx - 1).dataVer <> NEO240EN_DATA_VERSION_IN_NEO(31) Then
+                    If Me.neo.zm.outputs(idx - 1).dataVer <> NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ZM_OUTPUTS) Then
                         Me.foGetOutputsStatus(idx)
                         indice_proceso += 1
                         Exit For
@@ -164,7 +163,7 @@ param_updating:
                 If indice_proceso = 0 Then Me.foGetOutputsStatus(1)
             End If
             indice_proceso = 1
-        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.SOURCES_CN) And Me.neo.deviceInfo.etxFwVer >= 120 And Me.neo.deviceInfo.master Then
+        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.SOURCES_CN) And Me.neo.deviceInfo.etxFwVer >= FW_VER.FW_1_20 And Me.neo.deviceInfo.master Then
             indice_proceso = 1
             Me.foGetSourcesCNStatus()
         ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.ZM_ZONES) And Me.neo.deviceInfo.master Then
@@ -175,7 +174,7 @@ param_updating:
             Else
                 indice_proceso = 0
                 For idx As UInt16 = 1 To Me.neo.zm.zones.Length
-                    If Me.neo.zm.zones(idx - 1).dataVer <> NEO240EN_DATA_VERSION_IN_NEO(20) Then
+                    If Me.neo.zm.zones(idx - 1).dataVer <> NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ZM_ZONES) Then
                         Me.foGetZonesStatus(idx)
                         indice_proceso += 1
                         Exit For
@@ -184,7 +183,7 @@ param_updating:
                 If indice_proceso = 0 Then Me.foGetZonesStatus(1)
             End If
             indice_proceso = 1
-        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.ZM_EXTRA_INFO) And Me.neo.deviceInfo.etxFwVer >= 120 And Me.neo.deviceInfo.master Then
+        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.ZM_EXTRA_INFO) And Me.neo.deviceInfo.etxFwVer >= FW_VER.FW_1_20 And Me.neo.deviceInfo.master Then
             indice_proceso = 1
             ' Reads are limited to one every 5 seconds and only start when no UDP file transfer
             ' runs in either direction. The tick counts as busy even when no read is started.
@@ -197,7 +196,7 @@ param_updating:
             End If
 
 
-        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.SOURCES_BROADCAST) And Me.neo.deviceInfo.etxFwVer >= 120 And Me.neo.deviceInfo.master Then
+        ElseIf Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.SOURCES_BROADCAST) And Me.neo.deviceInfo.etxFwVer >= FW_VER.FW_1_20 And Me.neo.deviceInfo.master Then
             indice_proceso = 1
             Me.foGetSourcesBroadcast()
 
@@ -218,7 +217,7 @@ param_updating:
                     Exit For
                 Else
                     If Not Me.CheckParamIsOnDate(param) Then
-                        If param <> 27 Then
+                        If param <> NEO_DATA_VERSIONS.AUDIO_RECORDS Then
                             indice_proceso += 1
                             If param < 8 Then
                                 ' Slot 0 is channel 1.
@@ -235,15 +234,15 @@ param_updating:
                                     adau_channel_number = param - 7
                                     Me.foGetAdauChannelConfig(2, adau_channel_number)
                                 End If
-                            ElseIf param = 16 Then
+                            ElseIf param = NEO_DATA_VERSIONS.ADAU_OTHERS Then
                                 Me.foGetAdauOtherConfig()
-                            ElseIf param = 17 Then
+                            ElseIf param = NEO_DATA_VERSIONS.COBRANET_CONFIG Then
                                 Me.foGetCobranetConfig()
-                            ElseIf param = 19 Then
+                            ElseIf param = NEO_DATA_VERSIONS.GPC Then
                                 Me.foGetGPCInfo()
-                            ElseIf param = 21 Then
+                            ElseIf param = NEO_DATA_VERSIONS.LINE_SUPERVISION Then
                                 Me.foGetLineSupervisionInfo()
-                            ElseIf param = 22 Then
+                            ElseIf param = NEO_DATA_VERSIONS.EVENTS_STATUS Then
                                 If Me.neo.deviceInfo.extension Then
                                     ' On extension units this slot is not requested. It stays out
                                     ' of date, and undoing the count lets the scan continue.
@@ -252,21 +251,21 @@ param_updating:
                                     Me.foGetEventsStatus()
                                 End If
 
-                            ElseIf param = 28 Then
+                            ElseIf param = NEO_DATA_VERSIONS.INSTALLED_PRESETS Then
                                 If Me.neo.deviceInfo.extension Then
                                     indice_proceso -= 1
                                 Else
                                     Me.foGetInstalledPresets(0)
                                 End If
-                            ElseIf param = 29 Then
+                            ElseIf param = NEO_DATA_VERSIONS.AMPLIF_AND_PWR_CONFIG Then
                                 Me.foGetAmpSupervisionConfig()
-                            ElseIf param = 32 Then
+                            ElseIf param = NEO_DATA_VERSIONS.ACSI_DEVICES Then
                                 If Me.neo.deviceInfo.extension Then
                                     indice_proceso -= 1
                                 Else
                                     Me.foGetAcsiDevices()
                                 End If
-                            ElseIf param = 33 Then
+                            ElseIf param = NEO_DATA_VERSIONS.ACSI_BUTTONS Then
                                 If Me.neo.deviceInfo.extension Then
                                     indice_proceso -= 1
                                 Else
@@ -296,23 +295,23 @@ param_updating:
                                     End If
                                 End If
 
-                            ElseIf param = 23 Then
+                            ElseIf param = NEO_DATA_VERSIONS.INSTALLED_TRIGGERS Then
                                 ' These helpers return False when nothing is missing, which lets
                                 ' the tick count as idle.
                                 If Not Me.fAskMissingTriggersInfo() Then indice_proceso = 0
 
-                            ElseIf param = 24 Then
+                            ElseIf param = NEO_DATA_VERSIONS.INSTALLED_CONDITIONS Then
                                 If Not Me.fAskMissingConditionsInfo() Then indice_proceso = 0
 
-                            ElseIf param = 25 Then
+                            ElseIf param = NEO_DATA_VERSIONS.INSTALLED_ACTIONS Then
                                 If Not Me.fAskMissingActionsInfo() Then indice_proceso = 0
 
-                            ElseIf param = 26 Then
+                            ElseIf param = NEO_DATA_VERSIONS.INSTALLED_EVENTS Then
                                 If Not Me.fAskMissingEventsInfo() Then indice_proceso = 0
 
-                            ElseIf param = 35 Then
+                            ElseIf param = NEO_DATA_VERSIONS.SERIAL_PORTS Then
                                 Me.foGetSerialPortsConfig()
-                            ElseIf param = 36 Then
+                            ElseIf param = NEO_DATA_VERSIONS.VCC_DEVICES Then
                                 If Me.neo.deviceInfo.extension Then
                                     indice_proceso -= 1
                                 Else
@@ -334,10 +333,10 @@ param_updating:
         If indice_proceso = 0 Then
             If Not Me.neo.presets Is Nothing Then
                 If Me.neo.presets.Length > 0 Then
-                    For topeI = 0 To Me.neo.presets.Length - 1
-                        If Me.NEO240EN_DATA_VERSION_IN_NEO(28) <> Me.neo.presets(topeI).dataVer Then
+                    For presetIdx = 0 To Me.neo.presets.Length - 1
+                        If Me.NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.INSTALLED_PRESETS) <> Me.neo.presets(presetIdx).dataVer Then
                             indice_proceso += 1
-                            Me.foGetInstalledPresets(topeI)
+                            Me.foGetInstalledPresets(presetIdx)
                             Exit For
                         End If
                     Next
@@ -348,7 +347,7 @@ param_updating:
         EventManagerHandleSubscription()
 
         ' Control is claimed only once nothing else is pending on firmware 121 or later.
-        If ConnectedFromSime And indice_proceso = 0 And Me.neo.deviceInfo.etxFwVer >= 121 And Not Me.neo.deviceInfo.sysUnderSimeControl Then
+        If ConnectedFromSime And indice_proceso = 0 And Me.neo.deviceInfo.etxFwVer >= FW_VER.FW_1_21 And Not Me.neo.deviceInfo.sysUnderSimeControl Then
             Me.foSetSysUnderSimeControl(True, False)
             indice_proceso += 1
         End If
@@ -362,7 +361,7 @@ param_updating:
                 NEO240EN_AUDIO_RECORD_ON_DATE = False
             End If
 
-            If Me.NEO240EN_DATA_VERSION_IN_DLL(27) <> Me.NEO240EN_DATA_VERSION_IN_NEO(27) Then
+            If Me.NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.AUDIO_RECORDS) <> Me.NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.AUDIO_RECORDS) Then
                 Me.foGetAudioRecordList()
                 indice_proceso += 1
                 NEO240EN_AUDIO_RECORD_ON_DATE = False
@@ -371,7 +370,7 @@ param_updating:
                     For Each recordInfo In Me.neo.audioRecords
                         ' Each record is compared with the local version of slot 27. This holds
                         ' the value set when the list was fetched.
-                        If recordInfo.dataVer <> Me.NEO240EN_DATA_VERSION_IN_DLL(27) Then
+                        If recordInfo.dataVer <> Me.NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.AUDIO_RECORDS) Then
                             Me.foGetAudioRecordInfo(recordInfo.id)
                             indice_proceso += 1
                             Exit For
@@ -393,7 +392,7 @@ param_updating:
                     RaiseEvent data_On_Date()
                 End If
 
-                Me.tmrParamUpdater.Interval = 200
+                Me.tmrParamUpdater.Interval = TIMER_PERIOD_NORMAL
 
                 If Me.neo.deviceInfo.master Then
                     Me.SetParameterSyncEnable(NEO_DATA_VERSIONS.EXTENSION_ZM, False)
@@ -402,7 +401,7 @@ param_updating:
             End If
         Else
             Me.NEO240EN_DATA_ON_DATE = False
-            Me.tmrParamUpdater.Interval = 5
+            Me.tmrParamUpdater.Interval = TIMER_PERIOD_FAST
         End If
 salir:
         ' This releases the semaphore if an error struck between WaitOne and Release.
@@ -419,18 +418,18 @@ salir:
         ' The timer is stopped so reads never overlap. Every path, including errors, reaches fin
         ' and restarts it.
         Me.tmrVumetersRead.Stop()
-        nro_modulo = 20002
+        nro_modulo = NEO240EN_COMMAND_GET_VUMETERS
         If Not Me.NEO240EN_CONECTADO Then GoTo fin
         With Me.NeoConfig
             ' Extension units switch to local meters for good, since nothing here clears the flag.
             If .deviceInfo.extension Then Me.vumeters_read_mode_local = True
-            If Me.vumeters_read_mode_local Then nro_modulo = 20002 Else nro_modulo = 20044
+            If Me.vumeters_read_mode_local Then nro_modulo = NEO240EN_COMMAND_GET_VUMETERS Else nro_modulo = NEO240EN_COMMAND_GET_ZM_VUMETERS
             ' Under Sime, meters are skipped while set commands are queued or data is not fully
             ' synced. When read, they always use 20044.
             If ConnectedFromSime And (Me.list_Set_Command_NEO240EN.Count > 0 Or Not Me.CheckParamIsOnDate(NEO_DATA_VERSIONS.ALL)) Then GoTo fin
-            If ConnectedFromSime Then nro_modulo = 20044
+            If ConnectedFromSime Then nro_modulo = NEO240EN_COMMAND_GET_ZM_VUMETERS
         End With
-        comando = convert_Command_To_NEO240EN_Protocol(nro_modulo, 1, Nothing)
+        comando = convert_Command_To_NEO240EN_Protocol(nro_modulo, UDP_GET, Nothing)
         Me.add_Get_Command_NEO240EN(comando, True)
         comando = Nothing
 fin:
@@ -443,7 +442,7 @@ fin:
         Static in_processing As Boolean
         Dim local_command() As Byte
         Dim cmd_id As UInt16
-        Dim topeI As Int16
+        Dim ptr As Int16
 
         ' A reply that arrives while another is still being handled is dropped, not queued. Under
         ' On Error Resume Next, a failing handler still falls through to the reset of the flag at
@@ -460,190 +459,190 @@ fin:
 
         Select Case cmd_id
 
-            Case 20001, 20046
+            Case NEO240EN_COMMAND_GET_PING, NEO240EN_COMMAND_GET_PING_FROM_SIME
                 Me.procesa_Ping(local_command)
 
-            Case 20002
+            Case NEO240EN_COMMAND_GET_VUMETERS
                 Me.procesa_Vumetros_Full(local_command)
                 RaiseEvent receive_Adau_Vum_Read()
 
-            Case 20003
+            Case NEO240EN_COMMAND_GET_CHANNEL_VUMETERS
                 Me.procesa_Vumetros_Canal(local_command)
                 RaiseEvent receive_Adau_Vum_Read()
 
-            Case 20004
+            Case NEO240EN_COMMAND_GET_SENSE_VUMETERS
                 Me.procesa_Vumetros_Sense(local_command)
                 RaiseEvent receive_Adau_Vum_Read()
 
-            Case 20005
+            Case NEO240EN_COMMAND_GET_ADC_VUMETERS
                 Me.procesa_Vumetros_ADC(local_command)
                 RaiseEvent receive_Adau_Vum_Read()
 
-            Case 20044
+            Case NEO240EN_COMMAND_GET_ZM_VUMETERS
                 Me.procesa_Vumetros_ZM(local_command)
 
-            Case 20007
-                topeI = 8
-                Me.procesa_Adau_Others_Config(local_command, topeI)
+            Case NEO240EN_COMMAND_GET_ADAU_OTHER_CONFIG
+                ptr = NEO240EN_COMMAND_HEADER_SIZE
+                Me.procesa_Adau_Others_Config(local_command, ptr)
                 RaiseEvent receive_Adau_Config_Data()
                 RaiseEvent data_Changed()
 
-            Case 20006
-                topeI = 8
-                Me.procesa_Adau_Channel_Config(local_command, topeI)
+            Case NEO240EN_COMMAND_GET_ADAU_CHANNEL_CONFIG
+                ptr = NEO240EN_COMMAND_HEADER_SIZE
+                Me.procesa_Adau_Channel_Config(local_command, ptr)
                 RaiseEvent receive_Adau_Config_Data()
                 RaiseEvent data_Changed()
 
-            Case 20008
+            Case NEO240EN_COMMAND_GET_COBRANET_CONFIG
                 Me.procesa_Cobranet_Config(local_command)
                 RaiseEvent data_Changed()
 
-            Case 20009
+            Case NEO240EN_COMMAND_GET_LOG
                 Me.procesa_Log(local_command)
 
-            Case 20010
+            Case NEO240EN_COMMAND_GET_GPIO_STATUS
                 Me.procesa_GPIO_Status(local_command)
                 RaiseEvent data_Changed()
 
             ' This id is accepted and ignored.
-            Case 20011
+            Case NEO240EN_COMMAND_GET_SYSTEM_STATUS
 
-            Case 20012
+            Case NEO240EN_COMMAND_GET_NEO_DEVICE_INFO
                 Me.procesa_Neo_Device_Info(local_command)
                 RaiseEvent data_Changed()
 
-            Case 20013
+            Case NEO240EN_COMMAND_GET_KEY
                 ReDim Me.neo.key(0 To 35)
                 ' The key is taken only from a 44-byte reply, which is an 8-byte header plus 36
                 ' bytes. Otherwise it stays 36 zero bytes.
                 If comando.Length = 44 Then
-                    Array.Copy(comando, 8, Me.neo.key, 0, 36)
+                    Array.Copy(comando, NEO240EN_COMMAND_HEADER_SIZE, Me.neo.key, 0, 36)
                 End If
                 RaiseEvent data_Changed()
 
-            Case 20014
+            Case NEO240EN_COMMAND_GET_GPC_INFO
                 Me.procesa_GPC_Info(local_command)
                 RaiseEvent data_Changed()
 
-            Case 20015
+            Case NEO240EN_COMMAND_GET_DISCOVER
                 Me.procesa_Discover_Response(local_command)
                 RaiseEvent data_Changed()
 
-            Case 20016, 20054
+            Case NEO240EN_COMMAND_GET_ZONES_STATUS, NEO240EN_COMMAND_GET_ZONES_STATUS_V2
                 Me.procesa_Zones_Status(local_command)
                 RaiseEvent data_Changed()
 
-            Case 20028
+            Case NEO240EN_COMMAND_GET_SOURCES_STATUS
                 Me.procesa_Sources_Status(local_command)
                 RaiseEvent data_Changed()
 
-            Case 20029
+            Case NEO240EN_COMMAND_GET_OUTPUTS_STATUS
                 Me.procesa_Outputs_Status(local_command)
                 RaiseEvent data_Changed()
 
-            Case 20017
+            Case NEO240EN_COMMAND_GET_LINE_SUPERVISION_INFO
                 Me.procesa_Line_Supervision_Info_Response(local_command)
 
-            Case 20018
+            Case NEO240EN_COMMAND_GET_EVENTS_STATUS
                 Me.procesa_Events_Status(local_command)
 
-            Case 20019
+            Case NEO240EN_COMMAND_GET_INSTALLED_TRIGGERS
                 Me.procesa_Installed_Triggers_Response(local_command)
 
-            Case 20022
+            Case NEO240EN_COMMAND_GET_INSTALLED_EVENTS
                 Me.procesa_Installed_Events_Response(local_command)
 
-            Case 20020
+            Case NEO240EN_COMMAND_GET_INSTALLED_CONDITIONS
                 Me.procesa_Installed_Conditions_Response(local_command)
 
-            Case 20021
+            Case NEO240EN_COMMAND_GET_INSTALLED_ACTIONS
                 Me.procesa_Installed_Actions_Response(local_command)
 
-            Case 20023
+            Case NEO240EN_COMMAND_GET_AUDIO_RECORD_LIST
                 Me.procesa_Audio_Records_List(local_command)
 
-            Case 20024
+            Case NEO240EN_COMMAND_GET_AUDIO_RECORD_INFO
                 Me.procesa_Audio_Records_Info(local_command)
 
-            Case 20025
+            Case NEO240EN_COMMAND_GET_INSTALLED_PRESETS
                 Me.procesa_Installed_Presets_Response(local_command)
 
-            Case 20026
+            Case NEO240EN_COMMAND_GET_AMP_SUPERVISION_DATA
                 Me.procesa_Amplifier_Supervision_Data(local_command)
 
-            Case 20027
+            Case NEO240EN_COMMAND_GET_AMP_SUPERVISION_CONFIG_OLD
                 Me.procesa_Amplifier_And_Power_Config_Old(local_command)
 
-            Case 20037
+            Case NEO240EN_COMMAND_GET_AMP_SUPERVISION_CONFIG
                 Me.procesa_Amplifier_And_Power_Config(local_command)
 
-            Case 20030
+            Case NEO240EN_COMMAND_GET_ACSI_DEVICES
                 Me.procesa_ACSI_Devices_Response(local_command)
 
-            Case 20031
+            Case NEO240EN_COMMAND_GET_ACSI_BUTTON_CONFIG
                 Me.procesa_ACSI_Buttons_Response(local_command)
 
-            Case 20032
+            Case NEO240EN_COMMAND_GET_ACSI_FIRMWARE_FILES
                 Me.procesa_ACSI_Firmware_Files(local_command)
 
-            Case 20033
+            Case NEO240EN_COMMAND_GET_SYS_STATUS_FLAGS
                 Me.procesa_System_Status_Flags(local_command)
 
-            Case 20034
+            Case NEO240EN_COMMAND_GET_ERRORS_VECTOR
                 Me.procesa_System_Errors_Vector(local_command)
 
-            Case 20035
+            Case NEO240EN_COMMAND_GET_SERIAL_PORTS_CONFIG
                 Me.procesa_Serial_Ports_Config(local_command)
 
-            Case 20036
+            Case NEO240EN_COMMAND_GET_VCC_CONFIG
                 Me.procesa_VCC_Devices_Config(local_command)
 
-            Case 20038
+            Case NEO240EN_COMMAND_GET_SOURCES_CN_STATUS
                 Me.procesa_Sources_CN_Status(local_command)
 
-            Case 20039
+            Case NEO240EN_COMMAND_GET_SOURCES_BROADCAST
                 Me.procesa_Sources_Broadcast(local_command)
 
 
-            Case 20040
+            Case NEO240EN_COMMAND_GET_COBRANET_VUMETERS
                 Me.procesa_Cobranet_Vumeters(local_command)
 
 
-            Case 20041
+            Case NEO240EN_COMMAND_GET_DEVICE_TIME
                 Me.procesa_Device_Time(local_command)
 
-            Case 20042
+            Case NEO240EN_COMMAND_GET_FLEXNET_DEVICE_INFO
                 Me.procesa_Flexnet_Device_Info(local_command)
 
-            Case 20043
+            Case NEO240EN_COMMAND_GET_NEO_EXTENSION_ZM
                 Me.procesa_Neo_Extension_ZM(local_command)
 
-            Case 20045
+            Case NEO240EN_COMMAND_GET_FLEX_LINK_MONITOR
                 Me.procesa_Flex_Ping_Monitor(local_command)
 
-            Case 20047
+            Case NEO240EN_COMMAND_GET_ZONES_FROM_SIME
                 ' These replies are handled only when connected from Sime.
                 If Me.ConnectedFromSime Then Me.procesa_Zones_Status_From_Sime(local_command)
 
-            Case 20048
+            Case NEO240EN_COMMAND_GET_OUTPUTS_FROM_SIME
                 If Me.ConnectedFromSime Then Me.procesa_Outputs_Status_From_Sime(local_command)
 
-            Case 20049
+            Case NEO240EN_COMMAND_GET_485_SELF_TEST_RESULT
                 Me.procesa_Serial_Self_Test_Result(local_command)
 
-            Case 20050
+            Case NEO240EN_COMMAND_GET_ETX_COMM_CONFIG
                 Me.procesa_ETX_Comm_Config(local_command)
 
-            Case 20051
+            Case NEO240EN_COMMAND_GET_ETX_COMM_READ_REGISTERS_V1
                 Me.procesa_ETX_Comm_Read_Registers_v1(local_command)
 
-            Case 20053
+            Case NEO240EN_COMMAND_GET_ETX_COMM_READ_REGISTERS_V2
                 Me.procesa_ETX_Comm_Read_Registers_v2(local_command)
 
-            Case 20052
+            Case NEO240EN_COMMAND_GET_LAST_EPS_READBACK
                 Me.procesa_EPS_Last_Readback(local_command)
 
-            Case 20055
+            Case NEO240EN_COMMAND_GET_PLAYER_STATUS
                 Me.procesa_Player_Status(local_command)
 
         End Select
@@ -660,13 +659,13 @@ fin:
 
         cmd_id = command(2) * 256 + command(3)
         Select Case cmd_id
-            Case 50001
+            Case NEO240EN_COMMAND_NOTIFY_FW_UPDATE_SUCCESS
                 'Start New Firmware Update
                 RaiseEvent firmware_update_result(True)
                 Me.firmware_update_control.working = False
                 Me.firmware_update_control.retries = 0
 
-            Case 50002
+            Case NEO240EN_COMMAND_NOTIFY_FW_UPDATE_ERROR
                 'Already working of firmware update!
                 If Me.firmware_update_control.working Then
                     ' Retries 0, 1 and 2 resend the update. The fourth busy reply reports failure.
@@ -692,7 +691,7 @@ fin:
         cambio_detectado = False
         ' Versions start at byte 8. A reply with no payload is ignored, and retries and counters
         ' are left untouched.
-        If command.Length <= 8 Then
+        If command.Length <= NEO240EN_COMMAND_HEADER_SIZE Then
             GoTo fin
         End If
         ' Each valid ping resets retries, counts towards the more-than-2 threshold and enables the
@@ -702,8 +701,8 @@ fin:
         Me.NEO240EN_ENABLE_PARAM_UPDATER = True
 
         For index = 0 To Me.NEO240EN_DATA_VERSION_IN_NEO.Length - 1
-            If index + 8 < command.Length Then
-                Me.NEO240EN_DATA_VERSION_IN_NEO(index) = command(index + 8)
+            If index + NEO240EN_COMMAND_HEADER_SIZE < command.Length Then
+                Me.NEO240EN_DATA_VERSION_IN_NEO(index) = command(index + NEO240EN_COMMAND_HEADER_SIZE)
             Else
                 Me.NEO240EN_DATA_VERSION_IN_NEO(index) = 0
                 Me.NEO240EN_DATA_VERSION_IN_DLL(index) = 0
@@ -730,7 +729,7 @@ fin:
         ' A change switches to 5 ms polling and clears the up-to-date state. data_On_Date fires
         ' again only after a later idle tick.
         If cambio_detectado Then
-            Me.tmrParamUpdater.Interval = 5
+            Me.tmrParamUpdater.Interval = TIMER_PERIOD_FAST
             Me.NEO240EN_DATA_ON_DATE = False
         End If
 fin:

@@ -306,8 +306,8 @@ Partial Public Class NEO240EN
         End Get
     End Property
     ''' <summary>
-    ''' Unless the device is both connected and online, this returns neo_off, a separate config that
-    ''' this file never fills.
+    ''' Unless the device is both connected and online, this returns neo_off, the separate config
+    ''' that offline edits change.
     ''' </summary>
     Public ReadOnly Property NeoConfig() As sNEO240EN_NEO_CONFIG
         Get
@@ -333,7 +333,7 @@ Partial Public Class NEO240EN
             On Error Resume Next
             ' ALL returns the overall flag and does not look at the individual groups.
             If param = NEO_DATA_VERSIONS.ALL Then Return NEO240EN_DATA_ON_DATE
-            If param >= 44 Then Return False
+            If param >= NEO_DATA_VERSIONS.TOTAL_COUNT Then Return False
             ' A group that is not kept in sync always counts as up to date, so it never blocks the
             ' check.
             If Not GetParameterSyncEnable(param) Then Return True
@@ -531,13 +531,13 @@ Partial Public Class NEO240EN
         On Error Resume Next
         ' Ids of 44 and above are ignored unless they are ALL. This matches the bounds used by
         ' GetParameterSyncEnable and CheckParamIsOnDate.
-        If (id >= 44 And id <> NEO_DATA_VERSIONS.ALL) Then Exit Sub
-        Dim e As NEO_DATA_VERSIONS
+        If (id >= NEO_DATA_VERSIONS.TOTAL_COUNT And id <> NEO_DATA_VERSIONS.ALL) Then Exit Sub
+        Dim lastId As NEO_DATA_VERSIONS
         ' ALL expands to the range ADAU_INPUT_CH_1 to ETX_COMM. Any other id is handled on its
         ' own.
-        Dim i As NEO_DATA_VERSIONS = If(id = NEO_DATA_VERSIONS.ALL, NEO_DATA_VERSIONS.ADAU_INPUT_CH_1, id)
-        e = If(id = NEO_DATA_VERSIONS.ALL, NEO_DATA_VERSIONS.ETX_COMM, id)
-        For n As NEO_DATA_VERSIONS = i To e
+        Dim firstId As NEO_DATA_VERSIONS = If(id = NEO_DATA_VERSIONS.ALL, NEO_DATA_VERSIONS.ADAU_INPUT_CH_1, id)
+        lastId = If(id = NEO_DATA_VERSIONS.ALL, NEO_DATA_VERSIONS.ETX_COMM, id)
+        For n As NEO_DATA_VERSIONS = firstId To lastId
             ' SYSTEM_FLAGS and NEO_DEVICE_INFO are forced to stay in sync whatever value is
             ' passed, including when disabling all groups.
             If n = NEO_DATA_VERSIONS.SYSTEM_FLAGS Or n = NEO_DATA_VERSIONS.NEO_DEVICE_INFO Then
@@ -559,7 +559,7 @@ Partial Public Class NEO240EN
         Next
     End Sub
     Private Function GetParameterSyncEnable(ByRef id As NEO_DATA_VERSIONS) As Boolean
-        If id >= 44 Then Return False
+        If id >= NEO_DATA_VERSIONS.TOTAL_COUNT Then Return False
         ' An unset or too short sync table reads as disabled instead of throwing an index error.
         If NEO240EN_DATA_VERSION_SYNC_ENABLE Is Nothing Then Return False
         If NEO240EN_DATA_VERSION_SYNC_ENABLE.Length <= id Then Return False

@@ -18,7 +18,7 @@ Partial Class NEO240EN
         '----------------------------------------------------------------------------
         ' note: This command reply is only supported in older firmware version. The response has been omitted from v2.
         '----------------------------------------------------------------------------
-        Dim DataLength As UInt16 = 8
+        Dim payloadStart As UInt16 = NEO240EN_COMMAND_HEADER_SIZE
         Dim i As Integer
         Dim array_index() As Byte
         Dim array_value() As Byte
@@ -26,10 +26,10 @@ Partial Class NEO240EN
         If command Is Nothing Then Return
         ' A v1 reply needs 8 header bytes plus 128 values. Indices 0-127 are generated here
         ' because this reply carries values only.
-        If command.Length < DataLength + 128 Then Return
+        If command.Length < payloadStart + 128 Then Return
         ReDim array_index(128 - 1)
         ReDim array_value(128 - 1)
-        System.Array.Copy(command, DataLength, array_value, 0, 128)
+        System.Array.Copy(command, payloadStart, array_value, 0, 128)
 
         For i = 0 To 128 - 1
             array_index(i) = i
@@ -41,27 +41,27 @@ Partial Class NEO240EN
         'Byte    Description
         '  8 - 265    128 pairs address-value; address and value are 1 byte each
         '----------------------------------------------------------------------------
-        Dim DataLength As UInt16 = 8
+        Dim payloadStart As UInt16 = NEO240EN_COMMAND_HEADER_SIZE
         Dim i As UInt16
         Dim length As UInt16
         Dim array_index() As Byte
         Dim array_value() As Byte
 
         If command Is Nothing Then Return
-        If command.Length <= DataLength Then Return
+        If command.Length <= payloadStart Then Return
         ' Each pair is an address followed by a value, so 264 bytes give (264 - 8) / 2 = 128
         ' pairs.
-        length = (command.Length - DataLength) / (1 + 1)
+        length = (command.Length - payloadStart) / (1 + 1)
         ReDim array_index(length - 1)
         ReDim array_value(length - 1)
         For i = 0 To length - 1
-            array_index(i) = command(DataLength + 2 * i)
-            array_value(i) = command(DataLength + 1 + 2 * i)
+            array_index(i) = command(payloadStart + 2 * i)
+            array_value(i) = command(payloadStart + 1 + 2 * i)
         Next
         RaiseEvent evCommToolRegValReceived(array_index, array_value)
     End Sub
     Private Sub procesa_EPS_Last_Readback(ByRef command() As Byte)
-        Dim DataPointer As UInt16 = 8
+        Dim DataPointer As UInt16 = NEO240EN_COMMAND_HEADER_SIZE
         ' ' GET subcommands
         ' 65280 ' Used to get power configuration.
         ' ' GET / (SET response) subcommands
@@ -336,10 +336,10 @@ ex:
         If Not NEO240EN_CONECTADO Then Return
         ' Byte 4 is the RW byte of the frame. When it is 2, the data are marked as not on date,
         ' the ping count restarts and the updater timer is set to 5 ms.
-        If command(4) = &H2 Then
+        If command(4) = UDP_SET Then
             NEO240EN_DATA_ON_DATE = False
             NEO240EN_PING_COUNT_SINCE_LAST_SET_CMD = 0
-            tmrParamUpdater.Interval = 5
+            tmrParamUpdater.Interval = TIMER_PERIOD_FAST
         End If
         Semaforo_Lista_Set_NEO240EN.WaitOne()
         semTaken = True
@@ -469,7 +469,7 @@ ex1:
         Calc_checksum = Calc_checksum + Command(7)
         If SIZE <> 0 Then
             For i = 0 To SIZE - 1
-                Calc_checksum = Calc_checksum + Command(8 + i)
+                Calc_checksum = Calc_checksum + Command(NEO240EN_COMMAND_HEADER_SIZE + i)
             Next
         End If
         If (Calc_checksum Mod 256) = RX_Checksum Then
@@ -491,24 +491,24 @@ ex1:
 
         If ConnectedFromSime Then Return
         Dim outCounter As Integer
-        Dim u As SByte
+        Dim zoneGainValue As SByte
 
         If offline Then
             If neo_off.zm.outputs Is Nothing Then Return
             For outCounter = 0 To neo_off.zm.outputs.Length - 1
                 With neo_off.zm.outputs(outCounter)
                     If (.zone = 0) Or (Not CheckParamIsOnDate(NEO_DATA_VERSIONS.ZM_ZONES)) Then      'Local channel.
-                        u = CSByte(0)
+                        zoneGainValue = 0
                     ElseIf neo_off.zm.zones Is Nothing Then
-                        u = CSByte(0)
+                        zoneGainValue = 0
                     ElseIf neo_off.zm.zones.Length < .zone Then
-                        u = 0
+                        zoneGainValue = 0
                     Else
                         ' Zone numbers are 1-based.
-                        u = neo_off.zm.zones(.zone - 1).gain
+                        zoneGainValue = neo_off.zm.zones(.zone - 1).gain
                     End If
-                    .zoneGain = u
-                    .localGain = CSByte(.gain - u)
+                    .zoneGain = zoneGainValue
+                    .localGain = .gain - zoneGainValue
                 End With
             Next
         Else
@@ -517,16 +517,16 @@ ex1:
             For outCounter = 0 To neo.zm.outputs.Length - 1
                 With neo.zm.outputs(outCounter)
                     If (.zone = 0) Or (Not CheckParamIsOnDate(NEO_DATA_VERSIONS.ZM_ZONES)) Then      'Local channel.
-                        u = CSByte(0)
+                        zoneGainValue = 0
                     ElseIf neo.zm.zones Is Nothing Then
-                        u = CSByte(0)
+                        zoneGainValue = 0
                     ElseIf neo.zm.zones.Length < .zone Then
-                        u = 0
+                        zoneGainValue = 0
                     Else
-                        u = neo.zm.zones(.zone - 1).gain
+                        zoneGainValue = neo.zm.zones(.zone - 1).gain
                     End If
-                    .zoneGain = u
-                    .localGain = CSByte(.gain - u)
+                    .zoneGain = zoneGainValue
+                    .localGain = .gain - zoneGainValue
                 End With
             Next
         End If
@@ -625,7 +625,7 @@ ex1:
         On Error GoTo ex
         Dim fio As IO.FileInfo
         Dim data() As Byte
-        Dim magic_number, magic_number2, version, fxlen, crc As UInt32
+        Dim magic_number, magic_number2, version, fxlen, minFileLen As UInt32
         Dim i As UInt32
 
         '#define		FXCONFIG_MAGIC							0x12345678				/* Magic number to be found at the beginning and end of all the config blocks */
@@ -668,12 +668,12 @@ ex1:
         i += 4
         ' Each peripheral block is 1 + 32 + 200 + 1 = 234 bytes, so three peripherals need at
         ' least 16 + 702 = 718 bytes.
-        crc = 16 + fxlen * 234
+        minFileLen = 16 + fxlen * 234
         If magic_number <> &H12345678 Then Return False
         If magic_number2 <> &H12345678 Then Return False
         ' Only versions 0 and 1 are accepted.
         If version > 1 Then Return False
-        If fio.Length < crc Then Return False
+        If fio.Length < minFileLen Then Return False
         Erase data
         fio = Nothing
         Return True
@@ -709,7 +709,7 @@ ex:
             neo.zm.sources_cn(i).cm2_ch = 0
             ' Bundle 0, or a channel outside 1-8, leaves the source unlinked. Channels index
             ' submap from 0.
-            If bundle = 0 Or channel = 0 Or channel > 8 Then Continue For
+            If bundle = 0 Or channel = 0 Or channel > COBRANET_BUNDLE_CH_MAX_VALUE Then Continue For
             For bundle_pos_in_slot = 0 To neo.cm2.inSlot.Length - 1
                 ' Only the first slot carrying the bundle is checked. A zero submap entry there
                 ' leaves the source unlinked even if a later slot has the same bundle.

@@ -11,7 +11,6 @@ Imports MELDAREL.Common
 
 
 Partial Public Class NEO240EN
-    Implements IDisposable
 
 
 #Region "Declarations"
@@ -49,7 +48,7 @@ Partial Public Class NEO240EN
 
                     ln -= 4
 
-                    th.timeout = 1000
+                    th.timeout = UDP_FILE_TIMEOUT
 
                     If th.nFrames = 0 Then
                         th.nFrames = nFrames
@@ -167,13 +166,13 @@ Partial Public Class NEO240EN
                 If command.Length > 8 Then
                     reason = myCSByte(command(8))
                     Select Case reason
-                        Case -9
+                        Case NEO_INTERNAL_ERROR_CODES.bERROR_NOTREADY
                             reasonCause = UDP_TRANSFER_DENIED_REASONS.SYS_BUSY
-                        Case -4
+                        Case NEO_INTERNAL_ERROR_CODES.bERROR_READ
                             reasonCause = UDP_TRANSFER_DENIED_REASONS.READ_ERROR
-                        Case -6
+                        Case NEO_INTERNAL_ERROR_CODES.bERROR_NOEXIST
                             reasonCause = UDP_TRANSFER_DENIED_REASONS.FILE_DOESNT_EXIST
-                        Case -7
+                        Case NEO_INTERNAL_ERROR_CODES.bERROR_BUSY
                             reasonCause = UDP_TRANSFER_DENIED_REASONS.SYS_BUSY
                         Case Else
                             reasonCause = UDP_TRANSFER_DENIED_REASONS.UNESPECIFIED_ERROR
@@ -222,13 +221,13 @@ Partial Public Class NEO240EN
                     Array.Reverse(command, 8, 2)
                     ackd = BitConverter.ToUInt16(command, 8)
                     If (ackd = th.currSending) Then
-                        th.timeout = 1000
+                        th.timeout = UDP_FILE_TIMEOUT
                         If ackd = th.nFrames Then
                             If th.firmwareUpdating Then
                                 If th.fwUpdateCompatibilityMode Then
                                     foSetSoftwareReset()
                                 Else
-                                    If th.targetDevice = 1 Then
+                                    If th.targetDevice = SD_CARDS.ETX Then
                                         'v3.0.0 bootloader requires reset to finish!!
                                         foSetNEOFirmwareUpdate(th.filename, False, False)
                                         If neo.deviceInfo.bootloader_ver.Trim.ToLower.Substring(0, 6).Equals("v3.0.0") Then
@@ -298,8 +297,8 @@ Partial Public Class NEO240EN
         Dim counter As UInt16
         Dim actMask As Byte
 
-        Dim current As UInt16 = 8
-        NEO240EN_DATA_VERSION_IN_DLL(21) = command(current)
+        Dim current As UInt16 = NEO240EN_COMMAND_HEADER_SIZE
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.LINE_SUPERVISION) = command(current)
         current += 1
         neo.lineSupervisor.toneVolume_dB = myCSByte(command(current))
         current += 1
@@ -406,11 +405,11 @@ Partial Public Class NEO240EN
     End Sub
 
     Private Sub procesa_Events_Status(ByRef command As Byte())
-        Dim current As UInt16 = 8
+        Dim current As UInt16 = NEO240EN_COMMAND_HEADER_SIZE
         If Not packetHasBytes(command, current, 7) Then
             Exit Sub
         End If
-        NEO240EN_DATA_VERSION_IN_DLL(22) = command(current)
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.EVENTS_STATUS) = command(current)
         current += 1
         neo.events.tCount = command(current)
         current += 1
@@ -491,7 +490,7 @@ Partial Public Class NEO240EN
     End Sub
 
     Private Sub procesa_Installed_Triggers_Response(ByRef command As Byte())
-        Dim current As UInt16 = 8
+        Dim current As UInt16 = NEO240EN_COMMAND_HEADER_SIZE
         Dim dataVer As Int16
         Dim pos As Integer
         dataVer = command(current)
@@ -539,11 +538,11 @@ Partial Public Class NEO240EN
                 ' The texts are cut to 31 and 63 characters, but the record holds their full
                 ' lengths, and the next field starts after them.
                 Dim nameSize As Byte = nameLen, descSize As Byte = descLen
-                If nameLen > 31 Then
-                    nameLen = 31
+                If nameLen > EM_MAX_NAME_LENGTH Then
+                    nameLen = EM_MAX_NAME_LENGTH
                 End If
-                If descLen > 63 Then
-                    descLen = 63
+                If descLen > EM_MAX_DESC_LENGTH Then
+                    descLen = EM_MAX_DESC_LENGTH
                 End If
 
                 If Not packetHasBytes(command, current, CInt(dataLen) + nameSize + descSize) Then
@@ -573,19 +572,19 @@ Partial Public Class NEO240EN
                 End If
             Next
             If allTriggersOk = True Then
-                NEO240EN_DATA_VERSION_IN_DLL(23) = dataVer
+                NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.INSTALLED_TRIGGERS) = dataVer
             Else
                 foGetInstalledTriggers(pos)
             End If
         Else
-            NEO240EN_DATA_VERSION_IN_DLL(23) = NEO240EN_DATA_VERSION_IN_NEO(23)
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.INSTALLED_TRIGGERS) = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.INSTALLED_TRIGGERS)
             neo.events.tInstalled = Nothing
         End If
 
     End Sub
 
     Private Sub procesa_Installed_Conditions_Response(ByRef command As Byte())
-        Dim current As UInt16 = 8
+        Dim current As UInt16 = NEO240EN_COMMAND_HEADER_SIZE
         Dim dataVer As Int16
         Dim pos As Integer
         dataVer = command(current)
@@ -659,20 +658,20 @@ Partial Public Class NEO240EN
                 End If
             Next
             If allConditionsOk = True Then
-                NEO240EN_DATA_VERSION_IN_DLL(24) = dataVer
+                NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.INSTALLED_CONDITIONS) = dataVer
             Else
                 foGetInstalledConditions(pos)
             End If
         Else
             neo.events.cInstalled = Nothing
-            NEO240EN_DATA_VERSION_IN_DLL(24) = NEO240EN_DATA_VERSION_IN_NEO(24)
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.INSTALLED_CONDITIONS) = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.INSTALLED_CONDITIONS)
         End If
 
     End Sub
 
     Private Sub procesa_Installed_Actions_Response(ByRef command As Byte())
         On Error Resume Next
-        Dim current As UInt16 = 8
+        Dim current As UInt16 = NEO240EN_COMMAND_HEADER_SIZE
         Dim dataVer As Int16
         Dim pos As Integer
         dataVer = command(current)
@@ -735,19 +734,19 @@ Partial Public Class NEO240EN
                 End If
             Next
             If allActionsOk = True Then
-                NEO240EN_DATA_VERSION_IN_DLL(25) = dataVer
+                NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.INSTALLED_ACTIONS) = dataVer
             Else
                 foGetInstalledActions(pos)
             End If
         Else
             neo.events.aInstalled = Nothing
-            NEO240EN_DATA_VERSION_IN_DLL(25) = NEO240EN_DATA_VERSION_IN_NEO(25)
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.INSTALLED_ACTIONS) = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.INSTALLED_ACTIONS)
         End If
 
     End Sub
 
     Private Sub procesa_Audio_Records_List(ByRef command As Byte())
-        Dim current As UInt16 = 8
+        Dim current As UInt16 = NEO240EN_COMMAND_HEADER_SIZE
         Dim dataVer As Int16
         Dim nRecords As Byte
         Dim counter As Byte
@@ -758,12 +757,12 @@ Partial Public Class NEO240EN
 
         dataVer = command(current)
         current += 1
-        NEO240EN_DATA_VERSION_IN_DLL(27) = dataVer
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.AUDIO_RECORDS) = dataVer
 
         nRecords = command(current)
         current += 1
         'En los ultimos firmwares NO contamos el evacuation file record, como archivo de audio
-        Dim old_nRecords As Byte = nRecords
+        Dim keptRecords As Byte = nRecords
         ReDim neo.audioRecords(nRecords - 1)
 
         If nRecords = 0 Then
@@ -798,9 +797,9 @@ Partial Public Class NEO240EN
 
             neo.audioRecords(i).id = System.Text.Encoding.ASCII.GetString(command, current, counter)
 
-            If neo.deviceInfo.etxFwVer >= 125 Then
+            If neo.deviceInfo.etxFwVer >= FW_VER.FW_1_25 Then
                 If neo.audioRecords(i).id.ToUpper = "EM" Or neo.audioRecords(i).id.ToUpper = "AL" Then
-                    old_nRecords -= 1
+                    keptRecords -= 1
                 Else
                     i += 1
                 End If
@@ -811,8 +810,8 @@ Partial Public Class NEO240EN
             nRecords -= 1
         Loop
 
-        If Me.neo.audioRecords.Length <> old_nRecords Then
-            ReDim Preserve Me.neo.audioRecords(old_nRecords - 1)
+        If Me.neo.audioRecords.Length <> keptRecords Then
+            ReDim Preserve Me.neo.audioRecords(keptRecords - 1)
         End If
         'possible size mismatch (evac file doesn't count as alert file)
     End Sub

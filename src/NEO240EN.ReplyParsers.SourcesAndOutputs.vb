@@ -1,5 +1,4 @@
 Partial Public Class NEO240EN
-    Implements IDisposable
 
     Public Const ZONE_MANAGER_FIRST_SOURCE_HIDDEN As Integer = 101
 
@@ -8,7 +7,7 @@ Partial Public Class NEO240EN
 
         Static processingInProgress As Boolean = False
         Dim version As UInt16
-        Dim id, prms, enables, nameLen, descLen As Byte
+        Dim sourceCount, srcId, enables, nameLen, descLen As Byte
         Dim ptr As Integer
         Dim ok As Boolean
         Dim ids() As UInt16 = {}
@@ -20,43 +19,43 @@ Partial Public Class NEO240EN
         If command.Length < 10 Then Exit Sub
         processingInProgress = True
         version = command(8)
-        id = command(9)
+        sourceCount = command(9)
         ptr = 10
 
-        If id = 0 Then
+        If sourceCount = 0 Then
             neo.zm.sources = Nothing
             NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ZM_SOURCES) = version
             processingInProgress = False
             Exit Sub
         End If
 
-        ReDim Preserve neo.zm.sources(0 To id - 1)
+        ReDim Preserve neo.zm.sources(0 To sourceCount - 1)
 
         Do Until command.Length - ptr < 7
             simeEventToTransmit = False
-            prms = command(ptr)
+            srcId = command(ptr)
             ptr += 1
-            If prms < 1 Or prms > id Then Exit Do
-            neo.zm.sources(prms - 1).id = prms
-            simeEventToTransmit = neo.zm.sources(prms - 1).gain <> myCSByte(command(ptr))
-            neo.zm.sources(prms - 1).gain = myCSByte(command(ptr))
+            If srcId < 1 Or srcId > sourceCount Then Exit Do
+            neo.zm.sources(srcId - 1).id = srcId
+            simeEventToTransmit = neo.zm.sources(srcId - 1).gain <> myCSByte(command(ptr))
+            neo.zm.sources(srcId - 1).gain = myCSByte(command(ptr))
             ptr += 1
             enables = command(ptr)
             ptr += 1
-            simeEventToTransmit = simeEventToTransmit Or neo.zm.sources(prms - 1).mute <> IIf((enables And 1) = 0, False, True)
-            neo.zm.sources(prms - 1).mute = IIf((enables And 1) = 0, False, True)
-            neo.zm.sources(prms - 1).enhancer = IIf((enables And 4) = 0, False, True)
-            neo.zm.sources(prms - 1).equalizer = IIf((enables And 2) = 0, False, True)
-            neo.zm.sources(prms - 1).eventId = command(ptr)
+            simeEventToTransmit = simeEventToTransmit Or neo.zm.sources(srcId - 1).mute <> IIf((enables And ZM_COMMON_FLAGS.MUTE) = 0, False, True)
+            neo.zm.sources(srcId - 1).mute = IIf((enables And ZM_COMMON_FLAGS.MUTE) = 0, False, True)
+            neo.zm.sources(srcId - 1).enhancer = IIf((enables And ZM_COMMON_FLAGS.SOUND_ENHANCER_ENABLE) = 0, False, True)
+            neo.zm.sources(srcId - 1).equalizer = IIf((enables And ZM_COMMON_FLAGS.EQ_ENABLE) = 0, False, True)
+            neo.zm.sources(srcId - 1).eventId = command(ptr)
             ptr += 1
 
             If neo.deviceInfo.etxFwVer >= FW_VER.FW_1_25 Then
-                neo.zm.sources(prms - 1).gainVA = myCSByte(command(ptr))
-                neo.zm.sources(prms - 1).gainVAenabled = IIf(neo.zm.sources(prms - 1).gainVA = -101, False, True)
-                If neo.zm.sources(prms - 1).gainVAenabled = False Then neo.zm.sources(prms - 1).gainVA = 0
+                neo.zm.sources(srcId - 1).gainVA = myCSByte(command(ptr))
+                neo.zm.sources(srcId - 1).gainVAenabled = IIf(neo.zm.sources(srcId - 1).gainVA = ZM_VA_VOLUME_DISABLED, False, True)
+                If neo.zm.sources(srcId - 1).gainVAenabled = False Then neo.zm.sources(srcId - 1).gainVA = 0
             Else
-                neo.zm.sources(prms - 1).gainVA = neo.zm.sources(prms - 1).gain
-                neo.zm.sources(prms - 1).gainVAenabled = False
+                neo.zm.sources(srcId - 1).gainVA = neo.zm.sources(srcId - 1).gain
+                neo.zm.sources(srcId - 1).gainVAenabled = False
             End If
 
             ptr += 1
@@ -69,32 +68,32 @@ Partial Public Class NEO240EN
 
             If neo.deviceInfo.etxFwVer < FW_VER.FW_1_20 Then
                 If nameLen > 0 Then
-                    neo.zm.sources(prms - 1).name = System.Text.Encoding.ASCII.GetString(command, ptr, nameLen)
+                    neo.zm.sources(srcId - 1).name = System.Text.Encoding.ASCII.GetString(command, ptr, nameLen)
                 Else
-                    neo.zm.sources(prms - 1).name = ""
+                    neo.zm.sources(srcId - 1).name = ""
                 End If
 
                 ptr += nameLen
                 If descLen > 0 Then
-                    neo.zm.sources(prms - 1).desc = System.Text.Encoding.ASCII.GetString(command, ptr, descLen)
+                    neo.zm.sources(srcId - 1).desc = System.Text.Encoding.ASCII.GetString(command, ptr, descLen)
                 Else
-                    neo.zm.sources(prms - 1).desc = ""
+                    neo.zm.sources(srcId - 1).desc = ""
                 End If
 
                 ptr += descLen
             End If
 
-            neo.zm.sources(prms - 1).dataVer = version
+            neo.zm.sources(srcId - 1).dataVer = version
 
             If simeEventToTransmit Then
                 ReDim Preserve ids(ids.Length)
-                ids(ids.Length - 1) = prms
+                ids(ids.Length - 1) = srcId
 
                 ReDim Preserve gains(gains.Length)
-                gains(gains.Length - 1) = neo.zm.sources(prms - 1).gain
+                gains(gains.Length - 1) = neo.zm.sources(srcId - 1).gain
 
                 ReDim Preserve mutes(mutes.Length)
-                mutes(mutes.Length - 1) = neo.zm.sources(prms - 1).mute
+                mutes(mutes.Length - 1) = neo.zm.sources(srcId - 1).mute
             End If
         Loop
 
@@ -103,8 +102,8 @@ Partial Public Class NEO240EN
         End If
 
         ok = True
-        For prms = 1 To neo.zm.sources.Length
-            If neo.zm.sources(prms - 1).dataVer <> version Then
+        For srcId = 1 To neo.zm.sources.Length
+            If neo.zm.sources(srcId - 1).dataVer <> version Then
                 ok = False
                 Exit For
             End If
@@ -113,7 +112,7 @@ Partial Public Class NEO240EN
         If ok Then
             NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ZM_SOURCES) = version
         Else
-            Me.foGetSourcesStatus(prms)
+            Me.foGetSourcesStatus(srcId)
         End If
 
         processingInProgress = False
@@ -183,10 +182,10 @@ Partial Public Class NEO240EN
             prms = command(ptr)
             ptr += 1
             ' mute
-            neo.zm.sources_cn(cntSourceMngr).mute = IIf((prms And 1) = 0, False, True)
+            neo.zm.sources_cn(cntSourceMngr).mute = IIf((prms And ZM_COMMON_FLAGS.MUTE) = 0, False, True)
             ' permanent
-            neo.zm.sources_cn(cntSourceMngr).permanent = IIf((prms And 8) = 0, False, True)
-            Dim p As Byte = prms And &HF0
+            neo.zm.sources_cn(cntSourceMngr).permanent = IIf((prms And ZM_SOURCE_FLAGS.SRC_PERMANENT) = 0, False, True)
+            Dim p As Byte = prms And ZM_SOURCE_FLAGS.SRC_PRIO_MASK
             neo.zm.sources_cn(cntSourceMngr).prioLevel = CType(p >> 4, ZM_SOURCE_PRIO_LEVELS)
             ' <evId> | sim_id
             If neo.zm.sources_cn(cntSourceMngr).hidden Then
@@ -205,7 +204,7 @@ Partial Public Class NEO240EN
                 ' <gainVA>
                 If neo.deviceInfo.etxFwVer >= FW_VER.FW_1_25 Then
                     neo.zm.sources_cn(cntSourceMngr).gainVA = myCSByte(command(ptr))
-                    neo.zm.sources_cn(cntSourceMngr).gainVAenabled = IIf(neo.zm.sources_cn(cntSourceMngr).gainVA = -101, False, True)
+                    neo.zm.sources_cn(cntSourceMngr).gainVAenabled = IIf(neo.zm.sources_cn(cntSourceMngr).gainVA = ZM_VA_VOLUME_DISABLED, False, True)
                     If neo.zm.sources_cn(cntSourceMngr).gainVAenabled = False Then neo.zm.sources_cn(cntSourceMngr).gainVA = 0
                 Else
                     neo.zm.sources_cn(cntSourceMngr).gainVA = neo.zm.sources_cn(cntSourceMngr).gain
@@ -316,15 +315,15 @@ exception_handler:
             Array.Reverse(command, ptr, 2)
             prms = BitConverter.ToUInt16(command, ptr)
             ptr += 2
-            neo.zm.outputs(id - 1).mute = IIf((prms And 1) = 0, False, True)
-            neo.zm.outputs(id - 1).equalizer = IIf((prms And 2) = 0, False, True)
-            neo.zm.outputs(id - 1).loudness = IIf((prms And 8) = 0, False, True)
-            neo.zm.outputs(id - 1).fltActive = IIf((prms And 16) = 0, False, True)
-            neo.zm.outputs(id - 1).emgActive = IIf((prms And 32) = 0, False, True)
-            neo.zm.outputs(id - 1).isBackupCh = IIf((prms And 256) = 0, False, True)
-            neo.zm.outputs(id - 1).swicthedToBkp = IIf((prms And 512) = 0, False, True)
-            neo.zm.outputs(id - 1).errorBkpSwitch = IIf((prms And 128) = 0, False, True)
-            neo.zm.outputs(id - 1).batteryMode = IIf((prms And 64) = 0, False, True)
+            neo.zm.outputs(id - 1).mute = IIf((prms And ZM_COMMON_FLAGS.MUTE) = 0, False, True)
+            neo.zm.outputs(id - 1).equalizer = IIf((prms And ZM_COMMON_FLAGS.EQ_ENABLE) = 0, False, True)
+            neo.zm.outputs(id - 1).loudness = IIf((prms And ZM_COMMON_FLAGS.LOUDNESS_ENABLE) = 0, False, True)
+            neo.zm.outputs(id - 1).fltActive = IIf((prms And ZM_COMMON_FLAGS.FLT_ACTIVE) = 0, False, True)
+            neo.zm.outputs(id - 1).emgActive = IIf((prms And ZM_COMMON_FLAGS.EMG_ACTIVE) = 0, False, True)
+            neo.zm.outputs(id - 1).isBackupCh = IIf((prms And ZM_OUTPUT_FLAGS.IS_BACKUP_CHANNEL) = 0, False, True)
+            neo.zm.outputs(id - 1).swicthedToBkp = IIf((prms And ZM_OUTPUT_FLAGS.SWITCHED_TO_BACKUP) = 0, False, True)
+            neo.zm.outputs(id - 1).errorBkpSwitch = IIf((prms And ZM_OUTPUT_FLAGS.SWITCH_BACKUP_FAILED) = 0, False, True)
+            neo.zm.outputs(id - 1).batteryMode = IIf((prms And ZM_OUTPUT_FLAGS.BATTERY_MODE) = 0, False, True)
             ' BKP CH
             Array.Reverse(command, ptr, 2)
             neo.zm.outputs(id - 1).bkpChannel = BitConverter.ToUInt16(command, ptr)
@@ -344,13 +343,13 @@ exception_handler:
                 command(ptr) = 0
             End If
 
-            neo.zm.outputs(id - 1).errorLineA = IIf((command(ptr) And 1) = 0, False, True)
-            neo.zm.outputs(id - 1).errorLineB = IIf((command(ptr) And 2) = 0, False, True)
-            neo.zm.outputs(id - 1).errorLineOpenC = IIf((command(ptr) And 4) = 0, False, True)
-            neo.zm.outputs(id - 1).errorLineShortC = IIf((command(ptr) And 8) = 0, False, True)
-            neo.zm.outputs(id - 1).errorAmp = IIf((command(ptr) And 16) = 0, False, True)
-            neo.zm.outputs(id - 1).errorZMeas = IIf((command(ptr) And 32) = 0, False, True)
-            neo.zm.outputs(id - 1).errorLink = IIf((command(ptr) And 64) = 0, False, True)
+            neo.zm.outputs(id - 1).errorLineA = IIf((command(ptr) And ZM_OUTPUTS_ERROR_FLAGS.LINE_A) = 0, False, True)
+            neo.zm.outputs(id - 1).errorLineB = IIf((command(ptr) And ZM_OUTPUTS_ERROR_FLAGS.LINE_B) = 0, False, True)
+            neo.zm.outputs(id - 1).errorLineOpenC = IIf((command(ptr) And ZM_OUTPUTS_ERROR_FLAGS.OPENC) = 0, False, True)
+            neo.zm.outputs(id - 1).errorLineShortC = IIf((command(ptr) And ZM_OUTPUTS_ERROR_FLAGS.SHORTC) = 0, False, True)
+            neo.zm.outputs(id - 1).errorAmp = IIf((command(ptr) And ZM_OUTPUTS_ERROR_FLAGS.AMP_CH) = 0, False, True)
+            neo.zm.outputs(id - 1).errorZMeas = IIf((command(ptr) And ZM_OUTPUTS_ERROR_FLAGS.Z_MEAS) = 0, False, True)
+            neo.zm.outputs(id - 1).errorLink = IIf((command(ptr) And ZM_OUTPUTS_ERROR_FLAGS.LINK) = 0, False, True)
 
             ptr += 1
 
@@ -407,34 +406,34 @@ exception_handler:
     Private Sub procesa_Outputs_Status_From_Sime(ByRef command() As Byte)
         On Error GoTo exception_handler
         Static processingInProgress As Boolean = False
-        Dim spLen As Integer = 8
+        Dim readPos As Integer = NEO240EN_COMMAND_HEADER_SIZE
         Dim ok As Boolean
         Dim version As UInt16
         Dim numOfOuts As UInt16
         Dim startingFromId As UInt16
 
         If processingInProgress Then Exit Sub
-        If command.Length < spLen + 5 Then Exit Sub
+        If command.Length < readPos + 5 Then Exit Sub
         processingInProgress = True
 
-        version = command(spLen)
-        spLen += 1
-        Array.Reverse(command, spLen, 2)
-        numOfOuts = BitConverter.ToUInt16(command, spLen)
-        spLen += 2
-        Array.Reverse(command, spLen, 2)
-        startingFromId = BitConverter.ToUInt16(command, spLen)
-        spLen += 2
+        version = command(readPos)
+        readPos += 1
+        Array.Reverse(command, readPos, 2)
+        numOfOuts = BitConverter.ToUInt16(command, readPos)
+        readPos += 2
+        Array.Reverse(command, readPos, 2)
+        startingFromId = BitConverter.ToUInt16(command, readPos)
+        readPos += 2
 
         ReDim Preserve neo.sime_info.outputs(0 To numOfOuts - 1)
         neo.sime_info.outputsCount = numOfOuts
 
-        Do Until command.Length < spLen + 2 Or startingFromId > numOfOuts
-            Array.Reverse(command, spLen, 2)
-            neo.sime_info.outputs(startingFromId - 1).zoneId = BitConverter.ToUInt16(command, spLen)
+        Do Until command.Length < readPos + 2 Or startingFromId > numOfOuts
+            Array.Reverse(command, readPos, 2)
+            neo.sime_info.outputs(startingFromId - 1).zoneId = BitConverter.ToUInt16(command, readPos)
             neo.sime_info.outputs(startingFromId - 1).paramVer = version
             startingFromId += 1
-            spLen += 2
+            readPos += 2
         Loop
 
         ok = True
@@ -454,9 +453,9 @@ exception_handler:
 
     Private Sub procesa_Discover_Response(ByRef command() As Byte)
         Dim i As Integer
-        neo.model = New [String]("")
+        neo.model = ""
 
-        i = 8
+        i = NEO240EN_COMMAND_HEADER_SIZE
         Do While i < command.Length AndAlso command(i) <> &H40
             neo.model = neo.model + System.Text.Encoding.ASCII.GetString(command, i, 1)
             i += 1

@@ -21,7 +21,7 @@ Partial Public Class NEO240EN
         On Error Resume Next
 
         Dim r As Byte
-        Dim ind As Byte
+        Dim boardMask As Byte
         Dim mask As Byte
 
         Dim udr As UInt16 = NEO240EN_COMMAND_HEADER_SIZE
@@ -60,35 +60,35 @@ Partial Public Class NEO240EN
         ' addr = r - 1.
         If r < 1 Or r > neo.acsi.devices.Length Then Exit Sub 'Revisa el rango el acsi recibido por la NEO
 
-        ind = command(udr) : udr += 1
+        boardMask = command(udr) : udr += 1
         Dim addr As Byte = r - 1
 
         ' Only an HMI_PLUS device is marked as having a main board.
         neo.acsi.devices(addr).mainBoard.present = neo.acsi.devices(addr).type = ACSI_DEVICE_TYPES.HMI_PLUS
 
-        ' r is reused as a bit index. Bit r of ind marks extension board r present, so ind = 5
+        ' r is reused as a bit index. Bit r of boardMask marks extension board r present, so boardMask = 5
         ' marks boards 0 and 2.
         For r = 0 To 7
             mask = (1 << r)
-            neo.acsi.devices(addr).extBoard(r).present = (mask And ind) > 0
+            neo.acsi.devices(addr).extBoard(r).present = (mask And boardMask) > 0
         Next
 
-        Dim ZoneCounter As Integer
-        Dim ZoneAmount As Integer
+        Dim btnIndex As Integer
+        Dim zoneIndex As Integer
 
 
-        For ZoneCounter = 0 To 7
+        For btnIndex = 0 To 7
 
             ' Reallocates 8 zone ids (0..7) and drops the previous ones.
-            ReDim neo.acsi.devices(addr).mainBoard.btn(ZoneCounter).zoneId(7)
+            ReDim neo.acsi.devices(addr).mainBoard.btn(btnIndex).zoneId(7)
 
-            For ZoneAmount = 0 To 7
+            For zoneIndex = 0 To 7
                 ' Ids arrive big-endian and are reversed in a copy, so bytes 01 02 give 258.
                 Array.Copy(command, udr, tmp16, 0, tmp16.Length) : udr += tmp16.Length
                 Array.Reverse(tmp16)
 
                 'Correccion de posiciones
-                neo.acsi.devices(addr).mainBoard.btn(ZoneCounter).zoneId(ZoneAmount) = BitConverter.ToUInt16(tmp16, 0)
+                neo.acsi.devices(addr).mainBoard.btn(btnIndex).zoneId(zoneIndex) = BitConverter.ToUInt16(tmp16, 0)
             Next
 
         Next
@@ -102,12 +102,12 @@ Partial Public Class NEO240EN
 
                 ReDim neo.acsi.devices(addr).extBoard(i).btn(b).zoneId(7)
 
-                For ZoneAmount = 0 To 7
+                For zoneIndex = 0 To 7
                     Array.Copy(command, udr, tmp16, 0, tmp16.Length) : udr += tmp16.Length
                     Array.Reverse(tmp16)
 
                     'Correccion de posiciones
-                    neo.acsi.devices(addr).extBoard(i).btn(b).zoneId(ZoneAmount) = BitConverter.ToUInt16(tmp16, 0)
+                    neo.acsi.devices(addr).extBoard(i).btn(b).zoneId(zoneIndex) = BitConverter.ToUInt16(tmp16, 0)
 
                 Next
             Next
@@ -147,7 +147,7 @@ Partial Public Class NEO240EN
         Dim currentFwFile As String
         Dim counter As Int16 = 0
 
-        Dim byteThatCameInFileList As String = ".bin"
+        Dim fwFileExtension As String = ".bin"
 
 
         ' A payload under 2 bytes is not a list and is answered by requesting the list.
@@ -190,7 +190,7 @@ Partial Public Class NEO240EN
 
             ' Only names with a .bin extension (any case) that start with "v" are kept. The rest
             ' are skipped but still consumed.
-            If Path.GetExtension(currentFwFile).ToLower = byteThatCameInFileList AndAlso currentFwFile.Trim.ToLower.Substring(0, 1) = "v" Then
+            If Path.GetExtension(currentFwFile).ToLower = fwFileExtension AndAlso currentFwFile.Trim.ToLower.Substring(0, 1) = "v" Then
 
                 neo.acsi.firmwareFiles(counter).fileName = System.Text.Encoding.ASCII.GetString(command, udr, fileLen)
                 ' Version is the name up to its first dot with underscores as dots. "v1_2_3.bin"
@@ -216,7 +216,7 @@ Partial Public Class NEO240EN
     ''' </summary>
     Private Sub procesa_System_Status_Flags(ByRef command() As Byte)
 
-        Dim isFlags As Boolean
+        Dim emgWasActive As Boolean
         Dim ACSIModeIsActive As Boolean
 
         Dim actStates As UInt16
@@ -236,27 +236,25 @@ Partial Public Class NEO240EN
 
         ' Previous emergency state, compared after decoding to decide whether to raise
         ' evEMGStatusChanged.
-        isFlags = neo.systemStatus.EMG_Active
+        emgWasActive = neo.systemStatus.EMG_Active
 
-        neo.systemStatus.EMG_Active = (actStates And 1) <> 0
-        neo.systemStatus.FLT_Active = (actStates And 2) <> 0
-        neo.systemStatus.DIS_Active = (actStates And 4) <> 0
-        neo.systemStatus.Test_Mode = (actStates And 8) <> 0
-        neo.systemStatus.EMG_From_FR = (actStates And 16) <> 0
-        neo.systemStatus.EMG_From_ECI = (actStates And 32) <> 0
-        neo.systemStatus.EMG_From_Event = (actStates And 64) <> 0
-        neo.systemStatus.EMG_From_NET = (actStates And 128) <> 0
-        neo.systemStatus.EMG_Source_EMIC = (actStates And 256) <> 0
-        neo.systemStatus.EMG_Source_EVAC = (actStates And 512) <> 0
-        ' UDP_FILE_FRAME_SIZE is 1024, so this tests bit 10. Changing that constant would move
-        ' this flag.
-        neo.systemStatus.EMG_Source_ALERT = (actStates And UDP_FILE_FRAME_SIZE) <> 0
-        neo.systemStatus.EMG_Beep_Active = (actStates And 2048) <> 0
-        neo.systemStatus.FLT_Beep_Active = (actStates And 4096) <> 0
-        neo.systemStatus.Record_Playing = (actStates And 32768) <> 0
+        neo.systemStatus.EMG_Active = (actStates And SYSTEM_FLAGS.SYS_STATUS_EMG) <> 0
+        neo.systemStatus.FLT_Active = (actStates And SYSTEM_FLAGS.SYS_STATUS_FLT) <> 0
+        neo.systemStatus.DIS_Active = (actStates And SYSTEM_FLAGS.SYS_STATUS_DIS) <> 0
+        neo.systemStatus.Test_Mode = (actStates And SYSTEM_FLAGS.SYS_STATUS_TEST_MODE) <> 0
+        neo.systemStatus.EMG_From_FR = (actStates And SYSTEM_FLAGS.SYS_STATUS_EMG_FROM_FR) <> 0
+        neo.systemStatus.EMG_From_ECI = (actStates And SYSTEM_FLAGS.SYS_STATUS_EMG_FROM_ECI) <> 0
+        neo.systemStatus.EMG_From_Event = (actStates And SYSTEM_FLAGS.SYS_STATUS_EMG_FROM_EVENT) <> 0
+        neo.systemStatus.EMG_From_NET = (actStates And SYSTEM_FLAGS.SYS_STATUS_EMG_FROM_NET) <> 0
+        neo.systemStatus.EMG_Source_EMIC = (actStates And SYSTEM_FLAGS.SYS_STATUS_EMG_SOURCE_EMIC_ACTIVE) <> 0
+        neo.systemStatus.EMG_Source_EVAC = (actStates And SYSTEM_FLAGS.SYS_STATUS_EMG_SOURCE_EVAC_ACTIVE) <> 0
+        neo.systemStatus.EMG_Source_ALERT = (actStates And SYSTEM_FLAGS.SYS_STATUS_EMG_SOURCE_ALERT_ACTIVE) <> 0
+        neo.systemStatus.EMG_Beep_Active = (actStates And SYSTEM_FLAGS.SYS_STATUS_EMG_BEEP_PLAYING) <> 0
+        neo.systemStatus.FLT_Beep_Active = (actStates And SYSTEM_FLAGS.SYS_STATUS_FLT_BEEP_PLAYING) <> 0
+        neo.systemStatus.Record_Playing = (actStates And SYSTEM_FLAGS.SYS_STATUS_RECORD_PLAYING) <> 0
 
         ' Bit 13 is ACSI mode. Bit 14 is not read.
-        If ((actStates) And 8192) <> 0 Then
+        If ((actStates) And SYSTEM_FLAGS.SYS_STATUS_ACSI_ACTIVE) <> 0 Then
             ACSIModeIsActive = True
         Else
             ACSIModeIsActive = False
@@ -272,13 +270,13 @@ Partial Public Class NEO240EN
         ' The version is stored before the emergency event, so handlers already see it updated.
         NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.SYSTEM_FLAGS) = dataVer
 
-        If isFlags <> neo.systemStatus.EMG_Active Then
+        If emgWasActive <> neo.systemStatus.EMG_Active Then
             RaiseEvent evEMGStatusChanged(myIpToText(neo.ethConfig.ip), neo.systemStatus.EMG_Active)
         End If
     End Sub
 
     Private Sub procesa_System_Errors_Vector(ByRef command() As Byte)
-        Dim subset As Byte = 1
+        Dim bitMask As Byte = 1
         If command.Length < NEO240EN_COMMAND_HEADER_SIZE Then
             errorsVector = Nothing
             Exit Sub
@@ -292,8 +290,8 @@ Partial Public Class NEO240EN
 
         For b As Integer = NEO240EN_COMMAND_HEADER_SIZE To command.Length - 1
             For n As Integer = 0 To 7
-                subset = (1 << n)
-                errorsVector(k) = ((subset And command(b)) <> 0)
+                bitMask = (1 << n)
+                errorsVector(k) = ((bitMask And command(b)) <> 0)
                 k += 1
             Next
         Next
@@ -459,7 +457,7 @@ TheEnd:
         Dim containsOutputNames As Boolean = False
 
         Dim tmpZoneOrSField As UInt16
-        Dim tmpZoneName As String
+        Dim headerRest As String
 
         Dim tmpAudioAndZoneVer As Integer
         Dim tmpFileVer As Integer
@@ -540,7 +538,7 @@ TheEnd:
                 For Each item As sT_SOURCE_CN_STATUS In neo.zm.sources_cn
                     ' Counts CN sources with ids from 9 up to before the first hidden source
                     ' (101).
-                    If item.id >= 9 And item.id < ZONE_MANAGER_FIRST_SOURCE_HIDDEN Then
+                    If item.id >= ZONE_MANAGER_FIRST_SOURCE_COBRANET And item.id < ZONE_MANAGER_FIRST_SOURCE_HIDDEN Then
                         originalSourceCount += 1
                     End If
                 Next
@@ -560,20 +558,20 @@ TheEnd:
         End If
 
         '   Level 2           
-        tmpZoneName = vector(0).ToUpper.Replace("ITEMS", "I")
-        tmpZoneName = tmpZoneName.Substring(tmpZoneName.IndexOf("=") + 1)
+        headerRest = vector(0).ToUpper.Replace("ITEMS", "I")
+        headerRest = headerRest.Substring(headerRest.IndexOf("=") + 1)
 
 
-        cadena = tmpZoneName.Substring(0, tmpZoneName.IndexOf("=") - 1)
-        tmpZoneName = tmpZoneName.Substring(tmpZoneName.IndexOf("=") + 1)
+        cadena = headerRest.Substring(0, headerRest.IndexOf("=") - 1)
+        headerRest = headerRest.Substring(headerRest.IndexOf("=") + 1)
         If Int32.TryParse(cadena, tmpFileVer) = False Then GoTo Err
 
-        cadena = tmpZoneName.Substring(0, tmpZoneName.IndexOf("=") - 1)
-        tmpZoneName = tmpZoneName.Substring(tmpZoneName.IndexOf("=") + 1)
+        cadena = headerRest.Substring(0, headerRest.IndexOf("=") - 1)
+        headerRest = headerRest.Substring(headerRest.IndexOf("=") + 1)
         If Int32.TryParse(cadena, tmpAudioAndZoneVer) = False Then GoTo Err
         '   Level 2
 
-        If Int32.TryParse(tmpZoneName, tmpItemsCount) = False Then GoTo Err
+        If Int32.TryParse(headerRest, tmpItemsCount) = False Then GoTo Err
         '   Level 2
         If tmpFileVer <> 1 Or ((tmpAudioAndZoneVer <> NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ZM_EXTRA_INFO)) And tmpAudioAndZoneVer <> 0) And neo.deviceInfo.etxFwVer < 124 Then
             '       El archivo no fue creado por esta versión, o el SIME y la NEO tienen distinta versión de Audio.
@@ -641,7 +639,7 @@ TheEnd:
             If ZoneManagerChar = "S" Then
 
                 ' Sources below 9 are kept only within maxSources. Others just raise the flag.
-                If fieldNumber < 9 Then
+                If fieldNumber < ZONE_MANAGER_FIRST_SOURCE_COBRANET Then
 
                     If (fieldNumber >= 1 And fieldNumber <= maxSources) Then
                         GoTo WhereZoneManagerIsFound
@@ -656,9 +654,9 @@ TheEnd:
                 Else
                     ' fieldNumber - 9 + 1 is the position among CN sources, so S0010 is the 2nd.
                     ' Extra ones are still kept up to 73.
-                    If (fieldNumber - 9 + 1) > originalSourceCount Then
+                    If (fieldNumber - ZONE_MANAGER_FIRST_SOURCE_COBRANET + 1) > originalSourceCount Then
                         containsSourceNames = True
-                        If fieldNumber >= 9 And fieldNumber <= 73 Then
+                        If fieldNumber >= ZONE_MANAGER_FIRST_SOURCE_COBRANET And fieldNumber <= 73 Then
                         Else
                             Continue For
                         End If
@@ -679,7 +677,7 @@ TheEnd:
                 fieldNumber -= skippedZones
                 If fieldNumber < 1 Or fieldNumber > maxZones Then
                     containsZoneNames = True
-                    If fieldNumber >= 1 And fieldNumber <= 1024 Then
+                    If fieldNumber >= 1 And fieldNumber <= ZM_MAX_ZONES_COUNT Then
                     Else
                         Continue For
                     End If
@@ -766,7 +764,7 @@ WhereZoneManagerIsFound:
                 For i = 0 To neo.zm.sources_cn.Length - 1
 
                     ' Hidden sources from 101 keep their names.
-                    If neo.zm.sources_cn(i).id >= 9 And neo.zm.sources_cn(i).id <= 100 Then
+                    If neo.zm.sources_cn(i).id >= ZONE_MANAGER_FIRST_SOURCE_COBRANET And neo.zm.sources_cn(i).id <= 100 Then
                         tmpZoneOrSField = neo.zm.sources_cn(i).id + removedFields
                         If ZMExtraInfoControl.removedSources.Length > 0 Then
                             'Has removed fields before me
@@ -1117,7 +1115,7 @@ Err:
     ''' RS-485 self-test result (20049). No data version: this record has no slot in
     ''' NEO_DATA_VERSIONS. After the 8-byte header one byte of flags: bit 0 = test error,
     ''' bit 1 = VA to PA error, bit 2 = PA to VA error. lastExecution is the time the reply
-    ''' arrived. Fills serial_selftest_result, which nothing in the library reads yet.
+    ''' arrived. Fills serial_selftest_result.
     ''' </summary>
     Private Sub procesa_Serial_Self_Test_Result(ByRef command() As Byte)
         Dim udr As Integer = NEO240EN_COMMAND_HEADER_SIZE

@@ -1,5 +1,4 @@
 Partial Public Class NEO240EN
-    Implements IDisposable
 
 
 #Region "Internal variables..."
@@ -39,7 +38,7 @@ Partial Public Class NEO240EN
         ' Static, so the flag is shared by every call on this instance. A call arriving while
         ' another is inside the locked section gets ERROR_SYSTEM_BUSY instead of waiting.
         Static busy As Boolean = False
-        Dim cnt As Boolean = False
+        Dim zmExtraInfoControlLocked As Boolean = False
 
         Dim neoTmp As sNEO240EN_NEO_CONFIG
         neoTmp = foGetWorkingNeoObject()
@@ -56,11 +55,11 @@ Partial Public Class NEO240EN
             desc = ""
         End If
 
-        If name.Length > 32 Then
+        If name.Length > MAX_NAME_LEN Then
             Return NEO_EXIT(NEO_RESULT.ERROR_NAME_TOO_LONG)
         End If
 
-        If desc.Length > 64 Then
+        If desc.Length > MAX_DESC_LEN Then
             Return NEO_EXIT(NEO_RESULT.ERROR_DESCRIPTION_TOO_LONG)
         End If
 
@@ -103,9 +102,9 @@ Partial Public Class NEO240EN
         'sobreescritura de esta por ejemplo por una llamada de la funcion de 
         'importar la configuracion de GMInfo
         ZMExtraInfoControl.semaphore.WaitOne()
-        ' cnt is True only while the semaphore is held, so the error handler releases it at most
-        ' once.
-        cnt = True
+        ' zmExtraInfoControlLocked is True only while the semaphore is held, so the error
+        ' handler releases it at most once.
+        zmExtraInfoControlLocked = True
 
         ' A running import of this same file is aborted before the file is rewritten below, so the
         ' transfer does not carry a file changed under it.
@@ -128,13 +127,13 @@ Partial Public Class NEO240EN
         ZMExtraInfoControl.lastChangeTimestamp = DateTime.Now
 
         ZMExtraInfoControl.semaphore.Release()
-        cnt = False
+        zmExtraInfoControlLocked = False
 
         busy = False
 
         Return NEO_EXIT(NEO_RESULT.OK)
 ERR_FUNCTION:
-        If (cnt) Then
+        If (zmExtraInfoControlLocked) Then
             ZMExtraInfoControl.semaphore.Release()
         End If
 
@@ -165,11 +164,11 @@ ERR_FUNCTION:
             desc = ""
         End If
 
-        If name.Length > 32 Then
+        If name.Length > MAX_NAME_LEN Then
             Return NEO_EXIT(NEO_RESULT.ERROR_NAME_TOO_LONG)
         End If
 
-        If desc.Length > 64 Then
+        If desc.Length > MAX_DESC_LEN Then
             Return NEO_EXIT(NEO_RESULT.ERROR_DESCRIPTION_TOO_LONG)
         End If
 
@@ -202,7 +201,7 @@ ERR_FUNCTION:
         Array.Copy(nameBytes, 0, item, 2, nameBytes.Length)
         Array.Copy(descBytes, 0, item, 2 + nameBytes.Length, descBytes.Length)
 
-        Dim cmdPck As Byte() = convert_Command_To_NEO240EN_Protocol(30124, 2, item)
+        Dim cmdPck As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_ZONE_EXTRA_INFO, UDP_SET, item)
         add_Set_Command_NEO240EN(cmdPck, 2)
 
         item = Nothing
@@ -232,12 +231,12 @@ ERR_FUNCTION:
         End If
 
         Static busy As Boolean = False
-        Dim cnt As Boolean = False
+        Dim zmExtraInfoControlLocked As Boolean = False
 
         Dim neoTmp As sNEO240EN_NEO_CONFIG
         neoTmp = foGetWorkingNeoObject()
-        Dim oId As UInt16 = 0
-        Dim log As Boolean = False
+        Dim sourceIndex As UInt16 = 0
+        Dim isCobranetSource As Boolean = False
 
         If busy Then
             Return NEO_EXIT(NEO_RESULT.ERROR_SYSTEM_BUSY)
@@ -251,11 +250,11 @@ ERR_FUNCTION:
             desc = ""
         End If
 
-        If name.Length > 32 Then
+        If name.Length > MAX_NAME_LEN Then
             Return NEO_EXIT(NEO_RESULT.ERROR_NAME_TOO_LONG)
         End If
 
-        If desc.Length > 64 Then
+        If desc.Length > MAX_DESC_LEN Then
             Return NEO_EXIT(NEO_RESULT.ERROR_DESCRIPTION_TOO_LONG)
         End If
 
@@ -266,8 +265,8 @@ ERR_FUNCTION:
         ' Ids 1 to 8 index sources at id - 1. Ids 9 to 64 index sources_cn at id - 9, and that
         ' entry must carry the same id. Example: source 12 uses sources_cn(3), whose id must be
         ' 12.
-        log = sourceId >= 9
-        If log Then
+        isCobranetSource = sourceId >= ZONE_MANAGER_FIRST_SOURCE_COBRANET
+        If isCobranetSource Then
             If neoTmp.zm.sources_cn Is Nothing Then
                 Return NEO_EXIT(NEO_RESULT.ERROR_ITEM_DOESNT_EXIST)
             End If
@@ -276,13 +275,13 @@ ERR_FUNCTION:
                 Return NEO_EXIT(NEO_RESULT.ERROR_ITEM_DOESNT_EXIST)
             End If
 
-            oId = sourceId - 9
+            sourceIndex = sourceId - ZONE_MANAGER_FIRST_SOURCE_COBRANET
 
-            If neoTmp.zm.sources_cn.Length <= oId Then
+            If neoTmp.zm.sources_cn.Length <= sourceIndex Then
                 Return NEO_EXIT(NEO_RESULT.ERROR_ITEM_DOESNT_EXIST)
             End If
 
-            If neoTmp.zm.sources_cn(oId).id <> sourceId Then
+            If neoTmp.zm.sources_cn(sourceIndex).id <> sourceId Then
                 Return NEO_EXIT(NEO_RESULT.ERROR_ITEM_DOESNT_EXIST)
             End If
 
@@ -295,16 +294,16 @@ ERR_FUNCTION:
                 Return NEO_EXIT(NEO_RESULT.ERROR_ITEM_DOESNT_EXIST)
             End If
 
-            oId = sourceId - 1
+            sourceIndex = sourceId - 1
         End If
 
         If Not Online Then
-            If log Then
-                neo_off.zm.sources_cn(oId).name = name
-                neo_off.zm.sources_cn(oId).desc = desc
+            If isCobranetSource Then
+                neo_off.zm.sources_cn(sourceIndex).name = name
+                neo_off.zm.sources_cn(sourceIndex).desc = desc
             Else
-                neo_off.zm.sources(oId).name = name
-                neo_off.zm.sources(oId).desc = desc
+                neo_off.zm.sources(sourceIndex).name = name
+                neo_off.zm.sources(sourceIndex).desc = desc
             End If
 
 
@@ -330,19 +329,19 @@ ERR_FUNCTION:
         'sobreescritura de esta por ejemplo por una llamada de la funcion de 
         'importar la configuracion de GMInfo
         ZMExtraInfoControl.semaphore.WaitOne()
-        cnt = True
+        zmExtraInfoControlLocked = True
 
 
         If th.sending And th.internalOpCode = FILE_INTERNAL_OP_CODE.IMPORT_ZM_EXTRA_INFO Then
             foUdpFileAbortTransfers_Local()
         End If
 
-        If log Then
-            neo.zm.sources_cn(oId).name = name
-            neo.zm.sources_cn(oId).desc = desc
+        If isCobranetSource Then
+            neo.zm.sources_cn(sourceIndex).name = name
+            neo.zm.sources_cn(sourceIndex).desc = desc
         Else
-            neo.zm.sources(oId).name = name
-            neo.zm.sources(oId).desc = desc
+            neo.zm.sources(sourceIndex).name = name
+            neo.zm.sources(sourceIndex).desc = desc
         End If
         foEncodeZoneManagerExtraInfo(neo.zm, ZMExtraInfoControl.fileName)
 
@@ -355,13 +354,13 @@ ERR_FUNCTION:
 
 
         ZMExtraInfoControl.semaphore.Release()
-        cnt = False
+        zmExtraInfoControlLocked = False
 
         busy = False
 
         Return NEO_EXIT(NEO_RESULT.OK)
 ERR_FUNCTION:
-        If (cnt) Then
+        If (zmExtraInfoControlLocked) Then
             ZMExtraInfoControl.semaphore.Release()
         End If
 
@@ -388,7 +387,7 @@ ERR_FUNCTION:
 
         Dim neoTmp As sNEO240EN_NEO_CONFIG
         neoTmp = foGetWorkingNeoObject()
-        If sourceId < 9 Then
+        If sourceId < ZONE_MANAGER_FIRST_SOURCE_COBRANET Then
             If neoTmp.zm.sources Is Nothing Then
                 Return NEO_EXIT(NEO_RESULT.ERROR_ITEM_DOESNT_EXIST)
             End If
@@ -398,7 +397,7 @@ ERR_FUNCTION:
             End If
         Else
             ' Online, sources from 9 up need firmware 120 or later on this path.
-            If Online And neo.deviceInfo.etxFwVer < 120 Then
+            If Online And neo.deviceInfo.etxFwVer < FW_VER.FW_1_20 Then
                 Return NEO_EXIT(NEO_RESULT.ERROR_UNSUPPORTED_VOLUME_FOR_THIS_FW_VER)
             End If
 
@@ -407,7 +406,7 @@ ERR_FUNCTION:
             End If
 
             ' Valid ids here run from 9 to 8 + sources_cn.Length.
-            If (sourceId >= 9 + neoTmp.zm.sources_cn.Length) Then
+            If (sourceId >= ZONE_MANAGER_FIRST_SOURCE_COBRANET + neoTmp.zm.sources_cn.Length) Then
                 Return NEO_EXIT(NEO_RESULT.ERROR_ITEM_DOESNT_EXIST)
             End If
         End If
@@ -420,21 +419,21 @@ ERR_FUNCTION:
             desc = ""
         End If
 
-        If name.Length > 32 Then
+        If name.Length > MAX_NAME_LEN Then
             Return NEO_EXIT(NEO_RESULT.ERROR_NAME_TOO_LONG)
         End If
 
-        If desc.Length > 64 Then
+        If desc.Length > MAX_DESC_LEN Then
             Return NEO_EXIT(NEO_RESULT.ERROR_DESCRIPTION_TOO_LONG)
         End If
 
         If Not Online Then
-            If sourceId < 9 Then
+            If sourceId < ZONE_MANAGER_FIRST_SOURCE_COBRANET Then
                 neo_off.zm.sources(sourceId - 1).name = name
                 neo_off.zm.sources(sourceId - 1).desc = desc
             Else
-                neo_off.zm.sources_cn(sourceId - 9).name = name
-                neo_off.zm.sources_cn(sourceId - 9).desc = desc
+                neo_off.zm.sources_cn(sourceId - ZONE_MANAGER_FIRST_SOURCE_COBRANET).name = name
+                neo_off.zm.sources_cn(sourceId - ZONE_MANAGER_FIRST_SOURCE_COBRANET).desc = desc
             End If
 
             Return NEO_EXIT(NEO_RESULT.OK)
@@ -459,7 +458,7 @@ ERR_FUNCTION:
         Array.Copy(nameBytes, 0, item, 1, nameBytes.Length)
         Array.Copy(descBytes, 0, item, 1 + nameBytes.Length, descBytes.Length)
 
-        Dim cmdPck As Byte() = convert_Command_To_NEO240EN_Protocol(30122, 2, item)
+        Dim cmdPck As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_SOURCE_EXTRA_INFO, UDP_SET, item)
         add_Set_Command_NEO240EN(cmdPck, 1)
 
         item = Nothing
@@ -490,7 +489,7 @@ ERR_FUNCTION:
         Dim tmpCfg As New Collection
         ' No payload is sent, and there is no Connected check first. The result is a collection
         ' with state 1 rather than one from NEO_EXIT.
-        Dim cmdPck As Byte() = convert_Command_To_NEO240EN_Protocol(30022, 2, Nothing)
+        Dim cmdPck As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_RESET, UDP_SET, Nothing)
         add_Set_Command_NEO240EN(cmdPck, 0)
         cmdPck = Nothing
 
@@ -501,14 +500,14 @@ ERR_FUNCTION:
     Private Function foSetSysUnderSimeControl(ByVal active As Boolean, Optional ByVal waitDataOnDate As Boolean = False) As Collection
 
         If Online Then
-            If neo.deviceInfo.etxFwVer < 121 Then
+            If neo.deviceInfo.etxFwVer < FW_VER.FW_1_21 Then
                 Return NEO_EXIT(NEO_RESULT.ERROR_UNSUPORTED_OPERATION_IN_FW_VER)
             End If
         End If
 
         ' Sime control is extra feature bit 256. Online it needs firmware 121 or later. Offline it
         ' is stored with no version check.
-        Return foSetExtraFeature(active, 256, waitDataOnDate)
+        Return foSetExtraFeature(active, NEO_EXTRA_FEATURES_FLAGS.UNDER_SIME_CONTROL, waitDataOnDate)
     End Function
 
 
@@ -522,7 +521,7 @@ ERR_FUNCTION:
             Return NEO_EXIT(NEO_RESULT.ERROR_FORBIDDEN_OPERATION_IN_EMG_STATE)
         End If
 
-        Dim cmdPck As Byte() = convert_Command_To_NEO240EN_Protocol(30132, 2, Nothing)
+        Dim cmdPck As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_RESET_ETX, UDP_SET, Nothing)
         add_Set_Command_NEO240EN(cmdPck, 0)
         cmdPck = Nothing
 
@@ -532,7 +531,7 @@ ERR_FUNCTION:
 
     Private Function foSetZmExtraInfoInitRequest() As Collection
         On Error Resume Next
-        Dim cmdPck As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_ZM_EXTRA_INFO_INIT, 2, Nothing)
+        Dim cmdPck As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_ZM_EXTRA_INFO_INIT, UDP_SET, Nothing)
         add_Set_Command_NEO240EN(cmdPck, 0)
         cmdPck = Nothing
         Return NEO_EXIT(NEO_RESULT.OK)
@@ -547,7 +546,7 @@ ERR_FUNCTION:
 
         ' Firmware is checked before the emergency state, so old firmware reports the version
         ' error even during an emergency.
-        If (neo.deviceInfo.etxFwVer < 125) Then
+        If (neo.deviceInfo.etxFwVer < FW_VER.FW_1_25) Then
             Return NEO_EXIT(NEO_RESULT.ERROR_UNSUPORTED_OPERATION_IN_FW_VER)
         End If
 
@@ -564,7 +563,7 @@ ERR_FUNCTION:
         End If
 
         Dim acsiData As Byte() = New Byte() {myCByte(enable), acsirmProtDataNumber}
-        Dim cmdPck As Byte() = convert_Command_To_NEO240EN_Protocol(30188, 2, acsiData)
+        Dim cmdPck As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_REMOTE_MAINTENANCE, UDP_SET, acsiData)
         ' This command goes straight out through the unicast socket rather than through
         ' add_Set_Command_NEO240EN, so each call sends one frame at once with the next sequence
         ' number.
@@ -576,8 +575,7 @@ ERR_FUNCTION:
     Private Function foSetAcsiFirmwareUpdate(ByVal addr As Byte, ByVal fwFileOrVer As String) As Collection
         Dim addrs As Byte()
 
-        Dim tmp1 As Byte() = {addr}
-        addrs = tmp1
+        addrs = New Byte() {addr}
         Return foSetAcsiFirmwareUpdate(addrs, fwFileOrVer, True)
     End Function
 
@@ -611,31 +609,31 @@ ERR_FUNCTION:
         ' combination of bits, changes nothing yet still returns OK.
         If Not Online Then
             Select Case flags
-                Case 1
+                Case NEO_EXTRA_FEATURES_FLAGS.DISABLE_PA_MIC_IN_VA
                     neo_off.deviceInfo.PA_MIC_in_VA_Enable = Not enable
-                Case 2
+                Case NEO_EXTRA_FEATURES_FLAGS.DISABLE_PA_SRC_IN_VA
                     neo_off.deviceInfo.PA_SRC_in_VA_Enable = Not enable
-                Case 4
+                Case NEO_EXTRA_FEATURES_FLAGS.DISABLE_PA_SRC_IN_BATT
                     neo_off.deviceInfo.PA_SRC_in_Batt_Enable = enable
-                Case 8
+                Case NEO_EXTRA_FEATURES_FLAGS.ENABLE_PTT_DING_DONG_IN_PA
                     neo_off.deviceInfo.Ptt_ding_dong_in_PA = enable
-                Case 16
+                Case NEO_EXTRA_FEATURES_FLAGS.ENABLE_PTT_DING_DONG_IN_VA
                     neo_off.deviceInfo.Ptt_ding_dong_in_VA = enable
-                Case 32
+                Case NEO_EXTRA_FEATURES_FLAGS.DISABLE_PTT_SUPERVISION
                     neo_off.deviceInfo.Ptt_supervision_disabled = enable
-                Case 64
+                Case NEO_EXTRA_FEATURES_FLAGS.DISABLE_SYSTEM_BEEP
                     neo_off.deviceInfo.Disable_system_beep = Not enable
-                Case 256
+                Case NEO_EXTRA_FEATURES_FLAGS.UNDER_SIME_CONTROL
                     neo_off.deviceInfo.sysUnderSimeControl = enable
-                Case 1024
+                Case NEO_EXTRA_FEATURES_FLAGS.ENABLE_PORT_X_DATA_ON_EMG
                     neo_off.deviceInfo.enablePortXDataOnEMG = enable
-                Case 512
+                Case NEO_EXTRA_FEATURES_FLAGS.ENABLE_PORT_X_AUDIO_ON_EMG
                     neo_off.deviceInfo.enablePortXAudioOnEMG = enable
-                Case 8192
+                Case NEO_EXTRA_FEATURES_FLAGS.DISABLE_CM2_SUPERVISION
                     neo_off.deviceInfo.disableCM2Supervision = enable
-                Case 16384
+                Case NEO_EXTRA_FEATURES_FLAGS.ENABLE_EVENT_UDP_TRIGGER_ECHO
                     neo_off.deviceInfo.enableUDPTriggerEcho = enable
-                Case 32768
+                Case NEO_EXTRA_FEATURES_FLAGS.ENABLE_OVERRIDE_WITH_PA_MICS
                     neo_off.deviceInfo.enableOverrideWithPAMics = enable
             End Select
             Return NEO_EXIT(NEO_RESULT.OK)
@@ -649,7 +647,7 @@ ERR_FUNCTION:
         acsiData(0) = myCByte(enable)
         Array.Copy(flgTmp, 0, acsiData, 1, 2)
 
-        Dim cmdPck As Byte() = convert_Command_To_NEO240EN_Protocol(30135, 2, acsiData)
+        Dim cmdPck As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_EXTRA_FEATURE, UDP_SET, acsiData)
         add_Set_Command_NEO240EN(cmdPck, 0)
         cmdPck = Nothing
 
@@ -669,14 +667,14 @@ ERR_FUNCTION:
     Private Function foSetZoneManagerFactoryExtraInfo() As Collection
         On Error GoTo ERR_FUNCTION
 
-        Dim cnt As Boolean = False
+        Dim zmExtraInfoControlLocked As Boolean = False
 
         Dim i As Integer
         Dim j As Integer
         Dim k As Integer
         Dim z As Integer
         ZMExtraInfoControl.semaphore.WaitOne()
-        cnt = True
+        zmExtraInfoControlLocked = True
 
 
         ' Only names are reset to factory defaults and descriptions stay. This works on neo, with
@@ -715,20 +713,20 @@ ERR_FUNCTION:
         foEncodeZoneManagerExtraInfo(neo.zm, ZMExtraInfoControl.fileName)
         ' Copying entry 38 from the device array makes the local data version equal to the
         ' device's for this data.
-        NEO240EN_DATA_VERSION_IN_DLL(38) = NEO240EN_DATA_VERSION_IN_NEO(38)
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ZM_EXTRA_INFO) = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ZM_EXTRA_INFO)
 
         ZMExtraInfoControl.semaphore.Release()
-        cnt = False
+        zmExtraInfoControlLocked = False
 
         ' The import runs after the semaphore is released. Its result is ignored, so this method
         ' reports OK whatever the import returns.
         foImportZoneManagerExtraInfo(ZMExtraInfoControl.fileName)
         Return NEO_EXIT(NEO_RESULT.OK)
 ERR_FUNCTION:
-        If (cnt) Then
+        If (zmExtraInfoControlLocked) Then
             ZMExtraInfoControl.semaphore.Release()
         End If
-        cnt = False
+        zmExtraInfoControlLocked = False
         Return NEO_EXIT(NEO_RESULT.UNKNOWN_ERROR)
     End Function
     Private Function foSetImportZMExtraInfo() As Collection
@@ -744,7 +742,7 @@ ERR_FUNCTION:
             foSetResetETX()
         Else
             Dim etxFile As Byte() = String2AsciiByteArray(ZM_EXTRA_INFO_IMPORT_FILENAME, 0)
-            Dim cmd As Byte() = convert_Command_To_NEO240EN_Protocol(30175, 2, etxFile)
+            Dim cmd As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_ZM_IMPORT_EXTRA_INFO, UDP_SET, etxFile)
             add_Set_Command_NEO240EN(cmd, 0)
         End If
         Return NEO_EXIT(NEO_RESULT.OK)

@@ -4,7 +4,6 @@ Option Explicit On
 Imports MELDAREL.Tools
 
 Partial Public Class NEO240EN
-    Implements IDisposable
 
     Dim neo_device_date_time As DateTime
 
@@ -23,7 +22,7 @@ Partial Public Class NEO240EN
         If addrs Is Nothing Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
         If addrs.Length <= 0 Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
         ' One to eight addresses are allowed, each from 1 to 8. Duplicates are not rejected.
-        If addrs.Length > 8 Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
+        If addrs.Length > ACSI_MAX_DEVICES Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
 
         For Each a As Byte In addrs
             If a < 1 Or a > 8 Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
@@ -48,16 +47,16 @@ Partial Public Class NEO240EN
             If fwFileOrVer.ToLower()(0) <> "v" Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
             If fwFileOrVer.ToLower()(3) <> "." Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
 
-            Dim ascii_ As Integer
+            Dim charCode As Integer
 
-            ascii_ = AscW(fwFileOrVer.ToLower()(1))
-            If (ascii_ < 48 Or ascii_ > 57) And (ascii_ < 97 Or ascii_ > 122) Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
-            ascii_ = AscW(fwFileOrVer.ToLower()(2))
-            If (ascii_ < 48 Or ascii_ > 57) And (ascii_ < 97 Or ascii_ > 122) Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
-            ascii_ = AscW(fwFileOrVer.ToLower()(4))
-            If (ascii_ < 48 Or ascii_ > 57) And (ascii_ < 97 Or ascii_ > 122) Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
-            ascii_ = AscW(fwFileOrVer.ToLower()(5))
-            If (ascii_ < 48 Or ascii_ > 57) And (ascii_ < 97 Or ascii_ > 122) Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
+            charCode = AscW(fwFileOrVer.ToLower()(1))
+            If (charCode < 48 Or charCode > 57) And (charCode < 97 Or charCode > 122) Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
+            charCode = AscW(fwFileOrVer.ToLower()(2))
+            If (charCode < 48 Or charCode > 57) And (charCode < 97 Or charCode > 122) Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
+            charCode = AscW(fwFileOrVer.ToLower()(4))
+            If (charCode < 48 Or charCode > 57) And (charCode < 97 Or charCode > 122) Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
+            charCode = AscW(fwFileOrVer.ToLower()(5))
+            If (charCode < 48 Or charCode > 57) And (charCode < 97 Or charCode > 122) Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
 
             If CheckFwVersion Then
                 If neo.acsi.firmwareFiles Is Nothing Then foGetAcsiFirmwareFiles()
@@ -92,7 +91,7 @@ Partial Public Class NEO240EN
         fileData(addrs.Length) = 0
         Array.Copy(extFirm, 0, fileData, addrs.Length + 1, extFirm.Length)
 
-        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(30138, 2, fileData)
+        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_ACSI_FIRMWARE_UPDATE, UDP_SET, fileData)
         add_Set_Command_NEO240EN(snd, 0)
 
         snd = Nothing
@@ -173,7 +172,7 @@ claveErr:
     Private Sub sendDummyCommand()
         On Error Resume Next
         Dim data() As Byte
-        data = convert_Command_To_NEO240EN_Protocol(39999, 2, Nothing)
+        data = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_DUMMY, UDP_SET, Nothing)
         ' The dummy command goes straight to the socket of the current mode, not through the
         ' command queue.
         If NEO240EN_Broadcast_Mode Then
@@ -189,7 +188,7 @@ claveErr:
         Dim data() As Byte
         ReDim data(0)
         data(0) = repeat
-        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(20026, 1, data)
+        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_AMP_SUPERVISION_DATA, UDP_GET, data)
         add_Get_Command_NEO240EN(snd, False)
         snd = Nothing
         data = Nothing
@@ -212,16 +211,16 @@ claveErr:
         neo.acsi.firmwareFiles = Nothing
 
         Dim sndData() As Byte
-        sndData = convert_Command_To_NEO240EN_Protocol(20032, 1, Nothing)
+        sndData = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_ACSI_FIRMWARE_FILES, UDP_GET, Nothing)
         add_Get_Command_NEO240EN(sndData, False)
         sndData = Nothing
 
         ' The reply fills firmwareFiles elsewhere. This waits at most 1000 ms, checking every 50
         ' ms (20 checks).
-        Dim to_ As Int16 = 1000
-        While neo.acsi.firmwareFiles Is Nothing And to_ > 0
+        Dim remainingMs As Int16 = 1000
+        While neo.acsi.firmwareFiles Is Nothing And remainingMs > 0
             System.Threading.Thread.Sleep(50)
-            to_ = to_ - 50
+            remainingMs = remainingMs - 50
         End While
         If (neo.acsi.firmwareFiles Is Nothing) Then Return NEO_EXIT(NEO_RESULT.ERROR_TIMEOUT)
 
@@ -235,7 +234,7 @@ claveErr:
         If Not Connected Then Return
         If neo.deviceInfo.etxFwVer < 124 Then Return
 
-        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(20050, 1, Nothing)
+        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_ETX_COMM_CONFIG, UDP_GET, Nothing)
         add_Get_Command_NEO240EN(snd, False)
         snd = Nothing
 
@@ -270,9 +269,8 @@ claveErr:
         For i = 1 To tamArch
             fl.Read(buffer, 0, 100)
             ' Each record is 100 bytes and byte 99 holds a checksum of the first 99.
-            ' AUDIO_RECORDS_MAX_COUNT is used as that index, so changing the constant moves the
-            ' checksum position too. Records whose checksum fails are skipped without any error.
-            If buffer(AUDIO_RECORDS_MAX_COUNT) = CheckSum(buffer, AUDIO_RECORDS_MAX_COUNT) Then
+            ' Records whose checksum fails are skipped without any error.
+            If buffer(99) = CheckSum(buffer, 99) Then
                 res.type = buffer(0)
                 ' The id is big-endian on the wire. Bytes 1-2 are swapped in place so BitConverter
                 ' reads them on a little-endian host.
@@ -327,18 +325,18 @@ claveErr:
 
         If (Not Connected) Then Return NEO_EXIT(NEO_RESULT.ERROR_NOT_CONNECTED)
 
-        Dim data_() As Byte
-        ReDim data_(1)
-        data_(0) = logNum
-        data_(1) = index
+        Dim data() As Byte
+        ReDim data(1)
+        data(0) = logNum
+        data(1) = index
 
-        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(20009, 1, data_)
+        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_LOG, UDP_GET, data)
         add_Set_Command_NEO240EN(snd, 0)
         ' Marks cached data as out of date after a log request.
         NEO240EN_DATA_ON_DATE = False
 
         snd = Nothing
-        data_ = Nothing
+        data = Nothing
 
 
         Return NEO_EXIT(NEO_RESULT.OK)
@@ -354,9 +352,9 @@ claveErr:
         If ConnectedFromSime Then
             ' Through Sime the meters are read once a second. Directly they are read five times a
             ' second.
-            tmrVumetersRead.Interval = 1000
+            tmrVumetersRead.Interval = VUM_READ_PERIOD_FROM_SIME
         Else
-            tmrVumetersRead.Interval = 200
+            tmrVumetersRead.Interval = VUM_READ_PERIOD
         End If
 
         tmrVumetersRead.Start()
@@ -383,13 +381,13 @@ claveErr:
         Next
 
         NEO240EN_DATA_ON_DATE = False
-        tmrParamUpdater.Interval = 5
+        tmrParamUpdater.Interval = TIMER_PERIOD_FAST
 
     End Sub
 
     Private Sub foGetGPIOStatus()
         '20010
-        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(20010, 1, Nothing)
+        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_GPIO_STATUS, UDP_GET, Nothing)
         add_Get_Command_NEO240EN(snd, False)
         snd = Nothing
     End Sub
@@ -402,7 +400,7 @@ claveErr:
         ' Callers pass 1-based channels, and the unit expects 0-based. A channel of 0 does not fit
         ' in a byte after subtracting 1.
         data(1) = channel - 1
-        snd = convert_Command_To_NEO240EN_Protocol(20006, 1, data)
+        snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_ADAU_CHANNEL_CONFIG, UDP_GET, data)
         add_Get_Command_NEO240EN(snd, False)
 
         data = Nothing
@@ -412,7 +410,7 @@ claveErr:
     Private Sub foGetAdauOtherConfig()
         '20007
         Dim snd As Byte()
-        snd = convert_Command_To_NEO240EN_Protocol(20007, 1, Nothing)
+        snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_ADAU_OTHER_CONFIG, UDP_GET, Nothing)
         add_Get_Command_NEO240EN(snd, False)
 
         snd = Nothing
@@ -421,7 +419,7 @@ claveErr:
     Private Sub foGetCobranetConfig()
         '20008
         Dim snd As Byte()
-        snd = convert_Command_To_NEO240EN_Protocol(20008, 1, Nothing)
+        snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_COBRANET_CONFIG, UDP_GET, Nothing)
         add_Get_Command_NEO240EN(snd, False)
 
         snd = Nothing
@@ -429,14 +427,14 @@ claveErr:
 
     Private Sub foGetNeoDeviceInfo()
         '20012
-        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(20012, 1, Nothing)
+        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_NEO_DEVICE_INFO, UDP_GET, Nothing)
         add_Get_Command_NEO240EN(snd, False)
         snd = Nothing
     End Sub
 
     Private Sub foGetGPCInfo()
         '20014
-        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(20014, 1, Nothing)
+        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_GPC_INFO, UDP_GET, Nothing)
         add_Get_Command_NEO240EN(snd, False)
         snd = Nothing
     End Sub
@@ -452,16 +450,16 @@ claveErr:
 
         Dim snd As Byte()
         If neo.deviceInfo.etxFwVer < 108 Then
-            snd = convert_Command_To_NEO240EN_Protocol(20016, 1, Nothing)
+            snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_ZONES_STATUS, UDP_GET, Nothing)
         Else
             ' The Sime check comes first, so through Sime the zone request for firmware 123 and
             ' above is always 20047, even at 125 and above. Below 108 the start id is not sent.
             If neo.deviceInfo.etxFwVer >= 123 And ConnectedFromSime Then
-                snd = convert_Command_To_NEO240EN_Protocol(20047, 1, data)
-            ElseIf neo.deviceInfo.etxFwVer >= 125 Then
-                snd = convert_Command_To_NEO240EN_Protocol(20054, 1, data)
+                snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_ZONES_FROM_SIME, UDP_GET, data)
+            ElseIf neo.deviceInfo.etxFwVer >= FW_VER.FW_1_25 Then
+                snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_ZONES_STATUS_V2, UDP_GET, data)
             Else
-                snd = convert_Command_To_NEO240EN_Protocol(20016, 1, data)
+                snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_ZONES_STATUS, UDP_GET, data)
             End If
         End If
         add_Get_Command_NEO240EN(snd, False)
@@ -474,7 +472,7 @@ claveErr:
         Dim data() As Byte, snd As Byte()
         ReDim data(0)
         data(0) = startId
-        snd = convert_Command_To_NEO240EN_Protocol(20028, 1, data)
+        snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_SOURCES_STATUS, UDP_GET, data)
         add_Get_Command_NEO240EN(snd, False)
 
         snd = Nothing
@@ -489,10 +487,10 @@ claveErr:
         data(0) = 0
         ' Firmware 121 and above expects a start byte of 0. Older units get the command with no
         ' payload.
-        If neo.deviceInfo.etxFwVer >= 121 Then
-            snd = convert_Command_To_NEO240EN_Protocol(20038, 1, data)
+        If neo.deviceInfo.etxFwVer >= FW_VER.FW_1_21 Then
+            snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_SOURCES_CN_STATUS, UDP_GET, data)
         Else
-            snd = convert_Command_To_NEO240EN_Protocol(20038, 1, Nothing)
+            snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_SOURCES_CN_STATUS, UDP_GET, Nothing)
         End If
 
         add_Get_Command_NEO240EN(snd, False)
@@ -503,7 +501,7 @@ claveErr:
 
     Private Sub foGetSourcesBroadcast()
         '20039
-        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(20039, 1, Nothing)
+        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_SOURCES_BROADCAST, UDP_GET, Nothing)
         add_Get_Command_NEO240EN(snd, False)
         snd = Nothing
     End Sub
@@ -518,9 +516,9 @@ claveErr:
 
         Dim snd As Byte()
         If ConnectedFromSime Then
-            snd = convert_Command_To_NEO240EN_Protocol(20048, 1, data)
+            snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_OUTPUTS_FROM_SIME, UDP_GET, data)
         Else
-            snd = convert_Command_To_NEO240EN_Protocol(20029, 1, data)
+            snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_OUTPUTS_STATUS, UDP_GET, data)
         End If
 
         add_Get_Command_NEO240EN(snd, False)
@@ -532,7 +530,7 @@ claveErr:
     Private Sub foGetEventsStatus()
         '20018
         Dim snd As Byte()
-        snd = convert_Command_To_NEO240EN_Protocol(20018, 1, Nothing)
+        snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_EVENTS_STATUS, UDP_GET, Nothing)
         add_Get_Command_NEO240EN(snd, False)
 
         snd = Nothing
@@ -546,7 +544,7 @@ claveErr:
         ReDim data(0)
         data(0) = startIndex
 
-        snd = convert_Command_To_NEO240EN_Protocol(20019, 1, data)
+        snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_INSTALLED_TRIGGERS, UDP_GET, data)
         add_Get_Command_NEO240EN(snd, False)
 
         snd = Nothing
@@ -565,7 +563,7 @@ claveErr:
         ReDim data(0)
         data(0) = startIndex
 
-        snd = convert_Command_To_NEO240EN_Protocol(20020, 1, data)
+        snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_INSTALLED_CONDITIONS, UDP_GET, data)
         add_Get_Command_NEO240EN(snd, False)
 
         snd = Nothing
@@ -584,7 +582,7 @@ claveErr:
         ReDim data(0)
         data(0) = startIndex
 
-        snd = convert_Command_To_NEO240EN_Protocol(20021, 1, data)
+        snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_INSTALLED_ACTIONS, UDP_GET, data)
         add_Get_Command_NEO240EN(snd, False)
 
         snd = Nothing
@@ -602,7 +600,7 @@ claveErr:
         ReDim data(0)
         data(0) = startIndex
 
-        snd = convert_Command_To_NEO240EN_Protocol(20022, 1, data)
+        snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_INSTALLED_EVENTS, UDP_GET, data)
         add_Get_Command_NEO240EN(snd, False)
 
         snd = Nothing
@@ -636,7 +634,7 @@ claveErr:
     Private Sub foGetLineSupervisionInfo()
         '20017
         Dim snd As Byte()
-        snd = convert_Command_To_NEO240EN_Protocol(20017, 1, Nothing)
+        snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_LINE_SUPERVISION_INFO, UDP_GET, Nothing)
         add_Get_Command_NEO240EN(snd, False)
 
         snd = Nothing
@@ -645,7 +643,7 @@ claveErr:
     Private Sub foGetAudioRecordList()
         '20023
         Dim snd As Byte()
-        snd = convert_Command_To_NEO240EN_Protocol(20023, 1, Nothing)
+        snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_AUDIO_RECORD_LIST, UDP_GET, Nothing)
         add_Get_Command_NEO240EN(snd, False)
 
         snd = Nothing
@@ -661,7 +659,7 @@ claveErr:
         ReDim Preserve dataSend(dataSend.Length)
         dataSend(dataSend.Length - 1) = 0
 
-        snd = convert_Command_To_NEO240EN_Protocol(20024, 1, dataSend)
+        snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_AUDIO_RECORD_INFO, UDP_GET, dataSend)
         add_Get_Command_NEO240EN(snd, False)
 
         snd = Nothing
@@ -675,7 +673,7 @@ claveErr:
         ReDim data(0)
         data(0) = startIndex
 
-        snd = convert_Command_To_NEO240EN_Protocol(20025, 1, data)
+        snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_INSTALLED_PRESETS, UDP_GET, data)
         add_Get_Command_NEO240EN(snd, False)
 
         snd = Nothing
@@ -688,9 +686,9 @@ claveErr:
         Dim snd As Byte()
         ' Firmware below 119 uses the older command number for the same request.
         If neo.deviceInfo.etxFwVer < 119 Then
-            snd = convert_Command_To_NEO240EN_Protocol(20027, 1, Nothing)
+            snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_AMP_SUPERVISION_CONFIG_OLD, UDP_GET, Nothing)
         Else
-            snd = convert_Command_To_NEO240EN_Protocol(20037, 1, Nothing)
+            snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_AMP_SUPERVISION_CONFIG, UDP_GET, Nothing)
         End If
 
         add_Get_Command_NEO240EN(snd, False)
@@ -701,7 +699,7 @@ claveErr:
     Private Sub foGetAcsiDevices()
 
         Dim snd As Byte()
-        snd = convert_Command_To_NEO240EN_Protocol(20030, 1, Nothing)
+        snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_ACSI_DEVICES, UDP_GET, Nothing)
         add_Get_Command_NEO240EN(snd, False)
 
         snd = Nothing
@@ -715,33 +713,33 @@ claveErr:
         Static lastAddr As Byte = 0 'Lo pongo para que siempre pida a la placa, 
         Dim snd As Byte()
         Dim dataSend() As Byte
-        Dim cont As New Boolean
+        Dim allUpToDate As Boolean
 
         If neo.deviceInfo.etxFwVer < 110 Then Exit Sub
 
         'Ver si ya se actulizo la tabla.
-        If NEO240EN_DATA_VERSION_IN_DLL(32) <> NEO240EN_DATA_VERSION_IN_NEO(32) Then Exit Sub
+        If NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ACSI_DEVICES) <> NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ACSI_DEVICES) Then Exit Sub
 
         If neo.acsi.devices Is Nothing Then
-            NEO240EN_DATA_VERSION_IN_DLL(33) = NEO240EN_DATA_VERSION_IN_NEO(33)
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ACSI_BUTTONS) = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ACSI_BUTTONS)
             Exit Sub
         End If
         If startAddr = 0 Then
-            cont = True
+            allUpToDate = True
             For Each dev As sNEO240EN_ACSI_DEVICES_TABLE_INFO In neo.acsi.devices
                 ' The first device whose button data version differs from the unit's is requested
                 ' next. When all match, slot 33 is marked in sync.
-                If dev.btnDataVersion <> NEO240EN_DATA_VERSION_IN_NEO(33) Then
+                If dev.btnDataVersion <> NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ACSI_BUTTONS) Then
                     startAddr = dev.addr
-                    cont = False
+                    allUpToDate = False
                     Exit For
                 End If
             Next
         End If
 
         'No hay botonera configurada o ya transfirio todos los botones.
-        If cont Then
-            NEO240EN_DATA_VERSION_IN_DLL(33) = NEO240EN_DATA_VERSION_IN_NEO(33)
+        If allUpToDate Then
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ACSI_BUTTONS) = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.ACSI_BUTTONS)
             Exit Sub
         End If
 
@@ -751,7 +749,7 @@ claveErr:
         ReDim dataSend(0)
 
         dataSend(0) = startAddr
-        snd = convert_Command_To_NEO240EN_Protocol(20031, 1, dataSend)
+        snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_ACSI_BUTTON_CONFIG, UDP_GET, dataSend)
         add_Get_Command_NEO240EN(snd, False)
 
         snd = Nothing
@@ -765,7 +763,7 @@ claveErr:
     Private Sub foGetSystemFlags()
 
         If neo.deviceInfo.etxFwVer < 118 Then Return
-        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(20033, 1, Nothing)
+        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_SYS_STATUS_FLAGS, UDP_GET, Nothing)
         add_Get_Command_NEO240EN(snd, False)
         snd = Nothing
 
@@ -775,7 +773,7 @@ claveErr:
     Private Sub foGetSerialPortsConfig()
 
         If Not Connected Then Return
-        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(20035, 1, Nothing)
+        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_SERIAL_PORTS_CONFIG, UDP_GET, Nothing)
         add_Get_Command_NEO240EN(snd, False)
         snd = Nothing
 
@@ -784,7 +782,7 @@ claveErr:
     Private Sub foGetVCCConfig()
 
         If Not Connected Then Return
-        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(20036, 1, Nothing)
+        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_VCC_CONFIG, UDP_GET, Nothing)
         add_Get_Command_NEO240EN(snd, False)
         snd = Nothing
 
@@ -793,12 +791,12 @@ claveErr:
     Public Function foGetDeviceTime(ByRef deviceDateTime As DateTime) As Collection
 
         Dim snd As Byte()
-        Dim to_ As Integer = 1000
+        Dim remainingMs As Integer = 1000
 
         If Not Connected Then Return NEO_EXIT(NEO_RESULT.ERROR_NOT_CONNECTED)
-        If neo.deviceInfo.etxFwVer < 120 Then Return NEO_EXIT(NEO_RESULT.ERROR_UNSUPORTED_OPERATION_IN_FW_VER)
+        If neo.deviceInfo.etxFwVer < FW_VER.FW_1_20 Then Return NEO_EXIT(NEO_RESULT.ERROR_UNSUPORTED_OPERATION_IN_FW_VER)
 
-        snd = convert_Command_To_NEO240EN_Protocol(20041, 1, Nothing)
+        snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_DEVICE_TIME, UDP_GET, Nothing)
         neo_device_date_time_received = False
 
 
@@ -807,9 +805,9 @@ claveErr:
         snd = Nothing
 
         ' At most 1000 ms in 100 ms steps (10 checks) for the reply to set the flag.
-        While Not neo_device_date_time_received And to_ > 0
+        While Not neo_device_date_time_received And remainingMs > 0
             System.Threading.Thread.Sleep(100)
-            to_ -= 100
+            remainingMs -= 100
         End While
 
         If Not neo_device_date_time_received Then Return NEO_EXIT(NEO_RESULT.ERROR_TIMEOUT)
@@ -826,7 +824,7 @@ claveErr:
     Private Sub foGetFlexnetConfiguration(Optional ByVal firstId As Byte = 0)
 
         If Not Connected Then Return
-        If neo.deviceInfo.etxFwVer < 121 Then Return
+        If neo.deviceInfo.etxFwVer < FW_VER.FW_1_21 Then Return
 
         Dim dataSend() As Byte = Nothing
         Dim snd As Byte()
@@ -839,7 +837,7 @@ claveErr:
                 firstId = 2
                 If Not neo.flexnetSlaves Is Nothing Then
                     For i = 0 To neo.flexnetSlaves.Length - 1
-                        If Not Me.neo.flexnetSlaves(i).paramVer = NEO240EN_DATA_VERSION_IN_NEO(40) Then
+                        If Not Me.neo.flexnetSlaves(i).paramVer = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.FLEXNET) Then
                             firstId = i + 2
                             Exit For
                         End If
@@ -850,7 +848,7 @@ claveErr:
             dataSend(0) = firstId
         End If
 
-        snd = convert_Command_To_NEO240EN_Protocol(20042, 1, dataSend)
+        snd = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_FLEXNET_DEVICE_INFO, UDP_GET, dataSend)
         add_Get_Command_NEO240EN(snd, False)
 
         dataSend = Nothing
@@ -860,14 +858,14 @@ claveErr:
     Private Sub foGetExtensionZoneManager()
 
         If Not Connected Then Return
-        If neo.deviceInfo.etxFwVer < 121 Then Return
+        If neo.deviceInfo.etxFwVer < FW_VER.FW_1_21 Then Return
         ' Only non-master units request it, because on a master the zones are configured on the
         ' master itself.
         If Me.neo.deviceInfo.master Then Return
 
 
         'Solo lo pide si no esta basado en maquinas ya que las zonas se configuran  en la master
-        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(20043, 1, Nothing)
+        Dim snd As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_GET_NEO_EXTENSION_ZM, UDP_GET, Nothing)
         add_Get_Command_NEO240EN(snd, False)
         snd = Nothing
 

@@ -1,4 +1,4 @@
-Partial Public Class NEO240EN : Implements System.IDisposable
+Partial Public Class NEO240EN
 
 #Region "Private Consts"
    Private Const WAIT_DATA_ON_DATE_TIMEOUT As Integer = 2000
@@ -36,8 +36,8 @@ Partial Public Class NEO240EN : Implements System.IDisposable
       Dim rVerTextOffs2 As Integer
       Dim rCRCOffs As Integer
       Dim dataPartOffset As UInteger
-      Dim tmpByteCrcArray As Byte()
-      Dim dataPizza As Byte()
+      Dim verTextBytes As Byte()
+      Dim payload As Byte()
 
 
       ' fwVer is cleared first and set only on success, so every False return leaves it empty.
@@ -67,23 +67,23 @@ Partial Public Class NEO240EN : Implements System.IDisposable
       ' The version text is built from the two 4-byte fields at 16 and 20, then cut to 6
       ' characters. It must look like "vNN.NN", with 'v' first and '.' at index 3, in either
       ' case.
-      ReDim tmpByteCrcArray(7)
-      Array.Copy(fileData, rVerTextOffs1, tmpByteCrcArray, 0, 4)
-      Array.Copy(fileData, rVerTextOffs2, tmpByteCrcArray, 4, 4)
-      ReDim Preserve tmpByteCrcArray(5)
-      rVerText = System.Text.Encoding.ASCII.GetString(tmpByteCrcArray)
+      ReDim verTextBytes(7)
+      Array.Copy(fileData, rVerTextOffs1, verTextBytes, 0, 4)
+      Array.Copy(fileData, rVerTextOffs2, verTextBytes, 4, 4)
+      ReDim Preserve verTextBytes(5)
+      rVerText = System.Text.Encoding.ASCII.GetString(verTextBytes)
       If rVerText.ToLower()(0) <> "v" Or rVerText.ToLower()(3) <> "." Then Return False
       If rMAGIC <> inMAGIC Then Return False
       ' The size field must describe exactly the payload after the 512-byte header. For
       ' example, a 10752-byte file needs a size of 10240.
       If rFILE_SIZE + dataPartOffset <> fileData.Length Then Return False
 
-      ReDim dataPizza(0 To fileData.Length - dataPartOffset - 1)
-      Array.Copy(fileData, CLng(dataPartOffset), dataPizza, 0, dataPizza.Length)
+      ReDim payload(0 To fileData.Length - dataPartOffset - 1)
+      Array.Copy(fileData, CLng(dataPartOffset), payload, 0, payload.Length)
       ' The CRC covers only the payload after the header, never the header itself.
-      calCRC = GetCRC32(dataPizza)
+      calCRC = GetCRC32(payload)
       If calCRC <> rCRC Then Return False
-      dataPizza = Nothing
+      payload = Nothing
       fileData = Nothing
       fwVer = rVerText
       Return True
@@ -400,8 +400,8 @@ salir:
       If regs.Length < 4 Then Return 0
       ' A first field of 1 or more adds 100. When the first field is 2, a second field of 20 or
       ' less counts as 22. For example, 02.15 gives 122 and 01.05 gives 105.
-      If regs(0) >= 1 Then ret = &H64
-      If regs(0) = &H2 And regs(1) <= &H14 Then regs(1) = &H16
+      If regs(0) >= 1 Then ret = 100
+      If regs(0) = 2 And regs(1) <= 20 Then regs(1) = 22
       ret += regs(1)
       Return ret
    End Function
@@ -411,7 +411,7 @@ salir:
       regs = converteApVer2NumericByteArray(apVer)
       If regs Is Nothing Then Return 0
       If regs.Length < 4 Then Return 0
-      ret = regs(2) * &H64
+      ret = regs(2) * 100
       ret += regs(3)
       Return ret
    End Function
@@ -484,7 +484,7 @@ salir:
       dateBuff(4) = System.Convert.ToByte(dateTime.Minute)
       dateBuff(5) = System.Convert.ToByte(dateTime.Second)
 
-      buffer = convert_Command_To_NEO240EN_Protocol(&H7549, 2, dateBuff)
+      buffer = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_TIME, UDP_SET, dateBuff)
       add_Set_Command_NEO240EN(buffer, 0)
       buffer = Nothing
       dateBuff = Nothing
@@ -518,7 +518,7 @@ salir:
       Dim zonefrom As UInt16
       Dim zoneTo As UInt16
       Dim currentNeoOBJ As sNEO240EN_NEO_CONFIG = foGetWorkingNeoObject()
-      Dim buffer2 As Byte()
+      Dim cmdPck As Byte()
 
       ' When ConnectedFromSime is set, the zone bounds and output conflict checks are both
       ' skipped.
@@ -527,7 +527,7 @@ salir:
          If zoneId > currentNeoOBJ.zm.zones.Length Then Return NEO_EXIT(NEO_RESULT.ERROR_ITEM_DOESNT_EXIST)
       End If
 
-      If gain < -100 Or gain > 100 Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_VOLUME)
+      If gain < ZONE_MANAGER_VOLUME_LIMITS.ZONE_MIN Or gain > ZONE_MANAGER_VOLUME_LIMITS.ZONE_MAX Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_VOLUME)
       ' Zone id 0 addresses every zone, 1 through zones.Length. Other ids are 1-based, hence
       ' the i - 1 indexing.
       If zoneId = 0 Then
@@ -555,9 +555,9 @@ salir:
                         ' -100..0. For example, an output at -10 in a zone at -20, with a new
                         ' zone gain of -5, gives +5 and the whole call is refused.
                         ngain = status.gain - zoneGain + gain
-                        If ngain > 0 Then
+                        If ngain > ZONE_MANAGER_VOLUME_LIMITS.OUTPUT_MAX Then
                            Return NEO_EXIT(NEO_RESULT.ERROR_VOLUME_CONFLICT_BETWEEN_OUTPUT_AND_ZONE)
-                        ElseIf ngain < -100 Then
+                        ElseIf ngain < ZONE_MANAGER_VOLUME_LIMITS.OUTPUT_MIN Then
                            Return NEO_EXIT(NEO_RESULT.ERROR_VOLUME_CONFLICT_BETWEEN_OUTPUT_AND_ZONE)
                         End If
                      End If
@@ -590,10 +590,10 @@ salir:
       Array.Reverse(buffer)
       ReDim Preserve buffer(2)
       buffer(2) = myCByte(gain)
-      buffer2 = convert_Command_To_NEO240EN_Protocol(&H755B, 2, buffer)
-      add_Set_Command_NEO240EN(buffer2, 2)
+      cmdPck = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_ZONE_GAIN, UDP_SET, buffer)
+      add_Set_Command_NEO240EN(cmdPck, 2)
       buffer = Nothing
-      buffer2 = Nothing
+      cmdPck = Nothing
       If waitDataOnDate Then
          If Wait_Data_On_Date() Then
             rta = NEO_EXIT(NEO_RESULT.OK)
@@ -621,7 +621,7 @@ salir:
       If zoneIds.Length = 0 Or zoneIds.Length <> zoneGains.Length Then
          Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
       End If
-      If zoneIds.Length > 1024 Then
+      If zoneIds.Length > ZM_MAX_ZONES_COUNT Then
          Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
       End If
       If zoneIds.Length <= 300 Then Return foSetZoneVolume(zoneIds, zoneGains, waitDataOnDate, False)

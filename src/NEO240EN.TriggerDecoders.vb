@@ -2,7 +2,6 @@ Imports System.IO.Ports
 Imports System.Text
 
 Partial Public Class NEO240EN
-    Implements IDisposable
 
 
 #Region "Events managment"
@@ -29,9 +28,9 @@ Partial Public Class NEO240EN
         End If
         'check data versions: I suppose everything is up to date
         allInfoUpdated = True
-        ' Versions are compared from EVENTS_STATUS up to 26, the events entry, so every table in
+        ' Versions are compared from EVENTS_STATUS up to INSTALLED_EVENTS, so every table in
         ' that range must match the controller before the data counts as up to date.
-        For i = NEO_DATA_VERSIONS.EVENTS_STATUS To 26
+        For i = NEO_DATA_VERSIONS.EVENTS_STATUS To NEO_DATA_VERSIONS.INSTALLED_EVENTS
             'if a value is different stop checking
             If NEO240EN_DATA_VERSION_IN_DLL(i) <> NEO240EN_DATA_VERSION_IN_NEO(i) Then
                 allInfoUpdated = False
@@ -66,7 +65,7 @@ Partial Public Class NEO240EN
         If neo.events.tCount = 0 Then
             mustUpdate = False
             neo.events.tInstalled = Nothing
-            NEO240EN_DATA_VERSION_IN_DLL(23) = NEO240EN_DATA_VERSION_IN_NEO(23)
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.INSTALLED_TRIGGERS) = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.INSTALLED_TRIGGERS)
         Else
             ' Resizes the list to the controller's count and keeps the entries already stored.
             ' Added slots keep default values, and an extra stored slot is dropped when the count
@@ -76,7 +75,7 @@ Partial Public Class NEO240EN
             ' version differs. For example, with 5 triggers where entry 3 differs, i is 3. When
             ' every entry matches, i ends at count+1 and is not used.
             For i = 1 To neo.events.tCount
-                If neo.events.tInstalled(i - 1).dataVer = NEO240EN_DATA_VERSION_IN_NEO(23) Then
+                If neo.events.tInstalled(i - 1).dataVer = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.INSTALLED_TRIGGERS) Then
                 Else
                     mustUpdate = True
                     Exit For
@@ -104,11 +103,11 @@ Partial Public Class NEO240EN
         If neo.events.cCount = 0 Then
             mustUpdate = False
             neo.events.cInstalled = Nothing
-            NEO240EN_DATA_VERSION_IN_DLL(24) = NEO240EN_DATA_VERSION_IN_NEO(24)
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.INSTALLED_CONDITIONS) = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.INSTALLED_CONDITIONS)
         Else
             ReDim Preserve neo.events.cInstalled(neo.events.cCount - 1)
             For i = 1 To neo.events.cCount
-                If neo.events.cInstalled(i - 1).dataVer = NEO240EN_DATA_VERSION_IN_NEO(24) Then
+                If neo.events.cInstalled(i - 1).dataVer = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.INSTALLED_CONDITIONS) Then
                 Else
                     mustUpdate = True
                     Exit For
@@ -134,11 +133,11 @@ Partial Public Class NEO240EN
         If neo.events.aCount = 0 Then
             mustUpdate = False
             neo.events.aInstalled = Nothing
-            NEO240EN_DATA_VERSION_IN_DLL(25) = NEO240EN_DATA_VERSION_IN_NEO(25)
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.INSTALLED_ACTIONS) = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.INSTALLED_ACTIONS)
         Else
             ReDim Preserve neo.events.aInstalled(neo.events.aCount - 1)
             For i = 1 To neo.events.aCount
-                If neo.events.aInstalled(i - 1).dataVer = NEO240EN_DATA_VERSION_IN_NEO(25) Then
+                If neo.events.aInstalled(i - 1).dataVer = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.INSTALLED_ACTIONS) Then
                 Else
                     mustUpdate = True
                     Exit For
@@ -164,11 +163,11 @@ Partial Public Class NEO240EN
         If neo.events.eCount = 0 Then
             mustUpdate = False
             neo.events.eInstalled = Nothing
-            NEO240EN_DATA_VERSION_IN_DLL(26) = NEO240EN_DATA_VERSION_IN_NEO(26)
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.INSTALLED_EVENTS) = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.INSTALLED_EVENTS)
         Else
             ReDim Preserve neo.events.eInstalled(neo.events.eCount - 1)
             For i = 1 To neo.events.eCount
-                If neo.events.eInstalled(i - 1).dataVer = NEO240EN_DATA_VERSION_IN_NEO(26) Then
+                If neo.events.eInstalled(i - 1).dataVer = NEO240EN_DATA_VERSION_IN_NEO(NEO_DATA_VERSIONS.INSTALLED_EVENTS) Then
                 Else
                     mustUpdate = True
                     Exit For
@@ -188,10 +187,6 @@ Partial Public Class NEO240EN
 #Region "Events data manipulation"
 
 
-    ''' <summary>
-    ''' This value is also the action code that selects fDecodeActionExecuteOtherActions, so
-    ''' changing it changes how actions are decoded.
-    ''' </summary>
     Public Const COBRANET_BUNDLE_MAX_VALUE As Integer = 65535
 
 #Region "TRIGGER DECODER"
@@ -206,14 +201,14 @@ Partial Public Class NEO240EN
         Dim gpioECI As Boolean
         Dim ss As String
         Dim tri As New sT_Trigger_GPIO
-        Select Case CChar(trig.code.Trim.ToString.Substring(0, 1))
-            Case "G"c
-                gpioNum = CType(trig.code.Trim.ToString.Substring(1, 2), Byte)
+        Select Case CChar(trig.code.Trim.Substring(0, 1))
+            Case TRIGGER_TYPE_GPIO
+                gpioNum = CType(trig.code.Trim.Substring(1, 2), Byte)
                 ' Numbers below 20 are plain GPIO. 20 is the general GPIO-ECI, and above 20 the
                 ' ECI index is the number minus 20. For example, "G23" gives ECI index 3.
-                If gpioNum < 20 Then
+                If gpioNum < TRIGGER_GPIO_ECI_OFFSET Then
                     ss = "GPIO trigger with " + "index " + gpioNum.ToString
-                ElseIf gpioNum = 20 Then
+                ElseIf gpioNum = TRIGGER_GPIO_ECI_OFFSET Then
                     ss = "GPIO-ECI General"
                 Else
                     ss = "GPIO-ECI trigger with index " + (gpioNum - 20).ToString
@@ -223,7 +218,7 @@ Partial Public Class NEO240EN
                 tri.name = trig.name
                 tri.desc = trig.desc
                 tri.info = ss
-                If gpioNum >= 20 Then
+                If gpioNum >= TRIGGER_GPIO_ECI_OFFSET Then
                     ' For the general ECI (20), gpioNum is stored as 0 with eci True.
                     tri.gpioNum = CType(gpioNum - 20, Byte)
                     gpioECI = True
@@ -243,12 +238,12 @@ Partial Public Class NEO240EN
         Dim isText As Boolean
         Dim txtCmd As String
         Dim tri As New sT_Trigger_COMMAND_UDP
-        Select Case CChar(trig.code.Trim.ToString.Substring(0, 1))
-            Case "U"c
+        Select Case CChar(trig.code.Trim.Substring(0, 1))
+            Case TRIGGER_TYPE_UDP
                 If trig.data Is Nothing Then Return Nothing
 
                 id = trig.id
-                codeNum = CType(trig.code.Trim.ToString.Substring(1, 2), Byte)
+                codeNum = CType(trig.code.Trim.Substring(1, 2), Byte)
 
                 ss = "UDP command trigger"
                 ' The raw bytes are kept in cmd_bin either way. cmd_text holds the ASCII text only
@@ -281,16 +276,16 @@ Partial Public Class NEO240EN
         Dim txtCmd As String
         Dim portVA As Boolean
         Dim tri As New sT_Trigger_COMMAND_RS485
-        Select Case CChar(trig.code.Trim.ToString.Substring(0, 1))
-            Case "R"c, "r"c
+        Select Case CChar(trig.code.Trim.Substring(0, 1))
+            Case TRIGGER_TYPE_RS485_PA, TRIGGER_TYPE_RS485_VA
                 If trig.data Is Nothing Then Return Nothing
 
                 id = trig.id
-                codeNum = CType(trig.code.Trim.ToString.Substring(1, 2), Byte)
+                codeNum = CType(trig.code.Trim.Substring(1, 2), Byte)
 
                 ' Lowercase "r" marks the VA port and uppercase "R" the PA port. Both share the
                 ' same data layout.
-                If CChar(trig.code.Trim.ToString.Substring(0, 1)) = "r"c Then
+                If CChar(trig.code.Trim.Substring(0, 1)) = TRIGGER_TYPE_RS485_VA Then
                     ss = "RS485 (VA port) command trigger"
                     portVA = True
                 Else
@@ -325,17 +320,17 @@ Partial Public Class NEO240EN
         Dim ss As String
         Dim activ As TRIGGER_ACTIVATION_TYPES
         Dim tri As New sT_Trigger_EVENT
-        Select Case CChar(trig.code.Trim.ToString.Substring(0, 1))
+        Select Case CChar(trig.code.Trim.Substring(0, 1))
             ' An "E" code takes the event number from its two digits and is always treated as
             ' triggering when the event ends.
-            Case "E"c
+            Case TRIGGER_TYPE_EVENT
                 id = trig.id
-                codeNum = CType(trig.code.Trim.ToString.Substring(1, 2), Byte)
+                codeNum = CType(trig.code.Trim.Substring(1, 2), Byte)
                 eventId = codeNum
                 activ = TRIGGER_ACTIVATION_TYPES.EVENT_OFF
             ' A "V" code takes the event number from data byte 0 and the activation type from data
             ' byte 1.
-            Case "V"c
+            Case TRIGGER_TYPE_EVENT_ADV
                 If trig.data Is Nothing Then Return Nothing
                 If trig.data.Length < 2 Then Return Nothing
 
@@ -372,10 +367,10 @@ Partial Public Class NEO240EN
         Dim id, codeNum As Byte
         Dim ss As String
         Dim tri As New sT_Trigger_CONDITION
-        Select Case CChar(trig.code.Trim.ToString.Substring(0, 1))
-            Case "C"c
+        Select Case CChar(trig.code.Trim.Substring(0, 1))
+            Case TRIGGER_TYPE_CONDITION
                 id = trig.id
-                codeNum = CType(trig.code.Trim.ToString.Substring(1, 2), Byte)
+                codeNum = CType(trig.code.Trim.Substring(1, 2), Byte)
                 condId = codeNum
             Case Else
                 Return Nothing
@@ -397,13 +392,13 @@ Partial Public Class NEO240EN
         Dim input As Byte
         Dim level As SByte
         Dim tri As New sT_Trigger_INPUT
-        Select Case CChar(trig.code.Trim.ToString.Substring(0, 1))
-            Case "I"c
+        Select Case CChar(trig.code.Trim.Substring(0, 1))
+            Case TRIGGER_TYPE_INPUT
                 If trig.data Is Nothing Then Return Nothing
                 If trig.data.Length < 2 Then Return Nothing
 
                 id = trig.id
-                codeNum = CType(trig.code.Trim.ToString.Substring(1, 2), Byte)
+                codeNum = CType(trig.code.Trim.Substring(1, 2), Byte)
                 input = trig.data(0)
                 ' Data byte 1 holds the level without its sign, and it is stored negated. For
                 ' example, 30 gives -30 dB. CSByte throws for byte values above 127.
@@ -434,13 +429,13 @@ Partial Public Class NEO240EN
         Dim finishH, finishM, finishS As Byte
         Dim ss As String
         Dim tri As New sT_Trigger_TIME
-        Select Case CChar(trig.code.Trim.ToString.Substring(0, 1))
-            Case "T"c
+        Select Case CChar(trig.code.Trim.Substring(0, 1))
+            Case TRIGGER_TYPE_TIME
                 If trig.data Is Nothing Then Return Nothing
                 If trig.data.Length < 6 Then Return Nothing
 
                 id = trig.id
-                codeNum = CType(trig.code.Trim.ToString.Substring(1, 2), Byte)
+                codeNum = CType(trig.code.Trim.Substring(1, 2), Byte)
                 ' Data layout is start hour, minute, second, then finish hour, minute, second, one
                 ' byte each.
                 startH = trig.data(0)
@@ -488,18 +483,18 @@ Partial Public Class NEO240EN
         Dim subT As Byte
         Dim tri As New sT_Trigger_DATE
         day = Nothing
-        Select Case CChar(trig.code.Trim.ToString.Substring(0, 1))
-            Case "D"c
+        Select Case CChar(trig.code.Trim.Substring(0, 1))
+            Case TRIGGER_TYPE_DATE
                 If trig.data Is Nothing Then Return Nothing
                 If trig.data.Length <= 0 Then Return Nothing
 
                 id = trig.id
-                codeNum = CType(trig.code.Trim.ToString.Substring(1, 2), Byte)
+                codeNum = CType(trig.code.Trim.Substring(1, 2), Byte)
                 subT = trig.data(0)
                 ' Data byte 0 selects the sub-type: 83 is a single date, 80 a date period, 87 days
                 ' of the week.
                 Select Case subT
-                    Case 83
+                    Case TRIGGER_DATE_TYPE.DATE_SINGLE
                         If trig.data.Length < 4 Then Return Nothing
 
                         i1 = trig.data(1)
@@ -522,7 +517,7 @@ Partial Public Class NEO240EN
                         If startD = 0 Then ss3 = "Any" Else ss3 = startD.ToString("D2")
                         ' Dates are shown as month/day/year.
                         ss = "Date single trigger, at " & ss2 + "/" + ss3 + "/" + ss1
-                    Case 80
+                    Case TRIGGER_DATE_TYPE.DATE_PERIOD
                         If trig.data.Length < 7 Then Return Nothing
 
                         i1 = trig.data(1)
@@ -550,7 +545,7 @@ Partial Public Class NEO240EN
                         If finishM = 0 Then ss2 = "Any" Else ss2 = finishM.ToString("D2")
                         If finishD = 0 Then ss3 = "Any" Else ss3 = finishD.ToString("D2")
                         ss += " to " & ss2 + "/" + ss3 + "/" + ss1
-                    Case 87
+                    Case TRIGGER_DATE_TYPE.DAY_OF_THE_WEEK
                         ' Day numbers start at data byte 2, and byte 1 is skipped. Each day byte
                         ' is 0 for Sunday up to 6 for Saturday.
                         ReDim day(trig.data.Length - 3)
@@ -606,48 +601,48 @@ Partial Public Class NEO240EN
         Return tri
     End Function
     Private Shared Function fDecodeTriggerAcsi(ByVal trig As sT_TRIGGER) As Object
-        Dim bt, bn, be As Byte
+        Dim bt, addrNum, buttonNum As Byte
         Dim ss As String
         Dim ba() As Byte = Nothing
-        Dim id, codeNum As Byte
+        Dim typeCode, codeNum As Byte
         Dim type, addr, button As String
         Dim tri As New sT_Trigger_ACSI
-        Select Case CChar(trig.code.Trim.ToString.Substring(0, 1))
-            Case "A"c, "a"c
+        Select Case CChar(trig.code.Trim.Substring(0, 1))
+            Case TRIGGER_TYPE_ACSI, TRIGGER_TYPE_ACSI_VA
                 If trig.data Is Nothing Then Return Nothing
                 ' At least three data bytes are needed: type, address and button. A value of 0 in
                 ' any of them means any.
                 If trig.data.Length <= 2 Then Return Nothing
 
                 bt = trig.id
-                bn = CType(trig.code.Trim.ToString.Substring(1, 2), Byte)
-                id = trig.data(0)
+                addrNum = CType(trig.code.Trim.Substring(1, 2), Byte)
+                typeCode = trig.data(0)
                 ' The number parsed from the code is replaced here, so the address always comes
                 ' from data byte 1.
-                bn = trig.data(1)
-                be = trig.data(2)
+                addrNum = trig.data(1)
+                buttonNum = trig.data(2)
             Case Else
                 Return Nothing
         End Select
 
-        If id = 0 Then
+        If typeCode = 0 Then
             type = "<any>"
-        ElseIf id = 1 Then
+        ElseIf typeCode = 1 Then
             type = "MPS8Z"
-        ElseIf id = 2 Then
+        ElseIf typeCode = 2 Then
             type = "VAP1"
         Else
-            type = "Unknown, code=" + id.ToString
+            type = "Unknown, code=" + typeCode.ToString
         End If
-        If bn = 0 Then
+        If addrNum = 0 Then
             addr = "<any>"
         Else
-            addr = bn.ToString
+            addr = addrNum.ToString
         End If
-        If be = 0 Then
+        If buttonNum = 0 Then
             button = "<any>"
         Else
-            button = be.ToString
+            button = buttonNum.ToString
         End If
         ss = "ACSI trigger with type=" + type + ", addr=" + addr + ", button=" + button
 
@@ -669,13 +664,13 @@ Partial Public Class NEO240EN
         Dim typeS, actS As String
         Dim ss As String
         Dim tri As New sT_Trigger_SYS
-        Select Case CChar(trig.code.Trim.ToString.Substring(0, 1))
-            Case "S"c
+        Select Case CChar(trig.code.Trim.Substring(0, 1))
+            Case TRIGGER_TYPE_SYS
                 If trig.data Is Nothing Then Return Nothing
                 If trig.data.Length < 2 Then Return Nothing
 
                 id = trig.id
-                codeNum = CType(trig.code.Trim.ToString.Substring(1, 2), Byte)
+                codeNum = CType(trig.code.Trim.Substring(1, 2), Byte)
                 ' Data byte 0 is the system status type and byte 1 the activation type. Values not
                 ' listed are described as "unknown".
                 type = trig.data(0)
@@ -712,19 +707,19 @@ Partial Public Class NEO240EN
         Dim id, codeNum As Byte
         Dim ss As String
         Dim tri As New sT_Trigger_ECI
-        Select Case CChar(trig.code.Trim.ToString.Substring(0, 1))
+        Select Case CChar(trig.code.Trim.Substring(0, 1))
             ' Lowercase "e" is the ECI trigger, distinct from uppercase "E", the event trigger.
-            Case "e"c
+            Case TRIGGER_TYPE_ECI
                 If trig.data Is Nothing Then Return Nothing
                 If trig.data.Length < 2 Then Return Nothing
 
                 id = trig.id
-                codeNum = CType(trig.code.Trim.ToString.Substring(1, 2), Byte)
+                codeNum = CType(trig.code.Trim.Substring(1, 2), Byte)
                 ' The ECI number is the first two data bytes, high byte first. They are reversed
                 ' because BitConverter reads in machine order. For example, 0x01 0x2C gives 300.
                 Array.Copy(trig.data, end16, 2)
                 Array.Reverse(end16)
-                eci = CType(BitConverter.ToUInt16(end16, 0), UInt16)
+                eci = BitConverter.ToUInt16(end16, 0)
             Case Else
                 Return Nothing
         End Select
@@ -755,51 +750,51 @@ Partial Public Class NEO240EN
         If act.action.Length < 4 Then Return Nothing
 
         'find action type for data choose
-        Dim endAddr(1) As Byte
+        Dim codeBytes(1) As Byte
         Dim endCode As UInt16
         Dim act2 As sT_ACTION
         act2 = act
-        Array.Copy(act.action, endAddr, 2)
-        Array.Reverse(endAddr)
-        endCode = CType(BitConverter.ToUInt16(endAddr, 0), UInt16)
+        Array.Copy(act.action, codeBytes, 2)
+        Array.Reverse(codeBytes)
+        endCode = BitConverter.ToUInt16(codeBytes, 0)
         Dim sq() As Byte
         ' The selected decoder receives a fresh copy of the byte array, not the caller's array.
         ReDim sq(act.action.Length - 1)
         Array.Copy(act.action, sq, act.action.Length)
         act2.action = sq
         Select Case endCode
-            Case 1000
+            Case ACTION_SET_ROUTE
                 Return fDecodeActionRoute(act2)
-            Case 1001
+            Case ACTION_SET_VOLUME
                 Return fDecodeActionVolume(act2)
-            Case 1002
+            Case ACTION_SET_VOLUME_INCR
                 Return fDecodeActionVolumeIncr(act2)
-            Case 1003
+            Case ACTION_SET_MUTE
                 Return fDecodeActionMute(act2)
-            Case 1004
+            Case ACTION_SEND_UDP_CMD
                 Return fDecodeActionCommandUDP(act2)
             ' Codes 1005 and 1012 are both decoded as RS485 commands.
-            Case 1005, 1012
+            Case ACTION_SEND_RS485_PA_CMD, ACTION_SEND_RS485_VA_CMD
                 Return fDecodeActionCommandRS485(act2)
-            Case 1006
+            Case ACTION_SET_GPIO
                 Return fDecodeActionGPIO(act2)
-            Case 1007
+            Case ACTION_PLAY_MSG
                 Return fDecodeActionPlayMsg(act2)
-            Case 1008
+            Case ACTION_DELAY
                 Return fDecodeActionDelay(act2)
-            Case 1009
+            Case ACTION_UNDO_CHANGES
                 Return fDecodeActionUndo(act2)
-            Case 1010
+            Case ACTION_ENTER_EMG
                 Return fDecodeActionEnterEMG(act2)
-            Case 1011
+            Case ACTION_EXIT_EMG
                 Return fDecodeActionExitEMG(act2)
-            Case COBRANET_BUNDLE_MAX_VALUE
+            Case ACTION_EXECUTE_OTHER_ACTIONS
                 Return fDecodeActionExecuteOtherActions(act2)
-            Case 1013
+            Case ACTION_EVAC_ZONE
                 Return fDecodeActionEvacZone(act2)
-            Case 1014
+            Case ACTION_ALERT_ZONE
                 Return fDecodeActionAlertZone(act2)
-            Case 1015
+            Case ACTION_SET_ZONE_EMG
                 Return fDecodeActionSetZoneEMG(act2)
         End Select
 ' Codes not listed in the Select fall through to this label and return Nothing.

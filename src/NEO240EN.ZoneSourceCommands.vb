@@ -13,7 +13,6 @@ Imports System.Text
 
 
 Partial Public Class NEO240EN
-    Implements IDisposable
 
 
 #Region "Size constant declarations"
@@ -72,7 +71,7 @@ Partial Public Class NEO240EN
                     Return NEO_EXIT(NEO_RESULT.ERROR_ITEM_DOESNT_EXIST)
                 End If
             End If
-            If gain < -100 Or gain > 100 Then
+            If gain < ZONE_MANAGER_VOLUME_LIMITS.ZONE_MIN Or gain > ZONE_MANAGER_VOLUME_LIMITS.ZONE_MAX Then
                 Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_VOLUME)
             End If
         Next
@@ -118,10 +117,10 @@ Partial Public Class NEO240EN
                                 ' gain of 15 gives 5, and the whole call is refused before
                                 ' anything is sent.
                                 outputGain = output.gain - zoneGain + gain
-                                If outputGain > 0 Then
+                                If outputGain > ZONE_MANAGER_VOLUME_LIMITS.OUTPUT_MAX Then
                                     Return NEO_EXIT(NEO_RESULT.ERROR_VOLUME_CONFLICT_BETWEEN_OUTPUT_AND_ZONE)
                                 End If
-                                If outputGain < -100 Then
+                                If outputGain < ZONE_MANAGER_VOLUME_LIMITS.OUTPUT_MIN Then
                                     Return NEO_EXIT(NEO_RESULT.ERROR_VOLUME_CONFLICT_BETWEEN_OUTPUT_AND_ZONE)
                                 End If
                             End If
@@ -188,7 +187,7 @@ Partial Public Class NEO240EN
             Next
         End If
 
-        command = convert_Command_To_NEO240EN_Protocol(30043, 2, data)
+        command = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_ZONE_GAIN, UDP_SET, data)
         If neo.deviceInfo.etxFwVer >= 123 Then
             add_Set_Command_NEO240EN(command, 1, 2 * (count + 1), False, True)
         Else
@@ -259,7 +258,7 @@ Partial Public Class NEO240EN
         Array.Reverse(data)
         ReDim Preserve data(2)
         data(2) = sourceId
-        command = convert_Command_To_NEO240EN_Protocol(30044, 2, data)
+        command = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_ZONE_ROUTE, UDP_SET, data)
         add_Set_Command_NEO240EN(command, 2)
         data = Nothing
         command = Nothing
@@ -287,8 +286,7 @@ Partial Public Class NEO240EN
         If zonesId.Length = 0 Or Not zonesId.Length = sourcesId.Length Then
             Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
         End If
-        ' Here UDP_FILE_FRAME_SIZE caps the number of entries at 1024, not a byte count.
-        If zonesId.Length > UDP_FILE_FRAME_SIZE Then
+        If zonesId.Length > ZM_MAX_ZONES_COUNT Then
             Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
         End If
         ' Lists of up to 300 entries go out in one command. Longer lists are split into
@@ -414,7 +412,7 @@ Partial Public Class NEO240EN
         Array.Copy(sourcesId, 0, data, index, sourcesId.Length)
         index = index + sourcesId.Length
 
-        command = convert_Command_To_NEO240EN_Protocol(30044, 2, data)
+        command = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_ZONE_ROUTE, UDP_SET, data)
         ' 2 * (1 + count) is the length of the count field plus the zone ID list, which is the
         ' offset where the source bytes begin.
         add_Set_Command_NEO240EN(command, 0, 2 * (1 + count), False, True)
@@ -484,7 +482,7 @@ Partial Public Class NEO240EN
         Array.Reverse(data)
         ReDim Preserve data(2)
         data(2) = myCByte(mute)
-        command = convert_Command_To_NEO240EN_Protocol(30045, 2, data)
+        command = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_ZONE_MUTE, UDP_SET, data)
         add_Set_Command_NEO240EN(command, 2)
         data = Nothing
         command = Nothing
@@ -519,7 +517,7 @@ Partial Public Class NEO240EN
 
         ' Channels 1-8 index sources at channel - 1. Channel 9 and above index sources_cn at
         ' channel - 9. Channel 0 is rejected.
-        If channel < 9 Then
+        If channel < ZONE_MANAGER_FIRST_SOURCE_COBRANET Then
             If workingNeo.zm.sources Is Nothing Then
                 Return NEO_EXIT(NEO_RESULT.ERROR_ITEM_DOESNT_EXIST)
             End If
@@ -527,7 +525,7 @@ Partial Public Class NEO240EN
                 Return NEO_EXIT(NEO_RESULT.ERROR_ITEM_DOESNT_EXIST)
             End If
         Else
-            If Online And neo.deviceInfo.etxFwVer < 120 Then
+            If Online And neo.deviceInfo.etxFwVer < FW_VER.FW_1_20 Then
                 Return NEO_EXIT(NEO_RESULT.ERROR_UNSUPPORTED_VOLUME_FOR_THIS_FW_VER)
             End If
             If workingNeo.zm.sources_cn Is Nothing Then
@@ -536,15 +534,15 @@ Partial Public Class NEO240EN
             ' Channels from 101 skip the sources_cn range check only when online with firmware
             ' 121 or later. Offline that check always applies, so the offline writes below
             ' stay inside sources_cn.
-            hiddenSource = channel >= ZONE_MANAGER_FIRST_SOURCE_HIDDEN And workingNeo.deviceInfo.etxFwVer >= 121 And Online
-            If Not hiddenSource And channel >= 9 + workingNeo.zm.sources_cn.Length Then
+            hiddenSource = channel >= ZONE_MANAGER_FIRST_SOURCE_HIDDEN And workingNeo.deviceInfo.etxFwVer >= FW_VER.FW_1_21 And Online
+            If Not hiddenSource And channel >= ZONE_MANAGER_FIRST_SOURCE_COBRANET + workingNeo.zm.sources_cn.Length Then
                 Return NEO_EXIT(NEO_RESULT.ERROR_ITEM_DOESNT_EXIST)
             End If
         End If
 
         ' Source volume may go up to +10, unlike zone gain. Positive values need firmware 119
         ' when online.
-        If vol < -100 Or vol > 10 Then
+        If vol < ZONE_MANAGER_VOLUME_LIMITS.INPUT_MIN Or vol > ZONE_MANAGER_VOLUME_LIMITS.INPUT_MAX Then
             Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_VOLUME)
         End If
         If Online Then
@@ -554,17 +552,17 @@ Partial Public Class NEO240EN
         End If
 
         If Not Online Then
-            If channel < 9 Then
+            If channel < ZONE_MANAGER_FIRST_SOURCE_COBRANET Then
                 neo_off.zm.sources(channel - 1).gain = vol
             Else
-                neo_off.zm.sources_cn(channel - 9).gain = vol
+                neo_off.zm.sources_cn(channel - ZONE_MANAGER_FIRST_SOURCE_COBRANET).gain = vol
             End If
             Return NEO_EXIT(NEO_RESULT.OK)
         End If
 
         ' The payload is 2 bytes: the channel number as given, then the volume.
         data = New Byte() {channel, myCByte(vol)}
-        command = convert_Command_To_NEO240EN_Protocol(30118, 2, data)
+        command = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_SOURCE_VOL, UDP_SET, data)
         add_Set_Command_NEO240EN(command, 1)
         data = Nothing
         command = Nothing
@@ -597,7 +595,7 @@ Partial Public Class NEO240EN
         Dim workingNeo As sNEO240EN_NEO_CONFIG = foGetWorkingNeoObject()
         Dim hiddenSource As Boolean
 
-        If channel < 9 Then
+        If channel < ZONE_MANAGER_FIRST_SOURCE_COBRANET Then
             If workingNeo.zm.sources Is Nothing Then
                 Return NEO_EXIT(NEO_RESULT.ERROR_ITEM_DOESNT_EXIST)
             End If
@@ -606,29 +604,29 @@ Partial Public Class NEO240EN
             End If
         Else
             ' Mute reuses the volume firmware error code for channels 9 and above.
-            If Online And neo.deviceInfo.etxFwVer < 120 Then
+            If Online And neo.deviceInfo.etxFwVer < FW_VER.FW_1_20 Then
                 Return NEO_EXIT(NEO_RESULT.ERROR_UNSUPPORTED_VOLUME_FOR_THIS_FW_VER)
             End If
             If workingNeo.zm.sources_cn Is Nothing Then
                 Return NEO_EXIT(NEO_RESULT.ERROR_ITEM_DOESNT_EXIST)
             End If
-            hiddenSource = channel >= ZONE_MANAGER_FIRST_SOURCE_HIDDEN And workingNeo.deviceInfo.etxFwVer >= 121 And Online
-            If Not hiddenSource And channel >= 9 + workingNeo.zm.sources_cn.Length Then
+            hiddenSource = channel >= ZONE_MANAGER_FIRST_SOURCE_HIDDEN And workingNeo.deviceInfo.etxFwVer >= FW_VER.FW_1_21 And Online
+            If Not hiddenSource And channel >= ZONE_MANAGER_FIRST_SOURCE_COBRANET + workingNeo.zm.sources_cn.Length Then
                 Return NEO_EXIT(NEO_RESULT.ERROR_ITEM_DOESNT_EXIST)
             End If
         End If
 
         If Not Online Then
-            If channel < 9 Then
+            If channel < ZONE_MANAGER_FIRST_SOURCE_COBRANET Then
                 neo_off.zm.sources(channel - 1).mute = mute
             Else
-                neo_off.zm.sources_cn(channel - 9).mute = mute
+                neo_off.zm.sources_cn(channel - ZONE_MANAGER_FIRST_SOURCE_COBRANET).mute = mute
             End If
             Return NEO_EXIT(NEO_RESULT.OK)
         End If
 
         data = New Byte() {channel, myCByte(mute)}
-        command = convert_Command_To_NEO240EN_Protocol(30119, 2, data)
+        command = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_SOURCE_MUTE, UDP_SET, data)
         add_Set_Command_NEO240EN(command, 1)
         data = Nothing
         command = Nothing

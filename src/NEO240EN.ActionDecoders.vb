@@ -16,8 +16,8 @@ Partial Public Class NEO240EN
     ''' <returns>If the format is correct and the decoding is succefull returns a structure type sT_Action_Route
     ''' containing the action information. If is not correct, returns nothing.</returns>
     ''' <remarks></remarks>
-    Private Shared Function fDecodeActionRoute(ByVal act As sT_ACTION)
-        ' Declared without a return type, so callers get an Object: Nothing on any format error,
+    Private Shared Function fDecodeActionRoute(ByVal act As sT_ACTION) As Object
+        ' Returns Object: Nothing on any format error,
         ' otherwise an sT_Action_Route. Layout after swapping: type 1000, the byte count of the
         ' rest, one source word 0x1nnn, then one or more zone words 0x2nnn. Example: 03 E8 00 06
         ' 10 02 20 01 20 05 routes source 2 to zones 1 and 5.
@@ -25,7 +25,6 @@ Partial Public Class NEO240EN
         Dim funcT As UInt16
         Dim strOpc As String
         Dim i As Integer
-        Dim strZone As UInt16
         Dim actStr As New sT_Action_Route
 
         'Empty structure
@@ -43,11 +42,10 @@ Partial Public Class NEO240EN
         index = 0
         funcT = BitConverter.ToUInt16(act.action, index)
         index += 2
-        If funcT <> 1000 Then Return Nothing
+        If funcT <> ACTION_SET_ROUTE Then Return Nothing
 
         ' Get correct array output sizes
         Dim arrLength As UInt16
-        Dim arrElements As UInt16
         arrLength = BitConverter.ToUInt16(act.action, index)
         index += 2
         ' The length word counts the bytes after the 4-byte header; in the example above it is 6
@@ -59,13 +57,13 @@ Partial Public Class NEO240EN
         Dim source As UInt16
         Dim zones() As UInt16
         Dim zone As UInt16
-        Dim strSource As UInt16
+        Dim sourceNum As UInt16
         'Get the params
         source = BitConverter.ToUInt16(act.action, index)
         ' The top nibble tags the word kind (1 = source) and the low 12 bits are the number, so
         ' 0x1002 gives source 2.
-        If (source And &HF000US) <> &H1000US Then Return Nothing
-        strSource = source And &HFFFUS
+        If (source And ACTION_ITEM_TYPE_MASK) <> ACTION_ITEM_TYPE_SOURCE Then Return Nothing
+        sourceNum = source And ACTION_ITEM_INDEX_MASK
         index += 2 ' Jump the source bytes
         ' One slot per zone word: arrLength 6 leaves 4 bytes, giving zones(0..1).
         ReDim zones(((arrLength - 2) / 2) - 1)
@@ -73,12 +71,12 @@ Partial Public Class NEO240EN
             zone = BitConverter.ToUInt16(act.action, i)
             ' Unlike the volume, mute and GPIO decoders, a word with any other tag rejects the
             ' whole route.
-            If (zone And &HF000US) <> &H2000US Then Return Nothing
-            zones(CInt((i - index) / 2)) = zone And &HFFFUS
+            If (zone And ACTION_ITEM_TYPE_MASK) <> ACTION_ITEM_TYPE_ZONE Then Return Nothing
+            zones(CInt((i - index) / 2)) = zone And ACTION_ITEM_INDEX_MASK
         Next
         'Get the description and do the info structure
         If zones.Length > 1 Then
-            strOpc = My.Resources.StringResources.Rutar & " " & My.Resources.StringResources.Fuente & " #" & strSource.ToString & " " & My.Resources.StringResources.aLasZonas & " #"
+            strOpc = My.Resources.StringResources.Rutar & " " & My.Resources.StringResources.Fuente & " #" & sourceNum.ToString & " " & My.Resources.StringResources.aLasZonas & " #"
             For Each zone In zones
                 ' Zone number 0 is shown as all zones in the summary.
                 If zone = 0 Then
@@ -91,9 +89,9 @@ Partial Public Class NEO240EN
             strOpc = strOpc.Substring(0, strOpc.Length - 3)
         Else
             If zones(0) = 0 Then
-                strOpc = My.Resources.StringResources.RutarFuente & " #" & strSource.ToString & " " & My.Resources.StringResources.aTodasLasZonas
+                strOpc = My.Resources.StringResources.RutarFuente & " #" & sourceNum.ToString & " " & My.Resources.StringResources.aTodasLasZonas
             Else
-                strOpc = My.Resources.StringResources.RutarFuente & " #" & strSource.ToString & " " & My.Resources.StringResources.aLaZona & " #" & zones(0).ToString
+                strOpc = My.Resources.StringResources.RutarFuente & " #" & sourceNum.ToString & " " & My.Resources.StringResources.aLaZona & " #" & zones(0).ToString
             End If
         End If
 
@@ -102,7 +100,7 @@ Partial Public Class NEO240EN
         actStr.name = act.name
         actStr.desc = act.desc
         actStr.info = strOpc
-        actStr.source = strSource
+        actStr.source = sourceNum
         actStr.zones = zones
 
         Return actStr
@@ -115,7 +113,7 @@ Partial Public Class NEO240EN
     ''' <returns>If the format is correct and the decoding is succefull returns a structure type sT_Action_Volume
     ''' containing the action information. If is not correct, returns nothing.</returns>
     ''' <remarks></remarks>
-    Private Shared Function fDecodeActionVolume(ByVal act As sT_ACTION)
+    Private Shared Function fDecodeActionVolume(ByVal act As sT_ACTION) As Object
         ' Returns Object: Nothing on a format error, otherwise an sT_Action_Volume. Layout: type
         ' 1001, byte count, a signed volume word, then any mix of zone (0x2nnn) and source
         ' (0x1nnn) words. Example: 03 E9 00 06 FF F6 20 03 10 01 sets -10 on zone 3 and source 1.
@@ -139,11 +137,10 @@ Partial Public Class NEO240EN
         index = 0
         funcT = BitConverter.ToUInt16(act.action, index)
         index += 2
-        If funcT <> 1001 Then Return Nothing
+        If funcT <> ACTION_SET_VOLUME Then Return Nothing
 
         ' Get correct array output sizes
         Dim arrLength As UInt16
-        Dim arrElements As UInt16
         arrLength = BitConverter.ToUInt16(act.action, index)
         index += 2
         If (arrLength + 4) <> act.action.Length Then Return Nothing 'Si el largo de la trama no es correcto --> Salir
@@ -156,13 +153,13 @@ Partial Public Class NEO240EN
         vol = BitConverter.ToInt16(act.action, index) 'Read signed value to check the MSB = 1
         ' Accepts only a top nibble of 0 or F, which means values from -4096 to 4095; 0xFFF6 reads
         ' as -10.
-        If ((vol And &HF000US) <> &H0US) And ((vol And &HF000US) <> &HF000US) Then Return Nothing
+        If ((vol And ACTION_ITEM_TYPE_MASK) <> ACTION_ITEM_TYPE_VALUE) And ((vol And ACTION_ITEM_TYPE_MASK) <> ACTION_ITEM_TYPE_VALUE_NEG) Then Return Nothing
         index += 2
         ' Words with any other tag are skipped rather than rejected, so zones, sources or both may
         ' stay Nothing, and they are stored that way in the result.
         For i = index To act.action.Length - 1 Step 2
             element_t = BitConverter.ToUInt16(act.action, i)
-            If (element_t And &HF000US) = &H2000US Then
+            If (element_t And ACTION_ITEM_TYPE_MASK) = ACTION_ITEM_TYPE_ZONE Then
                 ' The array grows by one per matching word, so numbers keep the order in which
                 ' they were stored.
                 If zones Is Nothing Then 'The array has to be sorted
@@ -170,14 +167,14 @@ Partial Public Class NEO240EN
                 Else
                     ReDim Preserve zones(zones.Length) ' Increase the lenght
                 End If
-                zones((zones.Length - 1)) = element_t And &HFFFUS
-            ElseIf (element_t And &HF000US) = &H1000US Then
+                zones((zones.Length - 1)) = element_t And ACTION_ITEM_INDEX_MASK
+            ElseIf (element_t And ACTION_ITEM_TYPE_MASK) = ACTION_ITEM_TYPE_SOURCE Then
                 If sources Is Nothing Then 'The array has to be sorted
                     ReDim sources(0)
                 Else
                     ReDim Preserve sources(sources.Length) ' Increase the lenght
                 End If
-                sources((sources.Length - 1)) = element_t And &HFFFUS
+                sources((sources.Length - 1)) = element_t And ACTION_ITEM_INDEX_MASK
             End If
         Next
 
@@ -244,7 +241,7 @@ Partial Public Class NEO240EN
     ''' <returns>If the format is correct and the decoding is succefull returns a structure type sT_Action_Volume_Incr
     ''' containing the action information. If is not correct, returns nothing.</returns>
     ''' <remarks></remarks>
-    Private Shared Function fDecodeActionVolumeIncr(ByVal act As sT_ACTION)
+    Private Shared Function fDecodeActionVolumeIncr(ByVal act As sT_ACTION) As Object
         ' Same layout and checks as the volume decoder, with type 1002; the value is a signed step
         ' rather than a level.
         Dim index As Integer
@@ -267,11 +264,10 @@ Partial Public Class NEO240EN
         index = 0
         funcT = BitConverter.ToUInt16(act.action, index)
         index += 2
-        If funcT <> 1002 Then Return Nothing
+        If funcT <> ACTION_SET_VOLUME_INCR Then Return Nothing
 
         ' Get correct array output sizes
         Dim arrLength As UInt16
-        Dim arrElements As UInt16
         arrLength = BitConverter.ToUInt16(act.action, index)
         index += 2
         If (arrLength + 4) <> act.action.Length Then Return Nothing 'Si el largo de la trama no es correcto --> Salir
@@ -283,26 +279,26 @@ Partial Public Class NEO240EN
         'Get the params
         vol_incr = BitConverter.ToInt16(act.action, index) 'Read signed value to check the MSB = 1
         ' Same accepted range as the volume level: -4096 to 4095.
-        If ((vol_incr And &HF000US) <> &H0US) And ((vol_incr And &HF000US) <> &HF000US) Then Return Nothing
+        If ((vol_incr And ACTION_ITEM_TYPE_MASK) <> ACTION_ITEM_TYPE_VALUE) And ((vol_incr And ACTION_ITEM_TYPE_MASK) <> ACTION_ITEM_TYPE_VALUE_NEG) Then Return Nothing
         index += 2
         ' Words with any other tag are skipped, so zones, sources or both may stay Nothing in the
         ' result.
         For i = index To act.action.Length - 1 Step 2
             element_t = BitConverter.ToUInt16(act.action, i)
-            If (element_t And &HF000US) = &H2000US Then
+            If (element_t And ACTION_ITEM_TYPE_MASK) = ACTION_ITEM_TYPE_ZONE Then
                 If zones Is Nothing Then 'The array has to be sorted
                     ReDim zones(0)
                 Else
                     ReDim Preserve zones(zones.Length) ' Increase the lenght
                 End If
-                zones((zones.Length - 1)) = element_t And &HFFFUS
-            ElseIf (element_t And &HF000US) = &H1000US Then
+                zones((zones.Length - 1)) = element_t And ACTION_ITEM_INDEX_MASK
+            ElseIf (element_t And ACTION_ITEM_TYPE_MASK) = ACTION_ITEM_TYPE_SOURCE Then
                 If sources Is Nothing Then 'The array has to be sorted
                     ReDim sources(0)
                 Else
                     ReDim Preserve sources(sources.Length) ' Increase the lenght
                 End If
-                sources((sources.Length - 1)) = element_t And &HFFFUS
+                sources((sources.Length - 1)) = element_t And ACTION_ITEM_INDEX_MASK
             End If
         Next
 
@@ -368,7 +364,7 @@ Partial Public Class NEO240EN
     ''' <returns>If the format is correct and the decoding is succefull returns a structure type sT_Action_Mute
     ''' containing the action information. If is not correct, returns nothing.</returns>
     ''' <remarks></remarks>
-    Private Shared Function fDecodeActionMute(ByVal act As sT_ACTION)
+    Private Shared Function fDecodeActionMute(ByVal act As sT_ACTION) As Object
         ' Same layout as the volume decoder, with type 1003; the first word is a mute flag.
         Dim index As Integer
         Dim funcT As UInt16
@@ -390,11 +386,10 @@ Partial Public Class NEO240EN
         index = 0
         funcT = BitConverter.ToUInt16(act.action, index)
         index += 2
-        If funcT <> 1003 Then Return Nothing
+        If funcT <> ACTION_SET_MUTE Then Return Nothing
 
         ' Get correct array output sizes
         Dim arrLength As UInt16
-        Dim arrElements As UInt16
         arrLength = BitConverter.ToUInt16(act.action, index)
         index += 2
         If (arrLength + 4) <> act.action.Length Then Return Nothing 'Si el largo de la trama no es correcto --> Salir
@@ -407,7 +402,7 @@ Partial Public Class NEO240EN
         mute = BitConverter.ToUInt16(act.action, index)
         ' Only 0x0000 to 0x0FFF is accepted. Any nonzero value in that range means mute on, and
         ' zero means mute off.
-        If ((mute And &HF000US) <> &H0US) Then Return Nothing
+        If ((mute And ACTION_ITEM_TYPE_MASK) <> ACTION_ITEM_TYPE_VALUE) Then Return Nothing
         index += 2
         Dim Mute_Bool As Boolean
         If mute > 0 Then
@@ -419,20 +414,20 @@ Partial Public Class NEO240EN
         ' result.
         For i = index To act.action.Length - 1 Step 2
             element_t = BitConverter.ToUInt16(act.action, i)
-            If (element_t And &HF000US) = &H2000US Then
+            If (element_t And ACTION_ITEM_TYPE_MASK) = ACTION_ITEM_TYPE_ZONE Then
                 If zones Is Nothing Then 'The array has to be sorted
                     ReDim zones(0)
                 Else
                     ReDim Preserve zones(zones.Length) ' Increase the lenght
                 End If
-                zones((zones.Length - 1)) = element_t And &HFFFUS
-            ElseIf (element_t And &HF000US) = &H1000US Then
+                zones((zones.Length - 1)) = element_t And ACTION_ITEM_INDEX_MASK
+            ElseIf (element_t And ACTION_ITEM_TYPE_MASK) = ACTION_ITEM_TYPE_SOURCE Then
                 If sources Is Nothing Then 'The array has to be sorted
                     ReDim sources(0)
                 Else
                     ReDim Preserve sources(sources.Length) ' Increase the lenght
                 End If
-                sources((sources.Length - 1)) = element_t And &HFFFUS
+                sources((sources.Length - 1)) = element_t And ACTION_ITEM_INDEX_MASK
             End If
         Next
 
@@ -502,13 +497,12 @@ Partial Public Class NEO240EN
     ''' <returns>If the format is correct and the decoding is succefull returns a structure type sT_Action_Command_UDP
     ''' containing the action information. If is not correct, returns nothing.</returns>
     ''' <remarks></remarks>
-    Private Shared Function fDecodeActionCommandUDP(ByVal act As sT_ACTION)
+    Private Shared Function fDecodeActionCommandUDP(ByVal act As sT_ACTION) As Object
         ' Returns Object: Nothing on a format error, otherwise an sT_Action_Command_UDP. Layout:
         ' type 1004, byte count, port word, four IP bytes, then the command bytes.
         Dim index As Integer
         Dim funcT As UInt16
         Dim strOpc As String
-        Dim i As Integer
         Dim actStr As New sT_Action_Command_UDP
         Dim cmd_bin() As Byte
         Dim cmd_txt As String
@@ -530,11 +524,10 @@ Partial Public Class NEO240EN
         index = 0
         funcT = BitConverter.ToUInt16(act.action, index)
         index += 2
-        If funcT <> 1004 Then Return Nothing
+        If funcT <> ACTION_SEND_UDP_CMD Then Return Nothing
 
         ' Get correct array output sizes
         Dim arrLength As UInt16
-        Dim arrElements As UInt16
         arrLength = BitConverter.ToUInt16(act.action, index)
         index += 2
         If (arrLength + 4) <> act.action.Length Then Return Nothing 'Si el largo de la trama no es correcto --> Salir
@@ -589,17 +582,15 @@ Partial Public Class NEO240EN
     ''' <returns>If the format is correct and the decoding is succefull returns a structure type sT_Action_Command_RS485
     ''' containing the action information. If is not correct, returns nothing.</returns>
     ''' <remarks></remarks>
-    Private Shared Function fDecodeActionCommandRS485(ByVal act As sT_ACTION)
+    Private Shared Function fDecodeActionCommandRS485(ByVal act As sT_ACTION) As Object
         ' Returns Object: Nothing on a format error, otherwise an sT_Action_Command_RS485. Types
         ' 1005 and 1012 share one layout, and the whole payload after the header is the command.
         Dim index As Integer
         Dim funcT As UInt16
         Dim strOpc As String
-        Dim i As Integer
         Dim actStr As New sT_Action_Command_RS485
         Dim cmd_bin() As Byte
         Dim cmd_txt As String
-        Dim ip_address() As Byte = New Byte() {0, 0, 0, 0}
         Dim is_text_cmd As Boolean
         Dim is_va As Boolean = False
 
@@ -616,9 +607,9 @@ Partial Public Class NEO240EN
         index = 0
         funcT = BitConverter.ToUInt16(act.action, index)
         index += 2
-        If funcT = 1005 Then ' RS485 Principal
+        If funcT = ACTION_SEND_RS485_PA_CMD Then ' RS485 Principal
             is_va = False
-        ElseIf funcT = 1012 Then ' RS485 VA
+        ElseIf funcT = ACTION_SEND_RS485_VA_CMD Then ' RS485 VA
             is_va = True
         Else
             Return Nothing
@@ -626,7 +617,6 @@ Partial Public Class NEO240EN
 
         ' Get correct array output sizes
         Dim arrLength As UInt16
-        Dim arrElements As UInt16
         arrLength = BitConverter.ToUInt16(act.action, index)
         index += 2
         If (arrLength + 4) <> act.action.Length Then Return Nothing 'Si el largo de la trama no es correcto --> Salir
@@ -674,7 +664,7 @@ Partial Public Class NEO240EN
     ''' <returns>If the format is correct and the decoding is succefull returns a structure type sT_Action_GPIO
     ''' containing the action information. If is not correct, returns nothing.</returns>
     ''' <remarks></remarks>
-    Private Shared Function fDecodeActionGPIO(ByVal act As sT_ACTION)
+    Private Shared Function fDecodeActionGPIO(ByVal act As sT_ACTION) As Object
         ' Returns Object: Nothing on a format error, otherwise an sT_Action_GPIO. Layout: type
         ' 1006, byte count, a value word, then output words tagged 0x5nnn.
         Dim index As Integer
@@ -700,11 +690,10 @@ Partial Public Class NEO240EN
         index = 0
         funcT = BitConverter.ToUInt16(act.action, index)
         index += 2
-        If funcT <> 1006 Then Return Nothing
+        If funcT <> ACTION_SET_GPIO Then Return Nothing
 
         ' Get correct array output sizes
         Dim arrLength As UInt16
-        Dim arrElements As UInt16
         arrLength = BitConverter.ToUInt16(act.action, index)
         index += 2
         If (arrLength + 4) <> act.action.Length Then Return Nothing 'Si el largo de la trama no es correcto --> Salir
@@ -714,7 +703,7 @@ Partial Public Class NEO240EN
         'Get the params
         GpioVal = BitConverter.ToUInt16(act.action, index)
         ' Only 0x0000 to 0x0FFF is accepted; any nonzero value activates and zero deactivates.
-        If ((GpioVal And &HF000US) <> &H0US) Then Return Nothing
+        If ((GpioVal And ACTION_ITEM_TYPE_MASK) <> ACTION_ITEM_TYPE_VALUE) Then Return Nothing
 
         If GpioVal > 0 Then
             value = 1
@@ -726,24 +715,24 @@ Partial Public Class NEO240EN
         ' the summary is only the on/off word.
         For i = index To act.action.Length - 1 Step 2
             element = BitConverter.ToUInt16(act.action, i)
-            If (element And &HF000US) = &H5000US Then
-                element = (element And &HFFFUS)
+            If (element And ACTION_ITEM_TYPE_MASK) = ACTION_ITEM_TYPE_GPIO Then
+                element = (element And ACTION_ITEM_INDEX_MASK)
                 ' Numbers from 0x1E (30) upward are overrides, stored with 30 subtracted: 0x5020
                 ' gives override 2, while 0x5005 gives GPIO 5.
-                If element >= &H1E Then 'GPIO mayor a 29
+                If element >= ACTION_ITEM_OVERRIDE_OUT_OFFSET Then 'GPIO mayor a 29
                     If override Is Nothing Then 'The array has to be sorted
                         ReDim override(0)
                     Else
                         ReDim Preserve override(override.Length) ' Increase the lenght
                     End If
-                    override((override.Length - 1)) = (element - &H1E)
-                ElseIf element >= &H0 Then
+                    override((override.Length - 1)) = (element - ACTION_ITEM_OVERRIDE_OUT_OFFSET)
+                ElseIf element >= ACTION_ITEM_GPIO_PIN_OFFSET Then
                     If gpio Is Nothing Then 'The array has to be sorted
                         ReDim gpio(0)
                     Else
                         ReDim Preserve gpio(gpio.Length) ' Increase the lenght
                     End If
-                    gpio((gpio.Length - 1)) = (element - &H0)
+                    gpio((gpio.Length - 1)) = (element - ACTION_ITEM_GPIO_PIN_OFFSET)
                 End If
             End If
         Next
@@ -790,7 +779,7 @@ Partial Public Class NEO240EN
     ''' <returns>If the format is correct and the decoding is succefull returns a structure type sT_Action_Play_Msg
     ''' containing the action information. If is not correct, returns nothing.</returns>
     ''' <remarks></remarks>
-    Private Shared Function fDecodeActionPlayMsg(ByVal act As sT_ACTION)
+    Private Shared Function fDecodeActionPlayMsg(ByVal act As sT_ACTION) As Object
         ' Returns Object: Nothing on a format error, otherwise an sT_Action_Play_Msg. Layout: type
         ' 1007, byte count, two ASCII bytes of message id, a repetition word, and an optional
         ' player-slot word.
@@ -815,11 +804,10 @@ Partial Public Class NEO240EN
         index = 0
         funcT = BitConverter.ToUInt16(act.action, index)
         index += 2
-        If funcT <> 1007 Then Return Nothing
+        If funcT <> ACTION_PLAY_MSG Then Return Nothing
 
         ' Get correct array output sizes
         Dim arrLength As UInt16
-        Dim arrElements As UInt16
         arrLength = BitConverter.ToUInt16(act.action, index)
         index += 2
         If (arrLength + 4) <> act.action.Length Then Return Nothing 'Si el largo de la trama no es correcto --> Salir
@@ -878,7 +866,7 @@ Partial Public Class NEO240EN
     ''' <returns>If the format is correct and the decoding is succefull returns a structure type sT_Action_Delay
     ''' containing the action information. If is not correct, returns nothing.</returns>
     ''' <remarks></remarks>
-    Private Shared Function fDecodeActionDelay(ByVal act As sT_ACTION)
+    Private Shared Function fDecodeActionDelay(ByVal act As sT_ACTION) As Object
         ' Returns Object: Nothing on a format error, otherwise an sT_Action_Delay. Layout: type
         ' 1008, byte count, then hours, minutes and seconds words. Example: 00 01 00 1E 00 00
         ' gives 1 h, 30 min, 0 s.
@@ -903,11 +891,10 @@ Partial Public Class NEO240EN
         index = 0
         funcT = BitConverter.ToUInt16(act.action, index)
         index += 2
-        If funcT <> 1008 Then Return Nothing
+        If funcT <> ACTION_DELAY Then Return Nothing
 
         ' Get correct array output sizes
         Dim arrLength As UInt16
-        Dim arrElements As UInt16
         arrLength = BitConverter.ToUInt16(act.action, index)
         index += 2
         If (arrLength + 4) <> act.action.Length Then Return Nothing 'Si el largo de la trama no es correcto --> Salir

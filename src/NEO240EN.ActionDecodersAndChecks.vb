@@ -1,5 +1,4 @@
 Partial Public Class NEO240EN
-    Implements IDisposable
 
     '-------------------------------------------------------------------------------
     '- PRIVATE VARS
@@ -37,7 +36,7 @@ Partial Public Class NEO240EN
 
         'id commando
         id = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
-        If (id <> 1009) Then Exit Function
+        If (id <> ACTION_UNDO_CHANGES) Then Exit Function
 
         'count bytes
         count = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
@@ -81,7 +80,7 @@ Partial Public Class NEO240EN
 
         'id commando
         id = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
-        If (id <> 1010) Then Exit Function
+        If (id <> ACTION_ENTER_EMG) Then Exit Function
 
         'count bytes
         count = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
@@ -124,7 +123,7 @@ Partial Public Class NEO240EN
 
         'id commando
         id = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
-        If (id <> 1011) Then Exit Function
+        If (id <> ACTION_EXIT_EMG) Then Exit Function
 
         'count bytes
         count = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
@@ -168,8 +167,7 @@ Partial Public Class NEO240EN
 
         'id commando
         id = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
-        ' The literal &HFFFF is 65535 and marks the execute-other-actions type.
-        If (id <> &HFFFF) Then Exit Function
+        If (id <> ACTION_EXECUTE_OTHER_ACTIONS) Then Exit Function
 
         'count bytes
         count = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
@@ -190,12 +188,12 @@ Partial Public Class NEO240EN
             v1 = BitConverter.ToUInt16(act.action, v)
 
             ' Si no cumple operador, salimos
-            If ((v1 And &HF000) <> &HA000) Then Exit Function
+            If ((v1 And ACTION_ITEM_TYPE_MASK) <> ACTION_ITEM_TYPE_ACTION) Then Exit Function
 
             ' Each word is an action reference: top nibble A, low 12 bits the action number, so
             ' A003 gives 3. CByte throws OverflowException for numbers above 255. Any word without
             ' the A nibble rejects the whole action.
-            v_acts((v - ptrb) \ 2) = CByte(v1 And &HFFF)
+            v_acts((v - ptrb) \ 2) = CByte(v1 And ACTION_ITEM_INDEX_MASK)
         Next
 
         Dim txt_info As String
@@ -246,7 +244,7 @@ Partial Public Class NEO240EN
 
         'id commando
         id = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
-        If (id <> 1013) Then Exit Function
+        If (id <> ACTION_EVAC_ZONE) Then Exit Function
 
         'count bytes
         count = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
@@ -257,7 +255,7 @@ Partial Public Class NEO240EN
         'enable=1 ó disable=0 (pos=4, len=2)
         enabled = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
         ' Only the low 12 bits may be set: any non-zero value means enabled, zero means disabled.
-        If (enabled And &HF000) <> 0 Then Exit Function
+        If (enabled And ACTION_ITEM_TYPE_MASK) <> ACTION_ITEM_TYPE_VALUE Then Exit Function
         Dim evocated As Boolean
         If (enabled > 0) Then evocated = True Else evocated = False
 
@@ -269,13 +267,13 @@ Partial Public Class NEO240EN
 
             ' Words whose top nibble is not 2 are skipped without rejecting the action. If none
             ' match, v_zones stays Nothing, the text gets no zone part, and res.zones is Nothing.
-            If (v1 And &HF000) = &H2000 Then
+            If (v1 And ACTION_ITEM_TYPE_MASK) = ACTION_ITEM_TYPE_ZONE Then
                 If v_zones Is Nothing Then
                     ReDim v_zones(0)
                 Else
                     ReDim Preserve v_zones(v_zones.Length)
                 End If
-                v_zones(v_zones.Length - 1) = CUShort(v1 And &HFFF)
+                v_zones(v_zones.Length - 1) = v1 And ACTION_ITEM_INDEX_MASK
             End If
         Next
 
@@ -347,7 +345,7 @@ Partial Public Class NEO240EN
 
         'id commando
         id = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
-        If (id <> 1014) Then Exit Function
+        If (id <> ACTION_ALERT_ZONE) Then Exit Function
 
         'count bytes
         count = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
@@ -356,7 +354,7 @@ Partial Public Class NEO240EN
 
         'enable=1 ó disable=0 (pos=4, len=2)
         enabled = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
-        If (enabled And &HF000) <> 0 Then Exit Function
+        If (enabled And ACTION_ITEM_TYPE_MASK) <> ACTION_ITEM_TYPE_VALUE Then Exit Function
         Dim alerted As Boolean
         If (enabled > 0) Then alerted = True Else alerted = False
 
@@ -366,13 +364,13 @@ Partial Public Class NEO240EN
         For v = ptrb To act.action.Length - 1 Step 2
             v1 = BitConverter.ToUInt16(act.action, v)
 
-            If (v1 And &HF000) = &H2000 Then
+            If (v1 And ACTION_ITEM_TYPE_MASK) = ACTION_ITEM_TYPE_ZONE Then
                 If v_zones Is Nothing Then
                     ReDim v_zones(0)
                 Else
                     ReDim Preserve v_zones(v_zones.Length)
                 End If
-                v_zones(v_zones.Length - 1) = CUShort(v1 And &HFFF)
+                v_zones(v_zones.Length - 1) = v1 And ACTION_ITEM_INDEX_MASK
             End If
         Next
 
@@ -441,7 +439,7 @@ Partial Public Class NEO240EN
 
         'id commando
         id = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
-        If (id <> 1015) Then Exit Function
+        If (id <> ACTION_SET_ZONE_EMG) Then Exit Function
 
         'count bytes
         count = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
@@ -450,7 +448,7 @@ Partial Public Class NEO240EN
 
         'enable=1 ó disable=0 (pos=4, len=2)
         enabled = BitConverter.ToUInt16(act.action, ptrb) : ptrb += 2
-        If (enabled And &HF000) <> 0 Then Exit Function
+        If (enabled And ACTION_ITEM_TYPE_MASK) <> ACTION_ITEM_TYPE_VALUE Then Exit Function
         Dim set_emg As Boolean
         If (enabled > 0) Then set_emg = True Else set_emg = False
 
@@ -460,13 +458,13 @@ Partial Public Class NEO240EN
         For v = ptrb To act.action.Length - 1 Step 2
             v1 = BitConverter.ToUInt16(act.action, v)
 
-            If (v1 And &HF000) = &H2000 Then
+            If (v1 And ACTION_ITEM_TYPE_MASK) = ACTION_ITEM_TYPE_ZONE Then
                 If v_zones Is Nothing Then
                     ReDim v_zones(0)
                 Else
                     ReDim Preserve v_zones(v_zones.Length)
                 End If
-                v_zones(v_zones.Length - 1) = CUShort(v1 And &HFFF)
+                v_zones(v_zones.Length - 1) = v1 And ACTION_ITEM_INDEX_MASK
             End If
         Next
 
@@ -540,15 +538,15 @@ Partial Public Class NEO240EN
             If forVA Then
                 If (validTriggersVA.IndexOf(trigCode.Chars(0)) < 0) Then Exit Function
                 Dim v As Integer = Convert.ToInt32(trigCode.Substring(1, 2))
-                If (trigCode.Chars(0) = "G"c) Then
-                    If v < 20 Then Exit Function
-                ElseIf (trigCode.Chars(0) = "E"c) Then
+                If (trigCode.Chars(0) = TRIGGER_TYPE_GPIO) Then
+                    If v < TRIGGER_GPIO_ECI_OFFSET Then Exit Function
+                ElseIf (trigCode.Chars(0) = TRIGGER_TYPE_EVENT) Then
                     If neo.events.eInstalled Is Nothing Then Exit Function
                     If v < 1 Or neo.events.eInstalled.Length < v Then Exit Function
                     ' The event number is one-based: E05 looks at eInstalled(4), which must have
                     ' its vaEvent flag set.
                     If Not neo.events.eInstalled(v - 1).vaEvent Then Exit Function
-                ElseIf (trigCode.Chars(0) = "C"c) Then
+                ElseIf (trigCode.Chars(0) = TRIGGER_TYPE_CONDITION) Then
                     If neo.events.cInstalled Is Nothing Then Exit Function
                     If v < 1 Or neo.events.cInstalled.Length < v Then Exit Function
                     If Not fCheckValidTriggersInCondition(neo.events.cInstalled(v - 1).expr, True) Then Exit Function
@@ -622,17 +620,17 @@ Partial Public Class NEO240EN
                     'La validación de los triggers de la condición es igual que para las acciones EXECUTE CONDITION y la del trigger
                     'de las acciones CONTROL TIMER y control COUNTER. Miramos las restricciones en el caso de G, C y E
                     'En Estos casos no valen como trigger los números menores que 20.
-                    If chack = "G"c Then
+                    If chack = TRIGGER_TYPE_GPIO Then
                         ' Si es menor de 20, finalizamos
-                        If (code_val < 20) Then Exit Function
+                        If (code_val < TRIGGER_GPIO_ECI_OFFSET) Then Exit Function
                         'En el caso de los eventos EXTERNOS, para que puedan ser incluidos en la condición de la acción,
                         'deben estar seleccionados para VA en la configuración del evento.
-                    ElseIf chack = "E"c Then
+                    ElseIf chack = TRIGGER_TYPE_EVENT Then
                         If (neo.events.eInstalled Is Nothing) Then Exit Function
                         If (code_val < 1 Or neo.events.eInstalled.Length < code_val) Then Exit Function
                         ' code_val is one-based: E03 reads eInstalled(2).
                         If (Not neo.events.eInstalled(code_val - 1).vaEvent) Then Exit Function
-                    ElseIf chack = "C"c Then
+                    ElseIf chack = TRIGGER_TYPE_CONDITION Then
                         If (neo.events.cInstalled Is Nothing) Then Exit Function
                         If (code_val < 1 Or neo.events.cInstalled.Length < code_val) Then Exit Function
                         ' A C code is valid for VA only if every trigger in that condition's own
@@ -676,34 +674,32 @@ Partial Public Class NEO240EN
         If actExpr.Length < 4 Then Exit Function
 
         'Analizamos si cuando ejecuta la accion cumple las restricciones.
-        Dim tmp1(1) As Byte
+        Dim wordBytes(1) As Byte
         ' The type is read from a copy, so, unlike the decoders, this leaves actExpr in its stored
         ' byte order.
-        Array.Copy(actExpr, tmp1, 2)
-        Array.Reverse(tmp1)
-        Dim actType As UShort = BitConverter.ToUInt16(tmp1, 0)
+        Array.Copy(actExpr, wordBytes, 2)
+        Array.Reverse(wordBytes)
+        Dim actType As UShort = BitConverter.ToUInt16(wordBytes, 0)
 
-        Dim tmp2(actExpr.Length - 1) As Byte
-        Array.Copy(actExpr, tmp2, actExpr.Length)
 
         Select Case actType
             ' Types 1010 to 1015 return True at once. 1009 and any type not listed fall through to
             ' False.
-            Case 1010, 1011, 1012, 1013, 1014, 1015
+            Case ACTION_ENTER_EMG, ACTION_EXIT_EMG, ACTION_SEND_RS485_VA_CMD, ACTION_EVAC_ZONE, ACTION_ALERT_ZONE, ACTION_SET_ZONE_EMG
                 'No pasa nada
                 Return True
                 ' EXECUTE OTHER ACTIONS
-            Case &HFFFF
+            Case ACTION_EXECUTE_OTHER_ACTIONS
                 Dim x As UShort
                 ' Entries run from byte 4 to the end; the count field is not read. Words without
                 ' the A nibble are skipped, and the result is True as soon as one referenced
                 ' action qualifies.
-                For x = 4US To tmp2.Length - 1 Step 2
-                    Array.Copy(actExpr, x, tmp1, 0, 2)
-                    Array.Reverse(tmp1)
-                    actType = BitConverter.ToUInt16(tmp1, 0)
-                    If (actType And &HF000US) = &HA000US Then
-                        actType = actType And &HFFFUS
+                For x = 4US To actExpr.Length - 1 Step 2
+                    Array.Copy(actExpr, x, wordBytes, 0, 2)
+                    Array.Reverse(wordBytes)
+                    actType = BitConverter.ToUInt16(wordBytes, 0)
+                    If (actType And ACTION_ITEM_TYPE_MASK) = ACTION_ITEM_TYPE_ACTION Then
+                        actType = actType And ACTION_ITEM_INDEX_MASK
 
                         ' actType is a UShort here, so this calls the overload that looks up
                         ' action number actType, not the byte-array one. The referenced stored
@@ -722,10 +718,10 @@ Partial Public Class NEO240EN
     Private Function fCheckValidActionExpresion(ByVal action As Byte()) As Boolean
 
         Dim ptr As UShort = 0
-        Dim s2(1) As Byte
-        Dim tmp1 As UShort
-        Dim tmp2 As UShort
-        Dim tmp3 As String
+        Dim wordBytes(1) As Byte
+        Dim itemType As UShort
+        Dim itemIndex As UShort
+        Dim msgIdText As String
         Dim cond As Boolean = True
 
         Dim neo As NEO240EN.sNEO240EN_NEO_CONFIG = foGetWorkingNeoObject()
@@ -735,143 +731,142 @@ Partial Public Class NEO240EN
         If action.Length < 4 Then Return False
 
         'Leems los bytes 1 y 2
-        Array.Copy(action, ptr, s2, 0, 2) : ptr += 2
-        Array.Reverse(s2)
-        Dim v As UShort = BitConverter.ToUInt16(s2, 0)
+        Array.Copy(action, ptr, wordBytes, 0, 2) : ptr += 2
+        Array.Reverse(wordBytes)
+        Dim actType As UShort = BitConverter.ToUInt16(wordBytes, 0)
 
         'Leems los bytes 3 y 4
-        Array.Copy(action, ptr, s2, 0, 2) : ptr += 2
-        Array.Reverse(s2)
-        Dim count As UShort = BitConverter.ToUInt16(s2, 0)
+        Array.Copy(action, ptr, wordBytes, 0, 2) : ptr += 2
+        Array.Reverse(wordBytes)
+        Dim count As UShort = BitConverter.ToUInt16(wordBytes, 0)
 
         ' Every type must first satisfy count + 4 = length; the type's own rules apply only after
         ' that.
         If (count + 4 <> action.Length) Then
             cond = False
         Else
-            Select Case v
-                Case 1000
+            Select Case actType
+                Case ACTION_SET_ROUTE
                     'Modify output te exige estar programado con la Action Parameters
                     If (count < 4) Then
                         cond = False
                     Else
                         'ON/PULSE/OFF/SYSTEM (pos=4, len=2)
-                        Array.Copy(action, 4, s2, 0, 2) : ptr += 2
-                        Array.Reverse(s2)
-                        tmp1 = BitConverter.ToUInt16(s2, 0)
-                        tmp2 = tmp1 And &HFFF
-                        tmp1 = tmp1 And &HF000
+                        Array.Copy(action, 4, wordBytes, 0, 2) : ptr += 2
+                        Array.Reverse(wordBytes)
+                        itemType = BitConverter.ToUInt16(wordBytes, 0)
+                        itemIndex = itemType And ACTION_ITEM_INDEX_MASK
+                        itemType = itemType And ACTION_ITEM_TYPE_MASK
 
                         ' count of at least 4 means the first parameter plus at least one more
                         ' word. The first must have top nibble 1, and every later word top nibble
                         ' 2.
-                        If (tmp1 <> &H1000) Then cond = False
+                        If (itemType <> ACTION_ITEM_TYPE_SOURCE) Then cond = False
 
                         If cond Then
                             For x As UShort = 6 To action.Length - 1 Step 2
-                                Array.Copy(action, x, s2, 0, 2)
-                                Array.Reverse(s2)
-                                tmp1 = BitConverter.ToUInt16(s2, 0)
-                                tmp2 = tmp1 And &HFFF
-                                tmp1 = tmp1 And &HF000
+                                Array.Copy(action, x, wordBytes, 0, 2)
+                                Array.Reverse(wordBytes)
+                                itemType = BitConverter.ToUInt16(wordBytes, 0)
+                                itemIndex = itemType And ACTION_ITEM_INDEX_MASK
+                                itemType = itemType And ACTION_ITEM_TYPE_MASK
 
                                 'Si el bit indica rutas...Ruta de 0 a 4095 permitida
-                                If (tmp1 <> &H2000) Then
+                                If (itemType <> ACTION_ITEM_TYPE_ZONE) Then
                                     ' SI no es un parametro valido salimos, no vale !!!
                                     cond = False : Exit For
                                 End If
                             Next
                         End If
                     End If
-                Case 1001, 1002, 1003
+                Case ACTION_SET_VOLUME, ACTION_SET_VOLUME_INCR, ACTION_SET_MUTE
                     'Modify output te exige estar programado con la Action Parameters
                     If (count < 4) Then
                         cond = False
                     Else
 
                         'ON/PULSE/OFF/SYSTEM (pos=4, len=2)
-                        Array.Copy(action, 4, s2, 0, 2) : ptr += 2
-                        Array.Reverse(s2)
-                        tmp1 = BitConverter.ToUInt16(s2, 0)
-                        tmp2 = tmp1 And &HFFF
-                        tmp1 = tmp1 And &HF000
+                        Array.Copy(action, 4, wordBytes, 0, 2) : ptr += 2
+                        Array.Reverse(wordBytes)
+                        itemType = BitConverter.ToUInt16(wordBytes, 0)
+                        itemIndex = itemType And ACTION_ITEM_INDEX_MASK
+                        itemType = itemType And ACTION_ITEM_TYPE_MASK
 
                         'Found "ON" or "PULSE" 
-                        If tmp1 <> &H0 And tmp1 <> &HF000 Then cond = False
+                        If itemType <> ACTION_ITEM_TYPE_VALUE And itemType <> ACTION_ITEM_TYPE_VALUE_NEG Then cond = False
                         If cond Then
                             For x As UShort = 6 To action.Length - 1 Step 2
-                                Array.Copy(action, x, s2, 0, 2)
-                                Array.Reverse(s2)
-                                tmp1 = BitConverter.ToUInt16(s2, 0)
-                                tmp2 = tmp1 And &HFFF
-                                tmp1 = tmp1 And &HF000
+                                Array.Copy(action, x, wordBytes, 0, 2)
+                                Array.Reverse(wordBytes)
+                                itemType = BitConverter.ToUInt16(wordBytes, 0)
+                                itemIndex = itemType And ACTION_ITEM_INDEX_MASK
+                                itemType = itemType And ACTION_ITEM_TYPE_MASK
 
                                 'Si el bit indica rutas...Ruta de 0 a 4095 permitida
-                                If tmp1 <> &H1000 And tmp1 <> &H2000 Then
+                                If itemType <> ACTION_ITEM_TYPE_SOURCE And itemType <> ACTION_ITEM_TYPE_ZONE Then
                                     ' SI no es un parametro valido salimos, no vale !!!
                                     cond = False : Exit For
                                 End If
                             Next
                         End If
                     End If
-                Case 1005, 1012
+                Case ACTION_SEND_RS485_PA_CMD, ACTION_SEND_RS485_VA_CMD
                     ' A length of at least 5 means at least one byte after the header; nothing
                     ' else is checked.
                     If action.Length < 5 Then cond = False
 
-                Case 1004
+                Case ACTION_SEND_UDP_CMD
                     'Debe venir con todos los parámetros que le tiene configurados en la pantalla de programación de la acción.
                     If action.Length < 11 Then cond = False
-                Case 1006
+                Case ACTION_SET_GPIO
                     'Modify output te exige estar programado con la Action Parameters
                     If count < 4 Then
                         cond = False
                     Else
                         'ON/OFF/SYSTEM (pos=4, len=2)
-                        Array.Copy(action, 4, s2, 0, 2) : ptr += 2
-                        Array.Reverse(s2)
-                        tmp1 = BitConverter.ToUInt16(s2, 0)
-                        tmp2 = tmp1 And &HFFF
-                        tmp1 = tmp1 And &HF000
+                        Array.Copy(action, 4, wordBytes, 0, 2) : ptr += 2
+                        Array.Reverse(wordBytes)
+                        itemType = BitConverter.ToUInt16(wordBytes, 0)
+                        itemIndex = itemType And ACTION_ITEM_INDEX_MASK
+                        itemType = itemType And ACTION_ITEM_TYPE_MASK
 
 
                         'Found "ON"
-                        If tmp1 <> &H0 Then cond = False
+                        If itemType <> ACTION_ITEM_TYPE_VALUE Then cond = False
 
                         If cond Then
                             For x As UShort = 6 To action.Length - 1 Step 2
-                                Array.Copy(action, x, s2, 0, 2)
-                                Array.Reverse(s2)
-                                tmp1 = BitConverter.ToUInt16(s2, 0)
-                                tmp2 = tmp1 And &HFFF
-                                tmp1 = tmp1 And &HF000
+                                Array.Copy(action, x, wordBytes, 0, 2)
+                                Array.Reverse(wordBytes)
+                                itemType = BitConverter.ToUInt16(wordBytes, 0)
+                                itemIndex = itemType And ACTION_ITEM_INDEX_MASK
+                                itemType = itemType And ACTION_ITEM_TYPE_MASK
 
                                 'Si el bit indica rutas...Ruta de 0 a 4095 permitida
-                                If tmp1 <> &H5000 Then
+                                If itemType <> ACTION_ITEM_TYPE_GPIO Then
                                     ' SI no es un parametro valido salimos, no vale !!!
                                     cond = False : Exit For
                                 End If
                             Next
                         End If
                     End If
-                Case 1007
+                Case ACTION_PLAY_MSG
                     'En el caso de "Send event to MI" 1007 debe ser AL o EM o números, por ejemplo la entrada analógica 05
                     If action.Length <> 8 AndAlso action.Length <> 10 Then
                         cond = False
                     Else
-                        Dim strNumber As String = validNums
-                        Array.Copy(action, 4, s2, 0, 2)
+                        Array.Copy(action, 4, wordBytes, 0, 2)
                         ' These two bytes are not swapped and are read as ASCII text, so 30 35
                         ' gives "05". Only "EM", "AL" or two digits pass; the bytes after them are
                         ' not checked.
-                        tmp3 = System.Text.Encoding.ASCII.GetString(s2)
+                        msgIdText = System.Text.Encoding.ASCII.GetString(wordBytes)
 
-                        If tmp3.Length <> 2 Then
+                        If msgIdText.Length <> 2 Then
                             cond = False
                         Else
 
-                            If tmp3 <> "EM" AndAlso tmp3 <> "AL" AndAlso _
-                                ((strNumber.IndexOf(tmp3(0)) < 0) Or (strNumber.IndexOf(tmp3(1)) < 0)) Then
+                            If msgIdText <> "EM" AndAlso msgIdText <> "AL" AndAlso _
+                                ((validNums.IndexOf(msgIdText(0)) < 0) Or (validNums.IndexOf(msgIdText(1)) < 0)) Then
 
                                 cond = False
                             End If
@@ -879,7 +874,7 @@ Partial Public Class NEO240EN
                         End If
 
                     End If
-                Case 1008
+                Case ACTION_DELAY
                     'En un SET NETWORK solo se puede configurar mut y vol
 
                     ' Si no tiene la lóngitud minima, salimos
@@ -889,27 +884,27 @@ Partial Public Class NEO240EN
                         ' Ahora miramos los parámetros
                         For x As UShort = 4US To action.Length - 1 Step 2
 
-                            Array.Copy(action, x, s2, 0, 2)
-                            Array.Reverse(s2)
-                            tmp1 = BitConverter.ToUInt16(s2, 0)
-                            tmp2 = tmp1 And &HFFF
-                            tmp1 = tmp1 And &HF000
+                            Array.Copy(action, x, wordBytes, 0, 2)
+                            Array.Reverse(wordBytes)
+                            itemType = BitConverter.ToUInt16(wordBytes, 0)
+                            itemIndex = itemType And ACTION_ITEM_INDEX_MASK
+                            itemType = itemType And ACTION_ITEM_TYPE_MASK
 
-                            If tmp1 <> &H0 Then
+                            If itemType <> ACTION_ITEM_TYPE_VALUE Then
                                 cond = False
                                 Exit For
                             End If
                         Next
                     End If
 
-                Case 1009
+                Case ACTION_UNDO_CHANGES
                     'UNDO CHANGES
                     cond = True
-                Case 1010, 1011
+                Case ACTION_ENTER_EMG, ACTION_EXIT_EMG
                     '(1010)ENTER EMERGENCY / (1011)EXIT EMERGENCY
                     cond = True
                     'EXECUTE OTHER ACTIONS
-                Case &HFFFF
+                Case ACTION_EXECUTE_OTHER_ACTIONS
                     'Al menos debe tener una linea condicional
                     If (count < 2) Then
                         cond = False
@@ -917,47 +912,47 @@ Partial Public Class NEO240EN
                         cond = False
                     Else
                         For x As UShort = 4US To action.Length - 1 Step 2
-                            Array.Copy(action, x, s2, 0, 2)
-                            Array.Reverse(s2)
-                            tmp1 = BitConverter.ToUInt16(s2, 0)
-                            tmp2 = tmp1 And &HFFF
-                            tmp1 = tmp1 And &HF000
+                            Array.Copy(action, x, wordBytes, 0, 2)
+                            Array.Reverse(wordBytes)
+                            itemType = BitConverter.ToUInt16(wordBytes, 0)
+                            itemIndex = itemType And ACTION_ITEM_INDEX_MASK
+                            itemType = itemType And ACTION_ITEM_TYPE_MASK
                             ' Besides the A nibble, each number must name an installed action,
                             ' from 1 to aInstalled.Length.
-                            If tmp1 <> &HA000 Or tmp2 < 1 Or tmp2 > neo.events.aInstalled.Length Then
+                            If itemType <> ACTION_ITEM_TYPE_ACTION Or itemIndex < 1 Or itemIndex > neo.events.aInstalled.Length Then
                                 cond = False
                                 Exit For
                             End If
                         Next
                     End If
-                Case 1013, 1014
+                Case ACTION_EVAC_ZONE, ACTION_ALERT_ZONE
                     'Comprobacion Extra. Obligatorio Zones y Enable/Disable
                     If (count < 4) Then
                         cond = False
                     Else
 
                         ' Enable/Disable (pos=4, len=2)
-                        Array.Copy(action, 4, s2, 0, 2) : ptr += 2
-                        Array.Reverse(s2)
-                        tmp1 = BitConverter.ToUInt16(s2, 0)
-                        tmp2 = tmp1 And &HFFF
-                        tmp1 = tmp1 And &HF000
+                        Array.Copy(action, 4, wordBytes, 0, 2) : ptr += 2
+                        Array.Reverse(wordBytes)
+                        itemType = BitConverter.ToUInt16(wordBytes, 0)
+                        itemIndex = itemType And ACTION_ITEM_INDEX_MASK
+                        itemType = itemType And ACTION_ITEM_TYPE_MASK
 
                         ' The enable word must have top nibble 0 or F, and each zone word top
                         ' nibble 2.
-                        If tmp1 <> &H0 And tmp1 <> &HF000 Then
+                        If itemType <> ACTION_ITEM_TYPE_VALUE And itemType <> ACTION_ITEM_TYPE_VALUE_NEG Then
                             cond = False
                         End If
                         If cond Then
                             For x As UShort = 6US To action.Length - 1 Step 2
-                                Array.Copy(action, x, s2, 0, 2)
-                                Array.Reverse(s2)
-                                tmp1 = BitConverter.ToUInt16(s2, 0)
-                                tmp2 = tmp1 And &HFFF
-                                tmp1 = tmp1 And &HF000
+                                Array.Copy(action, x, wordBytes, 0, 2)
+                                Array.Reverse(wordBytes)
+                                itemType = BitConverter.ToUInt16(wordBytes, 0)
+                                itemIndex = itemType And ACTION_ITEM_INDEX_MASK
+                                itemType = itemType And ACTION_ITEM_TYPE_MASK
 
                                 'Si el bit indica rutas...Ruta de 0 a 4095 permitida
-                                If tmp1 <> &H2000 Then
+                                If itemType <> ACTION_ITEM_TYPE_ZONE Then
                                     ' SI no es un parametro valido salimos, no vale !!!
                                     cond = False : Exit For
                                 End If
@@ -965,33 +960,33 @@ Partial Public Class NEO240EN
                         End If
                     End If
 
-                Case 1015
+                Case ACTION_SET_ZONE_EMG
                     'Comprobacion Extra. Obligatorio Zones y Enable/Disable
                     If (count < 4) Then
                         cond = False
                     Else
 
                         'ACTIVAR/DESACTIVAR EMERGENCIA ZONA (pos=4, len=2)
-                        Array.Copy(action, 4, s2, 0, 2) : ptr += 2
-                        Array.Reverse(s2)
-                        tmp1 = BitConverter.ToUInt16(s2, 0)
-                        tmp2 = tmp1 And &HFFF
-                        tmp1 = tmp1 And &HF000
+                        Array.Copy(action, 4, wordBytes, 0, 2) : ptr += 2
+                        Array.Reverse(wordBytes)
+                        itemType = BitConverter.ToUInt16(wordBytes, 0)
+                        itemIndex = itemType And ACTION_ITEM_INDEX_MASK
+                        itemType = itemType And ACTION_ITEM_TYPE_MASK
 
                         ' Same rules as types 1013 and 1014.
-                        If tmp1 <> &H0 And tmp1 <> &HF000 Then
+                        If itemType <> ACTION_ITEM_TYPE_VALUE And itemType <> ACTION_ITEM_TYPE_VALUE_NEG Then
                             cond = False
                         End If
                         If cond Then
                             For x As UShort = 6US To action.Length - 1 Step 2
-                                Array.Copy(action, x, s2, 0, 2)
-                                Array.Reverse(s2)
-                                tmp1 = BitConverter.ToUInt16(s2, 0)
-                                tmp2 = tmp1 And &H0FFF
-                                tmp1 = tmp1 And &HF000
+                                Array.Copy(action, x, wordBytes, 0, 2)
+                                Array.Reverse(wordBytes)
+                                itemType = BitConverter.ToUInt16(wordBytes, 0)
+                                itemIndex = itemType And ACTION_ITEM_INDEX_MASK
+                                itemType = itemType And ACTION_ITEM_TYPE_MASK
 
                                 'Si el bit indica rutas...Ruta de 0 a 4095 permitida
-                                If tmp1 <> &H2000 Then
+                                If itemType <> ACTION_ITEM_TYPE_ZONE Then
                                     ' SI no es un parametro valido salimos, no vale !!!
                                     cond = False : Exit For
                                 End If

@@ -1,7 +1,6 @@
 Imports NAudio
 
 Partial Public Class NEO240EN
-    Implements IDisposable
 
     '*********************************************
     'EVENT HANDLING
@@ -11,7 +10,7 @@ Partial Public Class NEO240EN
     'NEO PRIVATE DATAS
     '*********************************************
 
-#Region "Properties"
+#Region "Event usage checks"
 
     ''' <summary>
     ''' Checks an IO action (code 1006) against the installed events before it is stored. Fields are
@@ -27,7 +26,7 @@ Partial Public Class NEO240EN
         Const GPIO_CONFLICT As Byte = 3
 
         Dim actionCode As UInt16
-        Dim e() As Byte
+        Dim wordBytes() As Byte
         Dim gpioUsage() As Byte
         Dim gpioTriggerPresent() As Boolean
         Dim neoWork As sNEO240EN_NEO_CONFIG
@@ -36,7 +35,7 @@ Partial Public Class NEO240EN
         ReDim gpioUsage(40)
         ReDim gpioTriggerPresent(40)
 
-        ReDim e(1)
+        ReDim wordBytes(1)
 
         '------------------------------------------
         neoWork = foGetWorkingNeoObject()
@@ -49,14 +48,14 @@ Partial Public Class NEO240EN
         End If
 
         '------------------------------------------
-        Array.Copy(action, 0, e, 0, 2) 'action code
+        Array.Copy(action, 0, wordBytes, 0, 2) 'action code
         ' BitConverter reads in machine order (little-endian here), so each big-endian pair is
         ' swapped first. Example: bytes 03 EE become EE 03, which gives 0x03EE = 1006.
-        Array.Reverse(e)
-        actionCode = BitConverter.ToUInt16(e, 0)
+        Array.Reverse(wordBytes)
+        actionCode = BitConverter.ToUInt16(wordBytes, 0)
 
         ' Only IO actions are checked; any other action code is accepted as it is.
-        If Not actionCode = 1006 Then
+        If Not actionCode = ACTION_SET_GPIO Then
             Return True
         End If
 
@@ -73,39 +72,39 @@ Partial Public Class NEO240EN
                     ' Installed actions shorter than 8 bytes list no pin word and are skipped.
                     If p.action.Length >= 8 Then
                         If Not p.id = editingActId Then  'in sede di edit non deve essere considerata la sua vecchia versione in quanto deve essere cancellata
-                            Array.Copy(p.action, 0, e, 0, 2) 'action code
-                            Array.Reverse(e)
-                            actionCode = BitConverter.ToUInt16(e, 0)
+                            Array.Copy(p.action, 0, wordBytes, 0, 2) 'action code
+                            Array.Reverse(wordBytes)
+                            actionCode = BitConverter.ToUInt16(wordBytes, 0)
                             actionArraySize = actionArraySize + 2 '2 byte per actionid
-                            If actionCode = 1006 Then 'Esegui azione IO
+                            If actionCode = ACTION_SET_GPIO Then 'Esegui azione IO
 
-                                Array.Copy(p.action, 2, e, 0, 2) 'pin ID
-                                Array.Reverse(e)
-                                Dim destinationCode As UInt16 = BitConverter.ToUInt16(e, 0)
-                                Array.Copy(p.action, 4, e, 0, 2) 'pin value
-                                Array.Reverse(e)
-                                Dim pinValue As UInt16 = BitConverter.ToUInt16(e, 0)
+                                Array.Copy(p.action, 2, wordBytes, 0, 2) 'pin ID
+                                Array.Reverse(wordBytes)
+                                Dim destinationCode As UInt16 = BitConverter.ToUInt16(wordBytes, 0)
+                                Array.Copy(p.action, 4, wordBytes, 0, 2) 'pin value
+                                Array.Reverse(wordBytes)
+                                Dim pinValue As UInt16 = BitConverter.ToUInt16(wordBytes, 0)
                                 ' The low 12 bits hold the value. Zero means the action reads its
                                 ' pins as inputs; any other value means it drives them as outputs.
-                                pinGPIO = pinValue And 4095 'for do not take care about 0xD or 0xA
-                                Dim tmpGPIO As Byte
+                                pinGPIO = pinValue And ACTION_ITEM_INDEX_MASK 'for do not take care about 0xD or 0xA
+                                Dim actionGpioUsage As Byte
                                 If pinGPIO = 0 Then
-                                    tmpGPIO = GPIO_INPUT_ACTIVE_LOW
+                                    actionGpioUsage = GPIO_INPUT_ACTIVE_LOW
                                 Else
-                                    tmpGPIO = GPIO_OUTPUT
+                                    actionGpioUsage = GPIO_OUTPUT
                                 End If
 
                                 ' The loop walks the pin words two bytes at a time, so the action
                                 ' length past byte 6 must be even.
                                 For index As UInt16 = 6 To CUInt(p.action.Length - 1) Step 2
-                                    Array.Copy(p.action, index, e, 0, 2) ' GPIO BITMASK 
-                                    Array.Reverse(e)
-                                    pinValue = BitConverter.ToUInt16(e, 0)
+                                    Array.Copy(p.action, index, wordBytes, 0, 2) ' GPIO BITMASK 
+                                    Array.Reverse(wordBytes)
+                                    pinValue = BitConverter.ToUInt16(wordBytes, 0)
                                     ' Each pin word is split into a pin number (low 12 bits) and a
                                     ' tag (high 4 bits). Example: 0x5007 gives pin 7 with tag
                                     ' 0x5000 = 20480, the GPIO tag counted below.
-                                    pinGPIO = pinValue And 4095 'for do not take care about 0xD or 0xA
-                                    pinValue = pinValue And 61440 'for take care only 0xD or 0xA
+                                    pinGPIO = pinValue And ACTION_ITEM_INDEX_MASK 'for do not take care about 0xD or 0xA
+                                    pinValue = pinValue And ACTION_ITEM_TYPE_MASK 'for take care only 0xD or 0xA
 
                                     ' Only pin numbers below 20 are recorded in the usage table.
                                     If (pinGPIO >= 0 And pinGPIO < 20 And pinGPIO <= 30) Then
@@ -113,10 +112,10 @@ Partial Public Class NEO240EN
                                         ' A pin used as input by one action and as output by
                                         ' another becomes GPIO_CONFLICT. No new GPIO use of that
                                         ' pin will match it later.
-                                        If pinValue = 20480 And pinGPIO < gpioUsage.Length Then 'GPIO 0xD
+                                        If pinValue = ACTION_ITEM_TYPE_GPIO And pinGPIO < gpioUsage.Length Then 'GPIO 0xD
                                             If gpioUsage(pinGPIO) = GPIO_NOT_USED Then
-                                                gpioUsage(pinGPIO) = tmpGPIO
-                                            ElseIf Not gpioUsage(pinGPIO) = tmpGPIO Then
+                                                gpioUsage(pinGPIO) = actionGpioUsage
+                                            ElseIf Not gpioUsage(pinGPIO) = actionGpioUsage Then
                                                 gpioUsage(pinGPIO) = GPIO_CONFLICT
                                             End If
                                         End If
@@ -132,7 +131,7 @@ Partial Public Class NEO240EN
         '------------------------------------------
         If Not neoWork.events.tInstalled Is Nothing Then
             For Each p As sT_TRIGGER In neoWork.events.tInstalled
-                If p.code(0) = "G"c Then
+                If p.code(0) = TRIGGER_TYPE_GPIO Then
                     ' Trigger codes are "G" plus two digits, for example "G07" for pin 7.
                     pinGPIO = CUShort(p.code.Substring(1, 2))
                     If pinGPIO < gpioTriggerPresent.Length Then gpioTriggerPresent(pinGPIO) = True
@@ -140,14 +139,14 @@ Partial Public Class NEO240EN
             Next
         End If
 
-        Array.Copy(action, 2, e, 0, 2) 'pin ID
-        Array.Reverse(e)
-        Dim destination As UInt16 = BitConverter.ToUInt16(e, 0)
-        Array.Copy(action, 4, e, 0, 2) 'pin value
-        Array.Reverse(e)
-        Dim value As UInt16 = BitConverter.ToUInt16(e, 0)
-        pinGPIO = value And 4095 'for do not take care about 0xD or 0xA
-        value = value And 61440
+        Array.Copy(action, 2, wordBytes, 0, 2) 'pin ID
+        Array.Reverse(wordBytes)
+        Dim destination As UInt16 = BitConverter.ToUInt16(wordBytes, 0)
+        Array.Copy(action, 4, wordBytes, 0, 2) 'pin value
+        Array.Reverse(wordBytes)
+        Dim value As UInt16 = BitConverter.ToUInt16(wordBytes, 0)
+        pinGPIO = value And ACTION_ITEM_INDEX_MASK 'for do not take care about 0xD or 0xA
+        value = value And ACTION_ITEM_TYPE_MASK
 
         Dim newGpioUsage As Byte
         ' The direction of the new action comes from its own pin value, as for the installed ones.
@@ -160,14 +159,14 @@ Partial Public Class NEO240EN
         ' A new IO action needs at least 6 bytes for the fields read above. Its pin words follow
         ' the same two-byte layout.
         For index As UInt16 = 6 To action.Length - 1 Step 2
-            Array.Copy(action, index, e, 0, 2) ' GPIO BITMASK 
-            Array.Reverse(e)
-            value = BitConverter.ToUInt16(e, 0)
-            pinGPIO = value And 4095 'for do not take care about 0xD or 0xA
-            value = value And 61440 'for take care only 0xD or 0xA
+            Array.Copy(action, index, wordBytes, 0, 2) ' GPIO BITMASK 
+            Array.Reverse(wordBytes)
+            value = BitConverter.ToUInt16(wordBytes, 0)
+            pinGPIO = value And ACTION_ITEM_INDEX_MASK 'for do not take care about 0xD or 0xA
+            value = value And ACTION_ITEM_TYPE_MASK 'for take care only 0xD or 0xA
 
             'Trigger has been added to GPIO
-            If value = 20480 And (pinGPIO < gpioUsage.Length) Then  'GPIO & not isolated GPIO
+            If value = ACTION_ITEM_TYPE_GPIO And (pinGPIO < gpioUsage.Length) Then  'GPIO & not isolated GPIO
 
                 ' A pin that already has a trigger cannot also be used by an IO action.
                 If gpioTriggerPresent(pinGPIO) Then
@@ -232,7 +231,7 @@ Partial Public Class NEO240EN
         ' Only GPIO pins 1-14 are looked up; any other number is reported as unused.
         If gpioNum < 1 Or gpioNum > 14 Then Return False
         ' Example: pin 5 gives trigger code "G05".
-        triggerCode = "G" & gpioNum.ToString("D2")
+        triggerCode = TRIGGER_TYPE_GPIO & gpioNum.ToString("D2")
 
         If Not neoWork.events.tInstalled Is Nothing Then
             For Each trigger In neoWork.events.tInstalled
@@ -313,7 +312,7 @@ Partial Public Class NEO240EN
         Buffer = Nothing
 
         ' The file is accepted only when the version word is 0x4321.
-        If Not version = &H4321 Then Return False
+        If Not version = EM_MAGIC_NUMBER Then Return False
 
         ' Each record count must be at most AUDIO_RECORDS_MAX_COUNT (99).
         If num_aud > AUDIO_RECORDS_MAX_COUNT Then Return False
@@ -343,19 +342,19 @@ exit_with_failure:
         Dim p As Byte = 1
 
         Do
-            UpdateGPIOUsageByEventManager(CByte(0 + p))
+            UpdateGPIOUsageByEventManager(CByte(ACTION_ITEM_GPIO_PIN_OFFSET + p))
             p = p + 1
         Loop While p <= 14
 
         p = 0
         Do
-            UpdateGPIOUsageByEventManager(CByte(20 + p))
+            UpdateGPIOUsageByEventManager(CByte(ACTION_ITEM_ECI_INPUT_OFFSET + p))
             p = p + 1
         Loop While p <= 8
 
         p = 1
         Do
-            UpdateGPIOUsageByEventManager(CByte(30 + p))
+            UpdateGPIOUsageByEventManager(CByte(ACTION_ITEM_OVERRIDE_OUT_OFFSET + p))
             p = p + 1
         Loop While p <= 8
 
@@ -380,7 +379,7 @@ exit_with_failure:
         Dim v As Byte
         Dim ovValue As UInt16
         Dim neoWork As sNEO240EN_NEO_CONFIG
-        Dim triggerCode As String = "G" & pinGpio.ToString("D2")
+        Dim triggerCode As String = TRIGGER_TYPE_GPIO & pinGpio.ToString("D2")
         Dim numTrigger As Byte
         Dim numAction As Byte
 
@@ -417,7 +416,7 @@ exit_with_failure:
                                 nuovaAction = startAction
                                 If Not nuovaAction.gpio Is Nothing Then
                                     For Each v In nuovaAction.gpio
-                                        If v = pinGpio - 0 Then
+                                        If v = pinGpio - ACTION_ITEM_GPIO_PIN_OFFSET Then
                                             If actionsId Is Nothing Then
                                                 ReDim actionsId(0)
                                             Else
@@ -467,7 +466,7 @@ exit_with_failure:
                                     For Each ovValue In nuovaAction.override
                                         ' Override channels are numbered 1-8 in the action and map
                                         ' to pins 31-38. Example: override 3 is pin 33.
-                                        If ovValue = pinGpio - 30 Then
+                                        If ovValue = pinGpio - ACTION_ITEM_OVERRIDE_OUT_OFFSET Then
                                             If actionsId Is Nothing Then
                                                 ReDim actionsId(0)
                                             Else
@@ -489,7 +488,7 @@ exit_with_failure:
         'GPIO
         If pinGpio >= 1 And pinGpio <= 14 Then
             ' Pin 1 maps to gpio(0); pins past the end of the array are left untouched.
-            numTrigger = pinGpio - 0 - 1
+            numTrigger = pinGpio - ACTION_ITEM_GPIO_PIN_OFFSET - 1
             If numTrigger < neo.ioPins.gpio.Length Then
                 ' A trigger takes precedence: a pin with any trigger becomes an input, and its
                 ' action list is cleared even if actions name it too.
@@ -583,7 +582,7 @@ exit_with_failure:
 
         ElseIf pinGpio > 20 And pinGpio <= 28 Then
             ' Pin 21 maps to eciZ(0), pin 28 to eciZ(7).
-            numTrigger = pinGpio - 20 - 1
+            numTrigger = pinGpio - ACTION_ITEM_ECI_INPUT_OFFSET - 1
             If Online Then
                 neo.ioPins.eciZ(numTrigger).activationValue = True
                 neo.ioPins.eciZ(numTrigger).dirOutput = False
@@ -619,7 +618,7 @@ exit_with_failure:
             'OV
         ElseIf pinGpio > 30 And pinGpio <= 38 Then
             ' Pin 31 maps to ov(0), pin 38 to ov(7).
-            numAction = pinGpio - 30 - 1
+            numAction = pinGpio - ACTION_ITEM_OVERRIDE_OUT_OFFSET - 1
             If Online Then
                 If numAction < neo.ioPins.ov.Length Then
                     If Not actionsId Is Nothing Then
@@ -683,7 +682,7 @@ exit_with_failure:
 
         If pinGpio >= 1 And pinGpio <= 14 Then
             'GPIO
-            vLogIndex = pinGpio - 0 - 1
+            vLogIndex = pinGpio - ACTION_ITEM_GPIO_PIN_OFFSET - 1
             ret = Not neoWork.ioPins.gpio(vLogIndex).inUseByEvents
 
         ElseIf pinGpio = 20 Then
@@ -692,12 +691,12 @@ exit_with_failure:
 
         ElseIf pinGpio > 20 And pinGpio <= 28 Then
             'ECI
-            vLogIndex = pinGpio - 20 - 1
+            vLogIndex = pinGpio - ACTION_ITEM_ECI_INPUT_OFFSET - 1
             ret = Not neoWork.ioPins.eciZ(vLogIndex).inUseByEvents
 
         ElseIf pinGpio > 30 And pinGpio <= 38 Then
             'OV
-            vLogIndex = pinGpio - 30 - 1
+            vLogIndex = pinGpio - ACTION_ITEM_OVERRIDE_OUT_OFFSET - 1
             ret = Not neoWork.ioPins.ov(vLogIndex).inUseByEvents
 
         End If
@@ -779,7 +778,7 @@ exit_with_failure:
             '-------------------------------------
             If th.timeout > 0 Then th.timeout = th.timeout - 1
 
-            ' th.timeout counts 10 ms ticks. The 1000 set at read start gives about 10 s. A
+            ' th.timeout counts 10 ms ticks. The UDP_FILE_TIMEOUT (1000) set at read start gives about 10 s. A
             ' disconnect ends the transfer at once.
             If th.timeout = 0 Or Not Connected Then
                 ' The error event raised depends on who started the transfer: a plain file
@@ -827,12 +826,12 @@ tmrUDPFileEventFailure:
         If th.sending Or th.recieving Then
             Return NEO_EXIT(NEO_RESULT.ERROR_SYSTEM_BUSY)
         End If
-        If filename Is Nothing OrElse filename.Length > 12 Then
+        If filename Is Nothing OrElse filename.Length > FILE_NAME_NEO_MAX_LEN Then
             Return NEO_EXIT(NEO_RESULT.ERROR_FILENAME_TOO_LONG)
         End If
         ' An empty local name defaults to the remote file name.
         If localfilename = "" Then localfilename = filename
-        If localfilename.Length > 255 Then
+        If localfilename.Length > FILE_NAME_LOCAL_MAX_LEN Then
             Return NEO_EXIT(NEO_RESULT.ERROR_FILENAME_TOO_LONG)
         End If
         ' Nothing or an empty path both fall back to workingPath.
@@ -864,7 +863,7 @@ tmrUDPFileEventFailure:
             th.recieving = True
             th.aborted = False
             th.transferAccepted = True
-            th.timeout = 1000
+            th.timeout = UDP_FILE_TIMEOUT
             th.lastReceived = 0
             th.lastBuilt = 0
             th.nFrames = 0
@@ -890,13 +889,13 @@ tmrUDPFileEventFailure:
             data(0) = sdId
 
             Dim frame() As Byte
-            frame = convert_Command_To_NEO240EN_Protocol(40000, 3, data)
+            frame = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_UDP_FILE_READ, UDP_FILE, data)
             sckUnicast.SendData(frame)
             data = Nothing
             frame = Nothing
 
             ' The countdown timer starts only after the request frame has been sent.
-            th.timer = New System.Timers.Timer(10)
+            th.timer = New System.Timers.Timer(UDP_FILE_TIMER_PERIOD)
             AddHandler th.timer.Elapsed, AddressOf OnTimedEvent_tmrUDPFile
             th.timer.Start()
             Return NEO_EXIT(NEO_RESULT.OK)

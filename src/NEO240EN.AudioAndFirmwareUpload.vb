@@ -22,19 +22,18 @@ Partial Public Class NEO240EN
     Private Function foConvertToWav(ByVal inputFile As String, Optional ByVal outputFile As String = "", Optional ByVal sampleRate As AUDIO_SAMPLE_RATES = AUDIO_SAMPLE_RATES._24KHz) As Boolean
 
         Dim extension As String = System.IO.Path.GetExtension(inputFile).ToLower
-        Dim BackuFilePath As String = String.Empty
+        Dim tempFilePath As String = String.Empty
 
         ' Create a new Wave file with the desired sample rate, bitrate (24KHz,16bit and Mono Channel)
         ' in reality, the function doesn't use the .NET Framework. Uses Win API(Windows Media Foundation, for Microsoft Windows Server 2008, Windows Vista, Windows 7, 
         ' Windows Server 2008 R2, Windows Home Server and Windows 8 , 8.1). FFMPEG Would be a alternative to this.
         Dim WinAPI_OSDetect As Boolean = False
-        Dim retObj As Boolean
         Dim os As String
         Dim wfr As NAudio.Wave.WaveFileReader = Nothing
         Dim reader As NAudio.Wave.Mp3FileReader = Nothing
         Dim resampler As NAudio.Wave.MediaFoundationResampler = Nothing
-        Dim originalFormat As NAudio.Wave.WaveFormat = Nothing
-        Dim newFormat As NAudio.Wave.WaveFormatConversionStream = Nothing
+        Dim targetFormat As NAudio.Wave.WaveFormat = Nothing
+        Dim conversionStream As NAudio.Wave.WaveFormatConversionStream = Nothing
         Dim bSuccess As Boolean = False
 
         Select Case Environment.OSVersion.Platform
@@ -93,7 +92,7 @@ Partial Public Class NEO240EN
 
             If Not IO.File.Exists(inputFile) Then Return False
 
-            If Not extension.ToLower = ".wav" And Not extension.ToLower = ".mp3" Then Return False
+            If Not extension = ".wav" And Not extension = ".mp3" Then Return False
 
             ' Default output: "a.mp3" becomes "a.wav", and "a.wav" becomes "a_new.wav".
             If outputFile = "" Then
@@ -109,10 +108,10 @@ Partial Public Class NEO240EN
 
                 reader = New NAudio.Wave.Mp3FileReader(inputFile) 'file is converted to Mp3FileReader because inpout file is mp3
 
-                BackuFilePath = outputFile.Substring(0, outputFile.Length - 3) + "tmp"
-                NAudio.Wave.WaveFileWriter.CreateWaveFile(BackuFilePath, reader) 'Create a temp file for transformation
+                tempFilePath = outputFile.Substring(0, outputFile.Length - 3) + "tmp"
+                NAudio.Wave.WaveFileWriter.CreateWaveFile(tempFilePath, reader) 'Create a temp file for transformation
 
-                inputFile = BackuFilePath
+                inputFile = tempFilePath
 
                 reader.Close()
                 reader = Nothing
@@ -121,11 +120,11 @@ Partial Public Class NEO240EN
 
                 ' File.Copy doesn't overwrite, so a leftover "a_new.tmp" makes the conversion
                 ' fail.
-                BackuFilePath = outputFile.Substring(0, outputFile.Length - 3) + "tmp"
+                tempFilePath = outputFile.Substring(0, outputFile.Length - 3) + "tmp"
 
-                System.IO.File.Copy(inputFile, BackuFilePath)
+                System.IO.File.Copy(inputFile, tempFilePath)
 
-                inputFile = BackuFilePath
+                inputFile = tempFilePath
 
             End If
 
@@ -133,22 +132,22 @@ Partial Public Class NEO240EN
 
             If wfr.WaveFormat.BitsPerSample <> 16 Then
 
-                ' "a_new.tmp" becomes "a_new_.tmp" in the same folder; BackuFilePath now names the
+                ' "a_new.tmp" becomes "a_new_.tmp" in the same folder; tempFilePath now names the
                 ' file deleted at the end.
-                BackuFilePath = System.IO.Path.GetFileNameWithoutExtension(inputFile) & "_" & System.IO.Path.GetExtension(inputFile)
-                BackuFilePath = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(inputFile), BackuFilePath)
+                tempFilePath = System.IO.Path.GetFileNameWithoutExtension(inputFile) & "_" & System.IO.Path.GetExtension(inputFile)
+                tempFilePath = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(inputFile), tempFilePath)
 
                 wfr.Close()
                 wfr = Nothing
 
-                If fConvertWavSamplesTo16bits(inputFile, BackuFilePath) Then
+                If fConvertWavSamplesTo16bits(inputFile, tempFilePath) Then
 
                     TryDeleteFile(inputFile)
-                    inputFile = BackuFilePath
+                    inputFile = tempFilePath
 
                 Else
                     ' The copy stays the input, so it is the temporary file deleted at the end.
-                    BackuFilePath = inputFile
+                    tempFilePath = inputFile
                 End If
 
                 wfr = New NAudio.Wave.WaveFileReader(inputFile)
@@ -189,15 +188,15 @@ Partial Public Class NEO240EN
 
             ' The final conversion expects 16-bit input, which is why narrower or wider samples
             ' are converted first.
-            originalFormat = New NAudio.Wave.WaveFormat(CInt(sampleRate), 16, 1)
-            newFormat = New NAudio.Wave.WaveFormatConversionStream(originalFormat, wfr)
+            targetFormat = New NAudio.Wave.WaveFormat(CInt(sampleRate), 16, 1)
+            conversionStream = New NAudio.Wave.WaveFormatConversionStream(targetFormat, wfr)
             If IO.File.Exists(outputFile) Then
                 IO.File.Delete(outputFile)
             End If
-            NAudio.Wave.WaveFileWriter.CreateWaveFile(outputFile, newFormat)
+            NAudio.Wave.WaveFileWriter.CreateWaveFile(outputFile, conversionStream)
 
-            newFormat.Close()
-            newFormat = Nothing
+            conversionStream.Close()
+            conversionStream = Nothing
             wfr.Close()
             wfr = Nothing
 
@@ -220,19 +219,19 @@ Partial Public Class NEO240EN
             resampler.Dispose()
         End If
 
-        If IsNothing(newFormat) = False Then
-            newFormat.Close()
+        If IsNothing(conversionStream) = False Then
+            conversionStream.Close()
         End If
 
-        originalFormat = Nothing
+        targetFormat = Nothing
         wfr = Nothing
         reader = Nothing
         resampler = Nothing
-        newFormat = Nothing
+        conversionStream = Nothing
 
         ' Delete the temporary file
-        If System.IO.File.Exists(BackuFilePath) Then
-            IO.File.Delete(BackuFilePath)
+        If System.IO.File.Exists(tempFilePath) Then
+            IO.File.Delete(tempFilePath)
         End If
 
         Return bSuccess
@@ -241,10 +240,9 @@ Partial Public Class NEO240EN
     Private Function fWavRemoveMetadata(ByVal filePath As String) As Boolean
 
         Dim bSuccess As Boolean
-        Dim ret As Boolean
         Dim wfr As NAudio.Wave.WaveFileReader = Nothing
-        Dim off As ULong
-        Dim ofn As ULong
+        Dim dataLength As ULong
+        Dim dataStart As ULong
         Dim buffer() As Byte = Nothing
 
         bSuccess = False
@@ -261,8 +259,8 @@ Partial Public Class NEO240EN
 
             ' Sample frames times block align gives the data length in bytes, so only the header
             ' and samples are kept and any trailing chunks such as LIST are dropped.
-            off = wfr.SampleCount * wfr.BlockAlign
-            ofn = 44
+            dataLength = wfr.SampleCount * wfr.BlockAlign
+            dataStart = 44
 
             'Search the WAV file for a data chunk
             bSuccess = False
@@ -274,7 +272,7 @@ Partial Public Class NEO240EN
                    buffer(index + 2) = CByte(Asc("t")) And
                    buffer(index + 3) = CByte(Asc("a")) Then
                     bSuccess = True
-                    ofn = index + 8
+                    dataStart = index + 8
                     Exit For
                 End If
             Next
@@ -285,11 +283,11 @@ Partial Public Class NEO240EN
             If bSuccess Then
 
                 'Trime the WAV file
-                ReDim Preserve buffer(CInt(ofn + off - 1))
+                ReDim Preserve buffer(CInt(dataStart + dataLength - 1))
 
                 ' The RIFF size at offset 4 counts everything after its first 8 bytes.
-                Dim l As UInt32 = buffer.Length() - 8
-                Array.Copy(BitConverter.GetBytes(l), 0, buffer, 4, 4)
+                Dim riffSize As UInt32 = buffer.Length() - 8
+                Array.Copy(BitConverter.GetBytes(riffSize), 0, buffer, 4, 4)
 
                 If IO.File.Exists(filePath) Then
                     IO.File.Delete(filePath)
@@ -315,7 +313,7 @@ Partial Public Class NEO240EN
 
         Dim extension As String
         Dim buffer() As Byte
-        Dim bl As UInt32
+        Dim chunkSize As UInt32
         Dim buffer_punt As UInt32
 
         Try
@@ -340,8 +338,8 @@ Partial Public Class NEO240EN
             fWavMetadataAddTag(buffer, "ICMT", desc) ' wav metadata tag for description
             fWavMetadataAddTag(buffer, "INAM", name) ' wav metadata tag for name
 
-            bl = buffer.Length() - 8
-            Array.Copy(BitConverter.GetBytes(bl), 0, buffer, 4, 4)
+            chunkSize = buffer.Length() - 8
+            Array.Copy(BitConverter.GetBytes(chunkSize), 0, buffer, 4, 4)
 
             'As MELDAREL Devices, we need IEEE-PCM WAV Files
             Dim byteswavefile() As Byte = System.IO.File.ReadAllBytes(filePath)
@@ -352,8 +350,8 @@ Partial Public Class NEO240EN
             ReDim Preserve byteswavefile(byteswavefile.Length() + (buffer.Length - 1))
             Array.Copy(buffer, 0, byteswavefile, buffer_punt, buffer.Length)
 
-            bl = byteswavefile.Length() - 8
-            Array.Copy(BitConverter.GetBytes(bl), 0, byteswavefile, 4, 4)
+            chunkSize = byteswavefile.Length() - 8
+            Array.Copy(BitConverter.GetBytes(chunkSize), 0, byteswavefile, 4, 4)
 
             'Save the wave file again
             System.IO.File.WriteAllBytes(filePath, byteswavefile)
@@ -419,7 +417,6 @@ Partial Public Class NEO240EN
         Dim csum As ULong
         Dim wfr As NAudio.Wave.WaveFileReader = Nothing
         Dim fs As IO.FileStream
-        Dim nbytes As UInt32
         Dim dataStartBytes() As Byte
         Dim datalen As ULong
         Dim datastart As ULong
@@ -574,8 +571,8 @@ Partial Public Class NEO240EN
                         'borramos el archivo
                         TryDeleteFile(audioTx.queue(ii).auxFilePath)
                         'lo quitamos de la lista de enviar
-                        For io As Integer = ii To audioTx.queue.Length - 2
-                            audioTx.queue(io) = audioTx.queue(io + 1)
+                        For slot As Integer = ii To audioTx.queue.Length - 2
+                            audioTx.queue(slot) = audioTx.queue(slot + 1)
                         Next
                         ReDim Preserve audioTx.queue(audioTx.queue.Length - 2)
                         ' Uses the entry just appended to done, because the queue slot now holds
@@ -603,7 +600,6 @@ Partial Public Class NEO240EN
         On Error Resume Next
 
         'this function only add the file to the sender queue
-        '0x7597
         If Connected = False Then Return NEO_EXIT(NEO_RESULT.ERROR_NOT_CONNECTED)
         If EmergencyStatusActive Then
             If EnableAllActionsInEMG = False Then
@@ -611,49 +607,44 @@ Partial Public Class NEO240EN
             End If
         End If
 
-        If name.Length > 31 Then Return NEO_EXIT(NEO_RESULT.ERROR_NAME_TOO_LONG)
-        If desc.Length > 31 Then Return NEO_EXIT(NEO_RESULT.ERROR_DESCRIPTION_TOO_LONG)
+        If name.Length > MAX_AUDIO_RECORD_NAME_LEN Then Return NEO_EXIT(NEO_RESULT.ERROR_NAME_TOO_LONG)
+        If desc.Length > MAX_AUDIO_RECORD_DESC_LEN Then Return NEO_EXIT(NEO_RESULT.ERROR_DESCRIPTION_TOO_LONG)
 
         If filename Is Nothing Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
         If name Is Nothing Then name = ""
         If desc Is Nothing Then desc = ""
 
-        Dim data_name As Byte() = System.Text.Encoding.ASCII.GetBytes(filename)
+        Dim data_filename As Byte() = System.Text.Encoding.ASCII.GetBytes(filename)
+        ReDim Preserve data_filename(data_filename.Length)
+        data_filename(data_filename.Length - 1) = 0
+        Dim data_name As Byte() = System.Text.Encoding.ASCII.GetBytes(name)
         ReDim Preserve data_name(data_name.Length)
         data_name(data_name.Length - 1) = 0
-        Dim data_name2 As Byte() = System.Text.Encoding.ASCII.GetBytes(name)
-        ReDim Preserve data_name2(data_name2.Length)
-        data_name2(data_name2.Length - 1) = 0
-        Dim data_name3 As Byte() = System.Text.Encoding.ASCII.GetBytes(desc)
-        ReDim Preserve data_name3(data_name3.Length)
-        data_name3(data_name3.Length - 1) = 0
+        Dim data_desc As Byte() = System.Text.Encoding.ASCII.GetBytes(desc)
+        ReDim Preserve data_desc(data_desc.Length)
+        data_desc(data_desc.Length - 1) = 0
 
 
-        Dim data(data_name.Length + data_name2.Length + data_name3.Length - 1) As Byte
+        Dim data(data_filename.Length + data_name.Length + data_desc.Length - 1) As Byte
 
-        Array.Copy(data_name, 0, data, 0, data_name.Length)
-        Array.Copy(data_name2, 0, data, data_name.Length, data_name2.Length)
-        Array.Copy(data_name3, 0, data, data_name.Length + data_name2.Length, data_name3.Length)
+        Array.Copy(data_filename, 0, data, 0, data_filename.Length)
+        Array.Copy(data_name, 0, data, data_filename.Length, data_name.Length)
+        Array.Copy(data_desc, 0, data, data_filename.Length + data_name.Length, data_desc.Length)
 
-        Dim bytes As Byte() = convert_Command_To_NEO240EN_Protocol(30087, 2, data)
+        Dim bytes As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_ADD_AUDIO_RECORD_FILE, UDP_SET, data)
         ' The length passed is the filename byte count including its NUL.
-        add_Set_Command_NEO240EN(bytes, CType(data_name.Length, UShort))
+        add_Set_Command_NEO240EN(bytes, CType(data_filename.Length, UShort))
 
         bytes = Nothing
+        data_filename = Nothing
         data_name = Nothing
-        data_name2 = Nothing
-        data_name3 = Nothing
+        data_desc = Nothing
         data = Nothing
 
         Return NEO_EXIT(NEO_RESULT.OK)
 
     End Function
 
-    ''' <summary>
-    ''' With sendFile, validates the file, copies it to a free aux slot and starts the UDP firmware
-    ''' write. Without it, sends the end-of-transfer command for filename. Any runtime error returns
-    ''' UNKNOWN_ERROR.
-    ''' </summary>
     ''' <summary>
     ''' The firmware image format is not known here: a file passes when it exists and is not over
     ''' FILE_MAX_LENGHT_BYTES.
@@ -677,9 +668,14 @@ Partial Public Class NEO240EN
         Return False
     End Function
 
+    ''' <summary>
+    ''' With sendFile, validates the file, copies it to a free aux slot and starts the UDP firmware
+    ''' write. Without it, sends the end-of-transfer command for filename. Any runtime error returns
+    ''' UNKNOWN_ERROR.
+    ''' </summary>
     Private Function foSetNEOFirmwareUpdate(ByVal filename As String, Optional ByVal sendFile As Boolean = True, Optional ByVal abortIfNotSameModel As Boolean = False) As Collection
 
-        On Error GoTo L1
+        On Error GoTo Err_Proc
 
         Dim destFilepath As String = Nothing
         Dim auxfilename As String = Nothing
@@ -781,7 +777,7 @@ Partial Public Class NEO240EN
 
             ' Only the file name part is limited to 12 characters, but the whole filename string
             ' is sent.
-            If System.IO.Path.GetFileName(filename).Length > 12 Then
+            If System.IO.Path.GetFileName(filename).Length > FILE_NAME_NEO_MAX_LEN Then
                 Return NEO_EXIT(NEO_RESULT.ERROR_FILENAME_TOO_LONG)
             End If
 
@@ -792,7 +788,7 @@ Partial Public Class NEO240EN
             Next
             data_send(data_send.Length - 1) = 0
 
-            Dim bytes As Byte() = convert_Command_To_NEO240EN_Protocol(30099, 2, data_send)
+            Dim bytes As Byte() = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_SET_NEO_FIRMWARE_UPDATE, UDP_SET, data_send)
             ' The same end-of-transfer command is queued three times, 10 ms apart.
             add_Set_Command_NEO240EN(bytes, Nothing, Nothing, True, True)
             Threading.Thread.Sleep(10)
@@ -807,7 +803,7 @@ Partial Public Class NEO240EN
 
         End If
 
-L1:
+Err_Proc:
 
         Return NEO_EXIT(NEO_RESULT.UNKNOWN_ERROR)
 

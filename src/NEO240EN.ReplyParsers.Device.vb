@@ -1,7 +1,6 @@
 Imports System.Math
 
 Partial Public Class NEO240EN
-    Implements IDisposable
 
 #Region "Manage Received Commands"
     ''' <summary>
@@ -11,14 +10,14 @@ Partial Public Class NEO240EN
     Private Sub procesa_Audio_Records_Info(ByRef command() As Byte)
         Dim c_ini As UInt16, dataVersion As Short, i As Byte, isEvac As Boolean, isAlert As Boolean
         Dim val_byte As Byte, size As UInt32, s1 As Long, s2 As Long
-        Dim min As Byte, sec As Byte, totalSeconds As ULong
+        Dim min As Byte, sec As Byte, dataBytes As ULong
         Dim secondsFromByte As Long, dataVersionWithChecksum As Byte
         Dim str(0 To 2) As String
 
         If command.Length < 12 Then Exit Sub
 
         ' In every reply handled here, the fields start at byte 8.
-        c_ini = 8
+        c_ini = NEO240EN_COMMAND_HEADER_SIZE
 
         For i = 0 To 2
             str(i) = ""
@@ -50,7 +49,7 @@ Partial Public Class NEO240EN
             ' The name stops at 31 characters. When the cap is hit, the next byte is not zero, so
             ' the terminator skip below does nothing and the next field starts right after the
             ' cut.
-            If val_byte >= 31 Then Exit While
+            If val_byte >= MAX_AUDIO_RECORD_NAME_LEN Then Exit While
         End While
         str(1) = System.Text.Encoding.ASCII.GetString(command, c_ini, val_byte)
         c_ini += val_byte
@@ -60,7 +59,7 @@ Partial Public Class NEO240EN
         val_byte = 0
         While (command(c_ini + val_byte) <> 0)
             val_byte += 1
-            If val_byte >= 31 Then Exit While
+            If val_byte >= MAX_AUDIO_RECORD_DESC_LEN Then Exit While
         End While
         str(2) = System.Text.Encoding.ASCII.GetString(command, c_ini, val_byte)
         c_ini += val_byte
@@ -68,7 +67,7 @@ Partial Public Class NEO240EN
 
         ' Firmware 117 and later append minutes and seconds. If the reply is too short for them,
         ' both stay 0.
-        If neo.deviceInfo.etxFwVer >= 117& And (c_ini + 2) <= command.Length Then
+        If neo.deviceInfo.etxFwVer >= 117 And (c_ini + 2) <= command.Length Then
             min = command(c_ini)
             c_ini += 1
             sec = command(c_ini)
@@ -78,7 +77,7 @@ Partial Public Class NEO240EN
             sec = 0
         End If
 
-        If neo.deviceInfo.etxFwVer >= 125& And (c_ini + 3) <= command.Length Then
+        If neo.deviceInfo.etxFwVer >= FW_VER.FW_1_25 And (c_ini + 3) <= command.Length Then
             isEvac = (command(c_ini) <> 0) : c_ini += 1
             isAlert = (command(c_ini) <> 0) : c_ini += 1
             dataVersionWithChecksum = command(c_ini) : c_ini += 1
@@ -92,16 +91,16 @@ Partial Public Class NEO240EN
                 ' A size of 50 or less cannot be measured, so the rate defaults to 48000.
                 dataVersionWithChecksum = 1
             Else
-                totalSeconds = size - 50
+                dataBytes = size - 50
 
                 ' s1 and s2 are the lengths in seconds that size would give at 24000 and 48000 Hz,
                 ' used to guess the rate when the reply carries no flag. Example: size 2,880,050
                 ' gives 2,880,000, so s1 = 60 and s2 = 30. A stored 1:00 matches s1 and selects
                 ' 24000.
-                s1 = CLng(totalSeconds / 2 / 24000)
-                s2 = CLng(totalSeconds / 2 / 48000)
+                s1 = CLng(dataBytes / 2 / 24000)
+                s2 = CLng(dataBytes / 2 / 48000)
 
-                secondsFromByte = min * TIME_UPDATE_PERIOD_SEG + sec
+                secondsFromByte = min * 60 + sec
                 ' A tie, or min and sec both 0, picks 48000. Only bit 0 is set on this path, so
                 ' hasChecksum stays False.
                 If Abs(secondsFromByte - s1) >= Abs(secondsFromByte - s2) Then
@@ -205,7 +204,7 @@ Partial Public Class NEO240EN
 
         If command.Length < 232 Then Exit Sub
 
-        c_ini = 8
+        c_ini = NEO240EN_COMMAND_HEADER_SIZE
 
         For ch = 0 To 1
             Array.Reverse(command, c_ini, 4)
@@ -294,7 +293,7 @@ Partial Public Class NEO240EN
         End If
 
         ' Status adds 8 × (2 + 4) = 48 bytes per reply.
-        If neo.deviceInfo.etxFwVer >= 119& And (c_ini + 48) <= command.Length Then
+        If neo.deviceInfo.etxFwVer >= 119 And (c_ini + 48) <= command.Length Then
             For ch = 0 To 7
                 Array.Reverse(command, c_ini, 2)
                 supervisionData.ch(ch).statusFlags = BitConverter.ToUInt16(command, c_ini)
@@ -324,12 +323,12 @@ Partial Public Class NEO240EN
         Dim val As Single, c_ini As UInt16, ch As UInt16, x As Byte, ver As UInt16
 
 
-        c_ini = 8
+        c_ini = NEO240EN_COMMAND_HEADER_SIZE
 
 
         'Indica que es la misma version con este comando
         ver = command(c_ini)
-        NEO240EN_DATA_VERSION_IN_DLL(29) = ver
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.AMPLIF_AND_PWR_CONFIG) = ver
         c_ini += 1
 
 
@@ -364,7 +363,7 @@ Partial Public Class NEO240EN
         c_ini += 4
         neo.ampSupervisionConfig.tHiThreshold = Convert.ToByte(val)
 
-        If neo.deviceInfo.etxFwVer >= 107& And (c_ini + 3) <= command.Length Then
+        If neo.deviceInfo.etxFwVer >= 107 And (c_ini + 3) <= command.Length Then
             neo.powerConfig.main_supervision = (command(c_ini) <> 0)
             c_ini += 1
             neo.powerConfig.batt_supervision = (command(c_ini) <> 0)
@@ -372,7 +371,7 @@ Partial Public Class NEO240EN
             neo.powerConfig.chg_supervision = (command(c_ini) <> 0)
             c_ini += 1
 
-            If neo.deviceInfo.etxFwVer >= 116& And (c_ini + 3) <= command.Length Then
+            If neo.deviceInfo.etxFwVer >= 116 And (c_ini + 3) <= command.Length Then
                 neo.powerConfig.main_error = (command(c_ini) <> 0)
                 c_ini += 1
                 neo.powerConfig.batt_error = (command(c_ini) <> 0)
@@ -403,7 +402,7 @@ Partial Public Class NEO240EN
 
         End If
 
-        If neo.deviceInfo.etxFwVer >= 117& And (c_ini + 16) <= command.Length Then
+        If neo.deviceInfo.etxFwVer >= 117 And (c_ini + 16) <= command.Length Then
             For ch = 0 To 7
                 Array.Reverse(command, c_ini, 2)
                 neo.ampSupervisionConfig.zNominal(ch) = BitConverter.ToUInt16(command, c_ini)
@@ -440,7 +439,7 @@ Partial Public Class NEO240EN
         On Error GoTo err_catch
         Dim ver As Byte
         Dim val As Single, c_ini As UInt16, ch As UInt16, x As Byte
-        c_ini = 8
+        c_ini = NEO240EN_COMMAND_HEADER_SIZE
 
 
         'Indica que es la misma version con este comando
@@ -553,7 +552,7 @@ Partial Public Class NEO240EN
 
         End If
 
-        If neo.deviceInfo.etxFwVer >= 124& AndAlso (c_ini + 1) <= command.Length Then
+        If neo.deviceInfo.etxFwVer >= 124 AndAlso (c_ini + 1) <= command.Length Then
             neo.powerConfig.batteryMode = (command(c_ini) <> 0)
             c_ini += 1
 
@@ -562,11 +561,11 @@ Partial Public Class NEO240EN
 
         End If
 
-        NEO240EN_DATA_VERSION_IN_DLL(29) = ver
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.AMPLIF_AND_PWR_CONFIG) = ver
         Exit Sub
 
 err_catch:
-        NEO240EN_DATA_VERSION_IN_DLL(29) = -1
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.AMPLIF_AND_PWR_CONFIG) = -1
 
     End Sub
     ''' <summary>
@@ -577,21 +576,21 @@ err_catch:
         On Error Resume Next
 
         Dim c_ini As UInt16, target() As Byte, desc As String
-        Dim sample As Byte, class_2_support As Byte, x As Byte, mask As Byte, len As Byte
-        Dim cmd_ver As Short, foundAllDevices As Boolean
+        Dim installedMask As Byte, foundMask As Byte, x As Byte, mask As Byte, len As Byte
+        Dim cmd_ver As Short, allSameVersion As Boolean
         Dim initDeviceTable As Boolean, k As Integer, i As Integer
 
 
-        foundAllDevices = True
+        allSameVersion = True
         initDeviceTable = False
-        c_ini = 8
+        c_ini = NEO240EN_COMMAND_HEADER_SIZE
         cmd_ver = command(c_ini)
         c_ini += 1
         'leer los dispositivos instalados
-        sample = command(c_ini)
+        installedMask = command(c_ini)
         c_ini += 1
         'leer los dispositivos encontrados
-        class_2_support = command(c_ini)
+        foundMask = command(c_ini)
         c_ini += 1
 
 
@@ -620,7 +619,7 @@ err_catch:
         For i = 0 To 7
             mask = (1 << i)
             'si no hay un equipo instalado en esa posicion
-            If (mask And sample) = 0 Then
+            If (mask And installedMask) = 0 Then
                 neo.acsi.devices(i).addr = i + 1
                 neo.acsi.devices(i).type = 0
                 neo.acsi.devices(i).installed = False
@@ -672,7 +671,7 @@ err_catch:
         ' The discovered list is rebuilt on every reply and stays Nothing when no device bit is
         ' set.
         neo.acsi.discovered = Nothing
-        If class_2_support <> 0 Then
+        If foundMask <> 0 Then
 
             'leer los dispositivos encontrados, y su versión del firmware
             For i = 0 To 7
@@ -683,7 +682,7 @@ err_catch:
                 'el primer byte i-esimo bit al 1 si hay equipo instalado
                 mask = (1 << i)
                 'el primer byte i-esimo bit al 1 si hay equipo encontrado
-                If (mask And class_2_support) = 0 Then
+                If (mask And foundMask) = 0 Then
                     neo.acsi.devices(i).found = False
                     neo.acsi.devices(i).missing = neo.acsi.devices(i).installed
                 Else
@@ -771,23 +770,23 @@ err_catch:
 
 
         'Se verifica si todos los datos son de la misma version de comando en este comando
-        foundAllDevices = True
+        allSameVersion = True
         If neo.acsi.devices IsNot Nothing Then
             For Each dev As sNEO240EN_ACSI_DEVICES_TABLE_INFO In neo.acsi.devices
                 If dev.devDataVersion <> cmd_ver Then
-                    foundAllDevices = False
+                    allSameVersion = False
                 End If
             Next dev
         End If
         If neo.acsi.discovered IsNot Nothing Then
             For Each dev As sNEO240EN_ACSI_DISCOVERED_INFO In neo.acsi.discovered
                 If dev.devDataVersion <> cmd_ver Then
-                    foundAllDevices = False
+                    allSameVersion = False
                 End If
             Next dev
         End If
-        If foundAllDevices Then
-            NEO240EN_DATA_VERSION_IN_DLL(32) = cmd_ver
+        If allSameVersion Then
+            NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ACSI_DEVICES) = cmd_ver
         End If
 
 

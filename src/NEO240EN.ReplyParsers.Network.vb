@@ -6,7 +6,6 @@ Imports MELDAREL.Network
 Imports vb = Microsoft.VisualBasic
 
 Partial Public Class NEO240EN
-    Implements IDisposable
 
 #Region "Objetos del Protocolo"
 
@@ -29,7 +28,7 @@ Partial Public Class NEO240EN
 #Region "ex-Zones Monitor"
     Private Sub procesa_Cobranet_Vumeters(ByRef command() As Byte)
         Dim i As UInt16
-        Dim cur_index As UInt16 = 8
+        Dim cur_index As UInt16 = NEO240EN_COMMAND_HEADER_SIZE
         ' The arrays are reset before the length check, so a reply shorter than 64 data bytes
         ' leaves all 16 values of each meter at 0 and raises no event.
         ReDim vumetros_cobranet.inputPeak(15)
@@ -68,16 +67,15 @@ Partial Public Class NEO240EN
 #End Region
 
 #Region "Flexnet"
-    'OK!!*
     Private Sub procesa_Flexnet_Device_Info(ByRef command() As Byte)
         ' Any exception, such as an index past the end of a short reply, jumps to the end.
         ' Slaves already stored are kept and slot 40 is not updated.
         On Error GoTo Err_Proc
-        Dim outMaxLen As Byte
+        Dim templateID As Byte
         Dim tByte As Byte
-        Dim cur_index As UInt16 = 8
+        Dim cur_index As UInt16 = NEO240EN_COMMAND_HEADER_SIZE
         If command.Length < cur_index + 6 Then Exit Sub
-        outMaxLen = command(cur_index) : cur_index += 1
+        templateID = command(cur_index) : cur_index += 1
 
         If neo.deviceInfo.master Then
             Dim countOfSlaves As Byte, address As Byte
@@ -88,7 +86,7 @@ Partial Public Class NEO240EN
             ' at once.
             If countOfSlaves = 0 Then
                 ReDim neo.flexnetSlaves(countOfSlaves - 1)
-                NEO240EN_DATA_VERSION_IN_DLL(40) = outMaxLen
+                NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.FLEXNET) = templateID
             Else
                 Dim tInfo As sNEO240EN_FLEXNET_SLAVES_INFO
                 Dim latest As Boolean
@@ -209,7 +207,7 @@ Partial Public Class NEO240EN
                         End If
 
                     End If
-                    tInfo.paramVer = outMaxLen
+                    tInfo.paramVer = templateID
                     ' Slave ids start at 2, and id 2 is stored in slot 0. Ids below 2 or
                     ' beyond the slave count are read but dropped.
                     If tInfo.id >= 2 And tInfo.id - 2 < countOfSlaves Then
@@ -223,13 +221,13 @@ Partial Public Class NEO240EN
                 ' the resize hold default values. Slot 40 only advances once every slave has
                 ' been reported with this version.
                 For Each tInfo In neo.flexnetSlaves
-                    If tInfo.paramVer <> outMaxLen Then
+                    If tInfo.paramVer <> templateID Then
                         latest = False
                         Exit For
                     End If
                 Next
                 If latest Then
-                    NEO240EN_DATA_VERSION_IN_DLL(40) = outMaxLen
+                    NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.FLEXNET) = templateID
                 End If
             End If
         Else
@@ -258,15 +256,13 @@ Partial Public Class NEO240EN
                 For Each b In neo.flexnetSlaveConfig.masterIP
                     If b <> 0 Then neo.flexnetSlaveConfig.linkedToAMaster = True
                 Next
-                NEO240EN_DATA_VERSION_IN_DLL(40) = outMaxLen
+                NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.FLEXNET) = templateID
             End If
         End If
 Err_Proc:
     End Sub
-    'OK!!*
 #End Region
 
-    'OK!*
     Private Sub procesa_Neo_Extension_ZM(ByRef command() As Byte)
         ' An exception ends the parse silently. Outputs already parsed keep their values,
         ' later ones stay at defaults from the reallocation, and slot 41 keeps its previous
@@ -278,7 +274,7 @@ Err_Proc:
         Dim tByte As Byte, tLiveSourceByte As Byte, tUInt16 As UInt16, tErrorFlag As UInt16, tZoneFlag As UInt16, templateID As Byte
         Dim tBoolean As Boolean
         Dim tSByte As SByte
-        Dim cur_index As UInt16 = 8
+        Dim cur_index As UInt16 = NEO240EN_COMMAND_HEADER_SIZE
         Dim outMaxLen As UInt16 = 40
         Dim cont_salidas As Int32
         Dim cur_liveResources_index As Int32
@@ -300,7 +296,7 @@ Err_Proc:
         ReDim neo.zm_ex.outputs(cantOut - 1)
         ' Live sources exist only on NEO4500LE with etxFwVer 125 or later; otherwise the list
         ' is empty.
-        If neo.deviceInfo.modelCode <> NEO_DEVICE_MODELS.NEO4500LE Or neo.deviceInfo.etxFwVer < 125 Then
+        If neo.deviceInfo.modelCode <> NEO_DEVICE_MODELS.NEO4500LE Or neo.deviceInfo.etxFwVer < FW_VER.FW_1_25 Then
             ReDim neo.zm_ex.liveSources(-1)
         Else
             ReDim neo.zm_ex.liveSources(cantOut - 1)
@@ -375,7 +371,7 @@ Err_Proc:
                 .prio_modeVolOffset = (tByte And BIT_1) <> 0
                 ' Both branches must use 15 bytes so the next record starts 40 bytes after
                 ' this one: 15 skipped here, or the backup byte plus 7 plus 7.
-                If neo.deviceInfo.etxFwVer < 125 Then
+                If neo.deviceInfo.etxFwVer < FW_VER.FW_1_25 Then
                     'antes de la 125 nunca va a existir una bkp
                     'además el lugar para que source live quede desactivada
                     .bkpChannel = 0
@@ -429,13 +425,13 @@ Err_Proc:
 
         ' Stored only after every output is parsed; an early exit or an error leaves the
         ' previous template.
-        NEO240EN_DATA_VERSION_IN_DLL(41) = templateID
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.EXTENSION_ZM) = templateID
 Err_Proc:
     End Sub
     Private Sub procesa_Flex_Ping_Monitor(ByRef command() As Byte)
         On Error GoTo Err_Proc
-        Dim Inputs As UInt16
-        Dim cur_index As UInt16 = 8
+        Dim nodeCount As UInt16
+        Dim cur_index As UInt16 = NEO240EN_COMMAND_HEADER_SIZE
         If command.Length < cur_index + 10 Then Exit Sub
         ' The array is replaced and filled while the mutex is held. Every exit after this
         ' point must release it, or the mutex stays owned by this thread.
@@ -445,10 +441,10 @@ Err_Proc:
         ' then pingErr and a spare byte. The / operator is floating-point and the result is
         ' rounded on assignment, so a partial trailing entry can round up and its read then
         ' fails into Err_Proc. Example: 48 bytes give 4 entries.
-        Inputs = (command.Length - 8) / 10
-        ReDim FlexLinkMonitorReadback(Inputs - 1)
+        nodeCount = (command.Length - NEO240EN_COMMAND_HEADER_SIZE) / 10
+        ReDim FlexLinkMonitorReadback(nodeCount - 1)
 
-        For i = 0 To Inputs - 1
+        For i = 0 To nodeCount - 1
             Array.Reverse(command, cur_index, 2)
             FlexLinkMonitorReadback(i).rxUni = BitConverter.ToUInt16(command, cur_index)
             cur_index += 2
@@ -482,7 +478,7 @@ Err_Proc:
         On Error GoTo Err_Proc
         Dim templateID As Byte
         Dim tSByte As SByte
-        Dim cur_index As UInt16 = 8
+        Dim cur_index As UInt16 = NEO240EN_COMMAND_HEADER_SIZE
         Dim cant_zonas As UInt16, zoneStart As UInt16, zoneEnd As UInt16, cont_zonas As UInt16
         Dim tZone_flags As UInt16, tSimeSrcId As UInt16
         Dim tlocalSource As Byte
@@ -491,7 +487,7 @@ Err_Proc:
         Dim zoneVolChangedThisSource As Boolean
         Dim zoneRoutingChangedThisSource As Boolean
 
-        Dim tSimeZoneMutesChanged() As UInt16 = New UInt16() {}
+        Dim tSimeZoneRoutingSimeSources() As UInt16 = New UInt16() {}
         Dim tSimeZoneRoutingSources() As Byte = New Byte() {}
         Dim tSimeZoneRoutingZones() As UInt16 = New UInt16() {}
         Dim tSimeZoneVolsChanged() As UInt16 = New UInt16() {}
@@ -501,7 +497,7 @@ Err_Proc:
         templateID = command(cur_index) : cur_index += 1
         ' A reply whose template matches slot 20 was already applied in full and is ignored.
         ' Slot 20 is only written once every zone carries this template.
-        If NEO240EN_DATA_VERSION_IN_DLL(20) = templateID Then Exit Sub
+        If NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ZM_ZONES) = templateID Then Exit Sub
         cur_index += 1
         'leo cantidad de zonas
         Array.Reverse(command, cur_index, 2)
@@ -519,7 +515,7 @@ Err_Proc:
         ' zones 3 to 5 need 18 bytes from offset 16.
         If command.Length < cur_index + (zoneEnd - zoneStart + 1) * 6 Then Exit Sub
         'Ojo de que aunque lleguen zonas que no están declaradas como disponibles, las guardamos igual
-        If neo.sime_info.zonesCount <> cant_zonas Then NEO240EN_DATA_VERSION_IN_DLL(38) = -1
+        If neo.sime_info.zonesCount <> cant_zonas Then NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ZM_EXTRA_INFO) = -1
         neo.sime_info.zonesCount = cant_zonas
         ' Preserve keeps earlier zones so their old gain, sources and flags can be compared
         ' with this reply. With a count of 0 the array becomes empty.
@@ -569,8 +565,8 @@ Err_Proc:
                         tSimeZoneRoutingZones(tSimeZoneRoutingZones.Length - 1) = cont_zonas
                         ReDim Preserve tSimeZoneRoutingSources(tSimeZoneRoutingSources.Length)
                         tSimeZoneRoutingSources(tSimeZoneRoutingSources.Length - 1) = tlocalSource
-                        ReDim Preserve tSimeZoneMutesChanged(tSimeZoneMutesChanged.Length)
-                        tSimeZoneMutesChanged(tSimeZoneMutesChanged.Length - 1) = tSimeSrcId
+                        ReDim Preserve tSimeZoneRoutingSimeSources(tSimeZoneRoutingSimeSources.Length)
+                        tSimeZoneRoutingSimeSources(tSimeZoneRoutingSimeSources.Length - 1) = tSimeSrcId
                     End If
                     If zoneVolChangedThisSource Then
                         ReDim Preserve tSimeZoneVolsChanged(tSimeZoneVolsChanged.Length)
@@ -584,7 +580,7 @@ Err_Proc:
             Next
 
         End If
-        If tSimeZoneRoutingSources.Length > 0 Then RaiseEvent evSimeZoneRoutingChanged(myIpToText(neo.ethConfig.ip), tSimeZoneRoutingZones, tSimeZoneRoutingSources, tSimeZoneMutesChanged)
+        If tSimeZoneRoutingSources.Length > 0 Then RaiseEvent evSimeZoneRoutingChanged(myIpToText(neo.ethConfig.ip), tSimeZoneRoutingZones, tSimeZoneRoutingSources, tSimeZoneRoutingSimeSources)
         If tSimeZoneVolsChanged.Length > 0 Then RaiseEvent evSimeZoneGainChanged(myIpToText(neo.ethConfig.ip), tSimeZoneVolsChanged, tSimeZoneVols)
 
         ' Zones outside this reply's range keep an older paramVer. The first such zone is
@@ -598,11 +594,10 @@ Err_Proc:
             End If
         Next
 
-        NEO240EN_DATA_VERSION_IN_DLL(20) = templateID
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ZM_ZONES) = templateID
 
 Err_Proc:
     End Sub
-    'OK!*
 #End Region
 
 #Region "ETX"
@@ -610,8 +605,8 @@ Err_Proc:
         Dim index8 As Byte
         Dim index16 As UInt16
         Dim cont_vlans As Int32
-        Dim tByte, tMembers, tEnables, templateID As Byte, tUInt16 As UInt16
-        Dim cur_index As UInt16 = 8
+        Dim tByte, tLinks, tEnables, templateID As Byte, tUInt16 As UInt16
+        Dim cur_index As UInt16 = NEO240EN_COMMAND_HEADER_SIZE
 
         ' 704 bytes after the header: a 32-byte header block (template, DIP switches, link
         ' bits, enable bits, 28 reserved), 5 port blocks of 32 and 16 VLAN blocks of 32,
@@ -624,7 +619,7 @@ Err_Proc:
         tByte = command(cur_index) : cur_index += 1
 
         'PortLinks
-        tMembers = command(cur_index) : cur_index += 1
+        tLinks = command(cur_index) : cur_index += 1
 
         'PortEnables
         tEnables = command(cur_index) : cur_index += 1
@@ -657,7 +652,7 @@ Err_Proc:
             neo.etx_comm.ports(index8).port_DSP_member = (tByte And &H4) <> 0
             ' Bit n of the port-links and port-enables bytes belongs to port n. The shift
             ' binds tighter than And, so port 2 tests mask 4.
-            neo.etx_comm.ports(index8).link = (1 << index8 And tMembers) <> 0
+            neo.etx_comm.ports(index8).link = (1 << index8 And tLinks) <> 0
             neo.etx_comm.ports(index8).enabled = (1 << index8 And tEnables) <> 0
             ' Each port block is 32 bytes, and only its first 5 are read.
             cur_index += 32
@@ -684,7 +679,7 @@ Err_Proc:
             End If
             cur_index += 32
         Next
-        NEO240EN_DATA_VERSION_IN_DLL(43) = templateID
+        NEO240EN_DATA_VERSION_IN_DLL(NEO_DATA_VERSIONS.ETX_COMM) = templateID
     End Sub
 #End Region
 

@@ -6,10 +6,8 @@ Imports NAudio.Wave
 
 
 Partial Public Class NEO240EN
-    Implements IDisposable
 
 
-    'UDP file transfer variables structure
 
 
     Private Function foUdpFileStartWrite(ByVal inputFile As String, ByVal sdId As Byte, Optional ByVal fwUpdate As Boolean = False, Optional ByVal internalOpCode As FILE_INTERNAL_OP_CODE = FILE_INTERNAL_OP_CODE.NONE) As Collection
@@ -19,7 +17,6 @@ Partial Public Class NEO240EN
 
     Private Function foUdpFileStartWrite(ByVal inputFile As String, ByVal destFile As String, ByVal sdId As Byte, Optional ByVal fwUpdate As Boolean = False, Optional ByVal internalOpCode As FILE_INTERNAL_OP_CODE = FILE_INTERNAL_OP_CODE.NONE) As Collection
         Try
-            Dim frame() As Byte
             Dim filenameNew As String
             Dim fwUpdateOldAodFirmware As Boolean = False
             Dim detectedDeviceModel As NEO_DEVICE_MODELS
@@ -43,7 +40,7 @@ Partial Public Class NEO240EN
             End If
             filenameNew = destFile
             ' Target 3 always receives the fixed name acsifw.bin, whatever destFile says.
-            If sdId = 3 Then
+            If sdId = SD_CARDS.ETX_ACSI_FW Then
                 filenameNew = "acsifw.bin"
             End If
             ' Devices older than firmware 1.03 get a fixed name and target: etx.bin on target
@@ -52,18 +49,18 @@ Partial Public Class NEO240EN
                 detectedDeviceModel = fGetNeoModelFromFirmwareFile(inputFile)
                 If detectedDeviceModel <> NEO_DEVICE_MODELS.UNKNOWN Then
                     filenameNew = "etx.bin"
-                    sdId = 1
+                    sdId = SD_CARDS.ETX
                     fwUpdateOldAodFirmware = True
                 Else
                     filenameNew = "fw.bin"
-                    sdId = 2
+                    sdId = SD_CARDS.PIC
                     fwUpdateOldAodFirmware = True
                 End If
             End If
 
             ' The 12-character limit is checked after any renaming above, so the fixed names
             ' also pass it.
-            If filenameNew.Length > 12 Then                     'check for long filenames
+            If filenameNew.Length > FILE_NAME_NEO_MAX_LEN Then                     'check for long filenames
                 Return NEO_EXIT(NEO_RESULT.ERROR_FILENAME_TOO_LONG)
             End If
             If th.timer IsNot Nothing Then th.timer = Nothing
@@ -75,7 +72,7 @@ Partial Public Class NEO240EN
             th.fs = File.OpenRead(inputFile)
             ' 65011712 bytes is 63488 frames of 1024, so the frame count always fits the
             ' 2-byte count field sent below.
-            If th.fs.Length > 65011712 Then
+            If th.fs.Length > FILE_MAX_LENGHT_BYTES Then
                 th.fs.Close()
                 th.fs = Nothing
                 Return NEO_EXIT(NEO_RESULT.ERROR_FILE_SIZE_TOO_LONG)        'check for oversized files
@@ -92,7 +89,7 @@ Partial Public Class NEO240EN
             th.transferAccepted = False
             th.firmwareUpdating = fwUpdate
             th.fwUpdateCompatibilityMode = fwUpdateOldAodFirmware
-            th.timeout = 1000
+            th.timeout = UDP_FILE_TIMEOUT
             th.currSending = 1
             th.lastReceived = &H0
             th.lastBuilt = &H0
@@ -128,12 +125,12 @@ Partial Public Class NEO240EN
             FrameData(FrameData.Length - 1) = 0
 
             'Send data to NEO device
-            th.frame = convert_Command_To_NEO240EN_Protocol(40001, 3, FrameData)
+            th.frame = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_UDP_FILE_WRITE, UDP_FILE, FrameData)
             sckUnicast.SendData(th.frame)
             FrameData = Nothing
 
             'Raise the timer event
-            th.timer = New Timers.Timer(10)
+            th.timer = New Timers.Timer(UDP_FILE_TIMER_PERIOD)
             ' Timers.Timer raises Elapsed on a thread-pool thread every 10 ms, alongside the
             ' rest of this class.
             AddHandler th.timer.Elapsed, AddressOf foUdpFileStartWriteTimeOutEvent
@@ -158,12 +155,10 @@ Partial Public Class NEO240EN
 
     Private Function foUdpFileStartWriteAudioFile(ByVal inputFile As String, ByVal destFile As String, ByVal sdId As Byte, ByVal name As String, ByVal desc As String) As Collection
         On Error Resume Next
-        Dim frame() As Byte
         Dim filenameNew As String
         Dim FrameData() As Byte
         Dim k As Integer
-        Dim m As Integer
-        Dim i As Integer, j As Integer
+        Dim i As Integer
         'check for invalid transmission conditions
         '-----------------------------------------
         If Not Connected Then Return NEO_EXIT(NEO_RESULT.ERROR_NOT_CONNECTED)
@@ -173,14 +168,14 @@ Partial Public Class NEO240EN
         If desc Is Nothing Then desc = String.Empty
         ' At most 31 characters each, so each field with its terminator takes no more than 32
         ' bytes.
-        If name.Length > 31 Then Return NEO_EXIT(NEO_RESULT.ERROR_NAME_TOO_LONG)
-        If desc.Length > 31 Then Return NEO_EXIT(NEO_RESULT.ERROR_DESCRIPTION_TOO_LONG)
+        If name.Length > MAX_AUDIO_RECORD_NAME_LEN Then Return NEO_EXIT(NEO_RESULT.ERROR_NAME_TOO_LONG)
+        If desc.Length > MAX_AUDIO_RECORD_DESC_LEN Then Return NEO_EXIT(NEO_RESULT.ERROR_DESCRIPTION_TOO_LONG)
 
         If th.sending Or th.recieving Then Return NEO_EXIT(NEO_RESULT.ERROR_SYSTEM_BUSY)
         If inputFile Is Nothing Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
         If File.Exists(inputFile) = False Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
         filenameNew = destFile
-        If destFile.Length > 12 Then Return NEO_EXIT(NEO_RESULT.ERROR_FILENAME_TOO_LONG)      'check for long filenames
+        If destFile.Length > FILE_NAME_NEO_MAX_LEN Then Return NEO_EXIT(NEO_RESULT.ERROR_FILENAME_TOO_LONG)      'check for long filenames
         If th.timer IsNot Nothing Then th.timer = Nothing
         If th.fs IsNot Nothing Then th.fs = Nothing
         If th.filename IsNot Nothing Then th.filename = Nothing
@@ -188,7 +183,7 @@ Partial Public Class NEO240EN
 
         'Open and get file data
         th.fs = File.OpenRead(inputFile)
-        If th.fs.Length > 65011712 Then
+        If th.fs.Length > FILE_MAX_LENGHT_BYTES Then
             th.fs.Close()
             th.fs = Nothing
             Return NEO_EXIT(NEO_RESULT.ERROR_FILE_SIZE_TOO_LONG)        'check for oversized files
@@ -205,7 +200,7 @@ Partial Public Class NEO240EN
         th.transferAccepted = False
         th.firmwareUpdating = False
         th.fwUpdateCompatibilityMode = False
-        th.timeout = 1000
+        th.timeout = UDP_FILE_TIMEOUT
         th.currSending = 1
         th.lastReceived = &H0
         th.lastBuilt = &H0
@@ -256,19 +251,19 @@ Partial Public Class NEO240EN
         k = k + 1
 
         'Send data to NEO device
-        th.frame = convert_Command_To_NEO240EN_Protocol(40001, 3, FrameData)
+        th.frame = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_UDP_FILE_WRITE, UDP_FILE, FrameData)
         sckUnicast.SendData(th.frame)
         FrameData = Nothing
 
         'Raise the timer event
-        th.timer = New Timers.Timer(10)
+        th.timer = New Timers.Timer(UDP_FILE_TIMER_PERIOD)
         AddHandler th.timer.Elapsed, AddressOf foUdpFileStartWriteAudioFileTimeOutEvent
         th.timer.Start()
         Return NEO_EXIT(NEO_RESULT.OK)
     End Function
 
     Private Sub udpFileBuildNextFrame()
-        On Error GoTo L1              'Enable error handling
+        On Error GoTo Err_Proc              'Enable error handling
 
         Static State As Boolean = False
         'State: a static variable to store if an operation is Already executing
@@ -297,12 +292,12 @@ Partial Public Class NEO240EN
         ' Frames are numbered from 1, so frame n starts at byte (n - 1) * 1024 of the file.
         th.fs.Seek((th.currSending - 1) * UDP_FILE_FRAME_SIZE, SeekOrigin.Begin)
         th.fs.Read(FrameData, 4, nbytes)
-        th.frame = convert_Command_To_NEO240EN_Protocol(40002, 3, FrameData)
+        th.frame = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_UDP_FILE_DATA, UDP_FILE, FrameData)
         th.lastBuilt = th.currSending
         State = False
         Exit Sub
 
-L1:
+Err_Proc:
         th.lastBuilt = 0
         State = False
     End Sub
@@ -314,7 +309,7 @@ L1:
 
         ' GetBytes returns a new 2-byte array, so the size declared for data is never used.
         data = BitConverter.GetBytes(nFrame)
-        frame = convert_Command_To_NEO240EN_Protocol(40003, 3, data)
+        frame = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_UDP_FILE_ACK, UDP_FILE, data)
         sckUnicast.SendData(frame)
         frame = Nothing
         data = Nothing
@@ -327,7 +322,7 @@ L1:
         Dim data(1) As Byte
 
         data = BitConverter.GetBytes(nFrame)
-        frame = convert_Command_To_NEO240EN_Protocol(40004, 3, data)
+        frame = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_UDP_FILE_NACK, UDP_FILE, data)
         sckUnicast.SendData(frame)
         frame = Nothing
         data = Nothing
@@ -336,7 +331,7 @@ L1:
 
     Private Function foUdpFileAbortTransfers_Local() As Collection
         On Error Resume Next
-        Dim st As Byte()
+        Dim frame As Byte()
 
         ' The mutex keeps the state reset in one piece; the cancel command goes out after it
         ' is released and only when connected, so local state is cleared even with no link.
@@ -369,9 +364,9 @@ L1:
 
         'Send data to NEO device
         If Connected Then
-            st = convert_Command_To_NEO240EN_Protocol(40005, 3, Nothing)
-            sckUnicast.SendData(st)
-            st = Nothing
+            frame = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_UDP_FILE_ABORT, UDP_FILE, Nothing)
+            sckUnicast.SendData(frame)
+            frame = Nothing
         End If
 
         Return NEO_EXIT(NEO_RESULT.OK)
@@ -393,7 +388,7 @@ L1:
             If Not EnableAllActionsInEMG Then Return NEO_EXIT(NEO_RESULT.ERROR_FORBIDDEN_OPERATION)
         End If
         If filename Is Nothing Then Return NEO_EXIT(NEO_RESULT.ERROR_INVALID_OPERANDS)
-        If filename.Length > 12 Then Return NEO_EXIT(NEO_RESULT.ERROR_FILENAME_TOO_LONG)
+        If filename.Length > FILE_NAME_NEO_MAX_LEN Then Return NEO_EXIT(NEO_RESULT.ERROR_FILENAME_TOO_LONG)
 
         ' Delete frame: byte 0 target, then the filename characters and a trailing 0, so
         ' length + 2 bytes.
@@ -405,7 +400,7 @@ L1:
         data(0) = sdId
 
         'Send data to NEO device
-        frame = convert_Command_To_NEO240EN_Protocol(40009, 3, data)
+        frame = convert_Command_To_NEO240EN_Protocol(NEO240EN_COMMAND_UDP_FILE_DELETE, UDP_FILE, data)
         sckUnicast.SendData(frame)
         data = Nothing
         frame = Nothing
@@ -527,8 +522,8 @@ closeAndReturn2:
 
     Private Function fConvertWavSamplesTo16bits(ByVal inputFile As String, ByVal outputFile As String) As Boolean
         Dim sampleBuffer() As Byte
-        Dim sample As UInt16
-        Dim readlen As UInt16
+        Dim bytesPerSample As UInt16
+        Dim secondChannelOffset As UInt16
         Dim len As UInt64
         Dim compatibleWaveProvider As WaveFileReader = Nothing
         Dim operationSuccess As Boolean
@@ -552,7 +547,7 @@ closeAndReturn2:
         sampleBuffer = {}
         transcodedBuffer = {}
         len = 0
-        readlen = 0
+        secondChannelOffset = 0
         Try
             compatibleWaveProvider = New WaveFileReader(inputFile)
             If compatibleWaveProvider.WaveFormat.Encoding <> WaveFormatEncoding.Pcm Then
@@ -573,24 +568,24 @@ closeAndReturn2:
             ' frame, read one block per pass.
             ReDim transcodedBuffer((compatibleWaveProvider.WaveFormat.Channels * compatibleWaveProvider.SampleCount * 2) - 1)
             ' In a stereo block the second channel starts halfway in, at BlockAlign / 2.
-            readlen = sampleBuffer.Length / 2
-            ' sample is the byte width of one sample: 2, 3 or 4 for the accepted 16, 24 and 32
+            secondChannelOffset = sampleBuffer.Length / 2
+            ' bytesPerSample is the byte width of one bytesPerSample: 2, 3 or 4 for the accepted 16, 24 and 32
             ' bits.
-            sample = compatibleWaveProvider.WaveFormat.BitsPerSample / 8
-            If compatibleWaveProvider.WaveFormat.BitsPerSample Mod 8 > 0 Then sample = sample + 1
+            bytesPerSample = compatibleWaveProvider.WaveFormat.BitsPerSample / 8
+            If compatibleWaveProvider.WaveFormat.BitsPerSample Mod 8 > 0 Then bytesPerSample = bytesPerSample + 1
 
             For i = 1 To compatibleWaveProvider.SampleCount
                 compatibleWaveProvider.Read(sampleBuffer, 0, compatibleWaveProvider.WaveFormat.BlockAlign)
                 ' Samples are little-endian, so the two most significant bytes are the last
                 ' two of each sample; 24- and 32-bit samples lose their low bytes and 16-bit
                 ' ones are copied unchanged. Example: 24-bit stereo has BlockAlign 6 and
-                ' readlen 3, so left takes bytes 1-2 and right bytes 4-5.
-                transcodedBuffer(len) = sampleBuffer(sample - 2)
-                transcodedBuffer(len + 1) = sampleBuffer(sample - 1)
+                ' secondChannelOffset 3, so left takes bytes 1-2 and right bytes 4-5.
+                transcodedBuffer(len) = sampleBuffer(bytesPerSample - 2)
+                transcodedBuffer(len + 1) = sampleBuffer(bytesPerSample - 1)
                 len = len + 2
                 If compatibleWaveProvider.WaveFormat.Channels > 1 Then
-                    transcodedBuffer(len) = sampleBuffer(readlen + sample - 2)
-                    transcodedBuffer(len + 1) = sampleBuffer(readlen + sample - 1)
+                    transcodedBuffer(len) = sampleBuffer(secondChannelOffset + bytesPerSample - 2)
+                    transcodedBuffer(len + 1) = sampleBuffer(secondChannelOffset + bytesPerSample - 1)
                     len = len + 2
                 End If
             Next
